@@ -1,0 +1,205 @@
+Imports System, System.Collections, System.Xml, System.IO
+Imports System.Text, System.Text.RegularExpressions, System.ComponentModel, System.Runtime.Serialization
+Imports System.IO.Compression, System.Runtime.Serialization.Formatters.Binary
+
+Namespace Classes
+	<Serializable()> _
+	Public Class XMLSerializer(Of T)
+
+#Region "Constructors"
+
+		Public Sub New()
+		End Sub
+
+		Public Sub New(ByVal Graph As T)
+			_Graph = Graph
+		End Sub
+
+#End Region
+
+#Region "Members"
+
+		Private _Graph As Object = Me
+		Protected _AddtionalAttibutes As String = ""
+
+#End Region
+
+#Region "Methods"
+
+		Public Shared Function Compress(ByVal Data As String) As String
+			Dim o() As Byte = System.Text.Encoding.ASCII.GetBytes(Data)
+			Dim ms As New MemoryStream
+			Dim gzs As New System.IO.Compression.GZipStream(ms, CompressionMode.Compress)
+			gzs.Write(o, 0, o.Length)
+			gzs.Close()
+			o = ms.ToArray
+			Return Convert.ToBase64String(o)
+		End Function
+
+		Public Shared Function Decompress(ByVal Data As String) As Byte()
+			Try
+				Dim b() As Byte = Convert.FromBase64String(Data)
+				Dim msi As New MemoryStream
+				msi.Write(b, 0, b.Length)
+				msi.Seek(0, SeekOrigin.Begin)
+				Dim mso As New MemoryStream
+				Dim gzs As New GZipStream(msi, CompressionMode.Decompress)
+				Dim count As Integer
+				b = New Byte(99999) {}
+				count = gzs.Read(b, 0, b.Length)
+				Do While (count > 0)
+					mso.Write(b, 0, count)
+					count = gzs.Read(b, 0, b.Length)
+				Loop
+				gzs.Close()
+				b = mso.ToArray
+				Return b
+			Catch ex As Exception
+				Return Nothing
+			End Try
+		End Function
+
+#Region "Load/Save File"
+
+		Public Sub Save(ByVal f As String)
+			File.WriteAllText(f, ToXML)
+		End Sub
+
+		' Opens file with graph and returns it
+		Public Shared Function Load(ByVal f As String) As T
+			Dim ret As T = Nothing
+			Dim xd As New XmlDocument
+			Try
+				xd.Load(f)
+				ret = FromXML(xd.DocumentElement())
+			Catch
+			Finally
+				xd = Nothing
+				GC.Collect()
+			End Try
+			Return ret
+		End Function
+
+#End Region
+
+#Region "XML"
+
+		Public Overridable Function ToXML() As String
+			Dim ms As New MemoryStream
+			Dim bf As New BinaryFormatter
+			If Not _Graph Is Nothing Then bf.Serialize(ms, _Graph)
+			ms.Seek(0, SeekOrigin.Begin)
+			Dim xml As String = "<" & GetType(T).Name & " z=""false"" " & _AddtionalAttibutes & "><![CDATA[ " & Convert.ToBase64String(ms.GetBuffer()) & "]]>  </" & GetType(T).Name & ">"
+			ms.Close()
+			ms.Dispose()
+			GC.Collect()
+			Return xml
+		End Function
+
+		Public Shared Function FromXML(ByVal xml As XmlNode) As T
+			Dim ret As T = Nothing
+			If Not xml Is Nothing Then
+				Try
+					Dim ms As New MemoryStream
+					Dim b() As Byte = Convert.FromBase64String(xml.InnerText)
+					ms.Write(b, 0, b.Length)
+					ms.Seek(0, SeekOrigin.Begin)
+					Dim f As New BinaryFormatter
+					f.Binder = New XMLSerializerBinder
+					ret = f.Deserialize(ms)
+				Catch ex As Exception
+					Throw ex
+				End Try
+			End If
+			GC.Collect()
+			Return ret
+		End Function
+		Public Shared Function FromXML(ByVal xml As String) As T
+			Dim ret As T = Nothing
+			Try
+				Dim isCompressed As Boolean = System.Text.RegularExpressions.Regex.Match(xml, "compressed\=""true""", RegexOptions.IgnoreCase Or RegexOptions.Singleline).Success
+				Dim m As Match = System.Text.RegularExpressions.Regex.Match(xml, "\<\!\[CDATA\[ ?(?'c'.*?)\]\]\>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+				If m.Success Then
+					xml = m.Groups("c").Value
+				End If
+				Dim ms As New MemoryStream
+				Dim b() As Byte = Nothing
+				Dim c As Integer = 0
+				Do
+					Try
+						If isCompressed Then
+							b = Decompress(xml)
+						Else
+							b = Convert.FromBase64String(xml)
+						End If
+						Exit Do
+					Catch ex As Exception
+						If ex.Message.ToLower.Contains("invalid length") AndAlso c < 2000 Then
+							c += 1
+							xml += "="
+						Else
+							Throw ex
+						End If
+					End Try
+				Loop
+				ms.Write(b, 0, b.Length)
+				ms.Seek(0, SeekOrigin.Begin)
+				Dim f As New BinaryFormatter
+				f.Binder = New XMLSerializerBinder
+				Dim Obj As Object = f.Deserialize(ms)
+				ret = Obj
+			Catch ex As Exception
+				Throw ex
+			End Try
+			GC.Collect()
+			Return ret
+		End Function
+
+#End Region
+
+#End Region
+
+	End Class
+
+	<Serializable()> _
+	Public Class XMLSerializerBinder
+		Inherits SerializationBinder
+
+		Public Overrides Function BindToType(ByVal assemblyName As String, ByVal typeName As String) As Type
+			Return ParseType(typeName & ", " & assemblyName)
+		End Function
+
+		Private Function ParseType(ByVal t As String) As Type
+			Dim ret As Type = Nothing
+			Dim reg As New Regex("\[[^\]\[]+\]", RegexOptions.IgnoreCase Or RegexOptions.Singleline) ' look for subtypes
+			Dim m As Match = reg.Match(t)
+			While m.Success
+				Dim subt As String = m.Value
+				If subt <> t.Trim Then
+					t = t.Replace(subt, "[" & ParseType(subt).AssemblyQualifiedName & "]")
+				End If
+				m = m.NextMatch
+			End While
+			ret = Type.GetType(t)
+			If ret Is Nothing Then
+				Dim assq As String = ""
+				If t.LastIndexOf("[") = 0 Then
+					t = t.Substring(1, t.Length - 2)
+					assq = t.Substring(t.IndexOf(","c) + 1)
+					t = t.Split(","c)(0)
+					ret = Type.GetType(t)
+					If ret Is Nothing Then
+						For Each ass As System.Reflection.Assembly In System.AppDomain.CurrentDomain.GetAssemblies()
+							If ass.FullName = assq.Trim Then
+								ret = ass.GetType(t)
+							End If
+						Next
+					End If
+				End If
+			End If
+			Return ret
+		End Function
+
+	End Class
+
+End Namespace

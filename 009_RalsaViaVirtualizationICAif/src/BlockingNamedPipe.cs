@@ -1,0 +1,118 @@
+using System;
+using System.Runtime.InteropServices;
+
+namespace RalsaVia.Virtualization.ICAif
+{
+	/// <summary>
+	/// Explicit values are part of the public contract, so reordering the members does not renumber
+	/// them.
+	/// </summary>
+	public enum PipeAvailableType : int
+	{
+		PipeError = (int)(0x3u),
+		PipeTimeout = (int)(0x2u),
+		PipeAvailable = (int)(0x1u)
+	}
+
+	public partial class BlockingNamedPipe : Transport, IDisposable
+	{
+		private unsafe void* m_hChannel;
+		private string m_NamedPipeName;
+		private uint m_dwStatus;
+		private unsafe void* m_hLock;
+		private string m_ShutdownSource;
+
+		/// <summary>
+		/// Name is passed by ref and written back trimmed but not truncated. Only the stored copy
+		/// is capped at 260 characters.
+		/// </summary>
+		private unsafe void NPInit(ref string Name, NamedPipeServiceType TypeOfEndpoint, uint uPipeSize)
+		{
+			RalsaVia.Virtualization.ICAif.umBlockingNamedPipe* pumBlockingNamedPipe = null;
+			// The raw block is freed here only if construction throws. On success it is owned
+			// through umThis.
+			RalsaVia.Virtualization.ICAif.umBlockingNamedPipe* pMemory = (RalsaVia.Virtualization.ICAif.umBlockingNamedPipe*)RalsaVia.Virtualization.ICAif.Module1.@new(1136u);
+			try
+			{
+				if (pMemory != null) {
+					pumBlockingNamedPipe = (RalsaVia.Virtualization.ICAif.umBlockingNamedPipe*)RalsaVia.Virtualization.ICAif.Module1.hm(pMemory);
+				}
+			}
+			catch
+			{
+				RalsaVia.Virtualization.ICAif.Module1.delete((void*)pMemory);
+				throw;
+			}
+			// umThis is assigned before any check, so it is null whenever status 40966 is
+			// recorded.
+			this.umThis = ((RalsaVia.Virtualization.ICAif.umPacketBuilder*)pumBlockingNamedPipe);
+			if (pumBlockingNamedPipe != null) {
+				Name = Name.Trim();
+				uint num = (uint)Name.Length;
+				// Example: "  abc  " is stored as "abc". A 300-character name keeps its first 260.
+				if (num > 260u) {
+					num = 260u;
+				}
+				string text = Name.Substring(0, (int)num);
+				this.m_NamedPipeName = text;
+				char* ptr = (char*)(void*)Marshal.StringToHGlobalUni(text);
+				if (ptr != null) {
+					// The native call gets 1 for Server and 0 for everything else, including
+					// Client.
+					int num2 = (TypeOfEndpoint == NamedPipeServiceType.Server ? 1 : 0);
+					this.m_dwStatus = RalsaVia.Virtualization.ICAif.Module1.hq((RalsaVia.Virtualization.ICAif.umBlockingNamedPipe*)this.umThis, ptr, num2, uPipeSize, 1000000u, 0);
+					Marshal.FreeHGlobal((IntPtr)((void*)ptr));
+				}
+				else
+				{
+					this.m_dwStatus = 40965u;
+				}
+			}
+			else
+			{
+				this.m_dwStatus = 40966u;
+			}
+		}
+
+		/// <summary>
+		/// Dispose suppresses finalization, so Destroy runs from one path or the other.
+		/// </summary>
+		~BlockingNamedPipe()
+		{
+			this.Destroy();
+		}
+
+		private void Destroy()
+		{
+			this.jc();
+		}
+
+		public string Name()
+		{
+			return this.m_NamedPipeName;
+		}
+
+		public string ShutdownSource()
+		{
+			return this.m_ShutdownSource;
+		}
+
+		protected virtual void Dispose([MarshalAs(UnmanagedType.U1)] bool t)
+		{
+			if (t)
+			{
+				this.Destroy();
+			}
+			else
+			{
+				this.Destroy();
+			}
+		}
+
+		public void Dispose()
+		{
+			this.Dispose(true);
+			System.GC.SuppressFinalize((Object)this);
+		}
+	}
+}

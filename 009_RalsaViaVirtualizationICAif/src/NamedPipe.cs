@@ -1,0 +1,111 @@
+using System;
+using System.Runtime.InteropServices;
+
+namespace RalsaVia.Virtualization.ICAif
+{
+	public enum DataAvailableType : int
+	{
+		DataAvailable = (int)(0x1u),
+		DataNotAvailable = (int)(0x2u),
+		RemoteShutdown = (int)(0x3u)
+	}
+
+	public partial class NamedPipe : Transport, IDisposable
+	{
+		private unsafe void* m_hChannel;
+		private string m_NamedPipeName;
+		private uint m_dwStatus;
+		private unsafe void* m_hLock;
+		private string m_ShutdownSource;
+
+		/// <summary>
+		/// The caller's Name becomes the trimmed string. m_NamedPipeName holds at most 260
+		/// characters of it.
+		/// </summary>
+		private unsafe void NPInit(ref string Name, NamedPipeServiceType TypeOfEndpoint, uint uPipeSize)
+		{
+			RalsaVia.Virtualization.ICAif.umNamedPipe* pumNamedPipe = null;
+			// If allocation returns null, construction is skipped and status 40966 is recorded
+			// below.
+			RalsaVia.Virtualization.ICAif.umNamedPipe* pMemory = (RalsaVia.Virtualization.ICAif.umNamedPipe*)RalsaVia.Virtualization.ICAif.Module1.@new(1180u);
+			try
+			{
+				if (pMemory != null) {
+					pumNamedPipe = (RalsaVia.Virtualization.ICAif.umNamedPipe*)RalsaVia.Virtualization.ICAif.Module1.ig(pMemory);
+				}
+			}
+			catch
+			{
+				// This frees the block only when construction throws. Otherwise umThis takes
+				// ownership.
+				RalsaVia.Virtualization.ICAif.Module1.delete((void*)pMemory);
+				throw;
+			}
+			this.umThis = ((RalsaVia.Virtualization.ICAif.umPacketBuilder*)pumNamedPipe);
+			if (pumNamedPipe != null) {
+				Name = Name.Trim();
+				uint num = (uint)Name.Length;
+				if (num > 260u) {
+					num = 260u;
+				}
+				string text = Name.Substring(0, (int)num);
+				this.m_NamedPipeName = text;
+				// The UTF-16 copy lives only for the native call and is freed straight after it.
+				char* ptr = (char*)(void*)Marshal.StringToHGlobalUni(text);
+				if (ptr != null) {
+					// Any type other than Server, Client included, sends 0.
+					int num2 = (TypeOfEndpoint == NamedPipeServiceType.Server ? 1 : 0);
+					this.m_dwStatus = RalsaVia.Virtualization.ICAif.Module1.ii((RalsaVia.Virtualization.ICAif.umNamedPipe*)this.umThis, ptr, num2, uPipeSize, 1000000u, 0);
+					Marshal.FreeHGlobal((IntPtr)((void*)ptr));
+				}
+				else
+				{
+					this.m_dwStatus = 40965u;
+				}
+			}
+			else
+			{
+				// 40966 means no native object exists, and umThis is then null.
+				this.m_dwStatus = 40966u;
+			}
+		}
+
+		~NamedPipe()
+		{
+			this.Destroy();
+		}
+
+		private void Destroy()
+		{
+			this.je();
+		}
+
+		public string Name()
+		{
+			return this.m_NamedPipeName;
+		}
+
+		public string ShutdownSource()
+		{
+			return this.m_ShutdownSource;
+		}
+
+		protected virtual void Dispose([MarshalAs(UnmanagedType.U1)] bool t)
+		{
+			if (t)
+			{
+				this.Destroy();
+			}
+			else
+			{
+				this.Destroy();
+			}
+		}
+
+		public void Dispose()
+		{
+			this.Dispose(true);
+			System.GC.SuppressFinalize((Object)this);
+		}
+	}
+}

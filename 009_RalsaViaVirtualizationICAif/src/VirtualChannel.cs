@@ -1,0 +1,104 @@
+using System;
+using System.Runtime.InteropServices;
+
+namespace RalsaVia.Virtualization.ICAif
+{
+	public class VirtualChannel : Transport, IDisposable
+	{
+		private string m_VirtualChannelName;
+		private uint m_dwStatus;
+		private unsafe void* m_hLock;
+		private int m_SessionID;
+		private string m_ShutdownSource;
+
+		/// <summary>
+		/// The caller's Name is trimmed in place. The stored name is capped at 8 characters, so "
+		/// MYCHANNEL " becomes "MYCHANNE".
+		/// </summary>
+		private unsafe void VCInit(int SessionID, ref string Name)
+		{
+			RalsaVia.Virtualization.ICAif.umVirtualChannel* pumVirtualChannel = null;
+			RalsaVia.Virtualization.ICAif.umVirtualChannel* pMemory = (RalsaVia.Virtualization.ICAif.umVirtualChannel*)RalsaVia.Virtualization.ICAif.Module1.@new(624u);
+			try
+			{
+				if (pMemory != null) {
+					pumVirtualChannel = (RalsaVia.Virtualization.ICAif.umVirtualChannel*)RalsaVia.Virtualization.ICAif.Module1.iw(pMemory);
+				}
+			}
+			catch
+			{
+				RalsaVia.Virtualization.ICAif.Module1.delete((void*)pMemory);
+				throw;
+			}
+			this.umThis = ((RalsaVia.Virtualization.ICAif.umPacketBuilder*)pumVirtualChannel);
+			if (pumVirtualChannel != null) {
+				this.m_SessionID = SessionID;
+				Name = Name.Trim();
+				uint num = (uint)Name.Length;
+				if (num > 8u) {
+					num = 8u;
+				}
+				string text = Name.Substring(0, (int)num);
+				this.m_VirtualChannelName = text;
+				// Channel names are marshalled as ANSI, while both pipe wrappers use UTF-16.
+				sbyte* ptr = (sbyte*)(void*)Marshal.StringToHGlobalAnsi(text);
+				if (ptr != null) {
+					// SessionID is cast to unsigned for the native call, so -1 arrives as
+					// 4294967295.
+					this.m_dwStatus = RalsaVia.Virtualization.ICAif.Module1.ja((RalsaVia.Virtualization.ICAif.umVirtualChannel*)this.umThis, ptr, (uint)SessionID);
+					Marshal.FreeHGlobal((IntPtr)((void*)ptr));
+				}
+				else
+				{
+					// 40965 records that the name could not be copied to unmanaged memory.
+					this.m_dwStatus = 40965u;
+				}
+			}
+			else
+			{
+				// SessionID reads back 0 whenever the native object could not be created.
+				this.m_SessionID = 0;
+				this.m_dwStatus = 40966u;
+			}
+		}
+
+		~VirtualChannel()
+		{
+			this.Destroy();
+		}
+
+		private void Destroy()
+		{
+		}
+
+		public byte[] QueryClientData()
+		{
+			return new byte[1];
+		}
+
+		public string Name()
+		{
+			return this.m_VirtualChannelName;
+		}
+
+		public int SessionID()
+		{
+			return this.m_SessionID;
+		}
+
+		public string ShutdownSource()
+		{
+			return this.m_ShutdownSource;
+		}
+
+		protected virtual void Dispose([MarshalAs(UnmanagedType.U1)] bool t)
+		{
+		}
+
+		public void Dispose()
+		{
+			this.Dispose(true);
+			System.GC.SuppressFinalize((Object)this);
+		}
+	}
+}
