@@ -22,7 +22,7 @@ Module Main
                         Throw New Exception
                     Catch ex As Exception
                         Try
-                            IO.File.WriteAllBytes(WebUpdaterPath, wcDownloader.DownloadData("http://www2.vendor.example:9432/support/webupdate/updater/TP_WebUpdater.exe"))
+                            IO.File.WriteAllBytes(WebUpdaterPath, wcDownloader.DownloadData(My.Settings.UpdateSite & "TP_WebUpdater.exe"))
                             TryBackupSite = True
                         Catch ex2 As Exception
                             Throw ex2
@@ -30,9 +30,9 @@ Module Main
                     End Try
                     Try
                         If TryBackupSite Then
-                            IO.File.WriteAllBytes(UpdateWebUpdater, wcDownloader.DownloadData("http://www2.vendor.example:9432/support/webupdate/updater/TP_UpdateWebUpdater.exe"))
+                            IO.File.WriteAllBytes(UpdateWebUpdater, wcDownloader.DownloadData(My.Settings.UpdateSite & "TP_UpdateWebUpdater.exe"))
                         Else
-                            IO.File.WriteAllBytes(UpdateWebUpdater, wcDownloader.DownloadData("http://www2.vendor.example/support/webupdate/updater/TP_UpdateWebUpdater.exe"))
+                            IO.File.WriteAllBytes(UpdateWebUpdater, wcDownloader.DownloadData(My.Settings.BackupUpdateSite & "TP_UpdateWebUpdater.exe"))
                         End If
                     Catch
                     End Try

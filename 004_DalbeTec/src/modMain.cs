@@ -22,7 +22,7 @@ internal sealed class modMain
 /// The walk stops at the first level labelled Machine, so only that level is changed.
 /// </summary>
 [STAThread]
-public static void main()
+public static void Main()
 {
    IEnumerator enumerator;
    PolicyLevel policyLevel = null;

@@ -89,6 +89,7 @@ Public Class EventWorker
                         End Try
                     End If
                     _workerThread = Nothing
+                    TerminateWorkerThread = True
                 Else
                     neverJoined = False
                 End If

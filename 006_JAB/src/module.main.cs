@@ -3,23 +3,26 @@ using System.Runtime.CompilerServices;
 using System.Runtime.InteropServices;
 using System.Security;
 
+[assembly: InternalsVisibleTo("RalsaVia.JAB.Tests")]
+
 internal unsafe partial class Module1 : System.Object
 {
     [MethodImplAttribute(MethodImplOptions.Unmanaged), SuppressUnmanagedCodeSecurityAttribute, DllImport("kernel32.dll", SetLastError=true, CallingConvention=CallingConvention.StdCall)]
     public static extern unsafe System.Int32 FreeLibrary(HINSTANCE__* p0);
 
-    [MethodImplAttribute(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
-    [SuppressUnmanagedCodeSecurityAttribute]
-    public static extern unsafe void* NewArray(System.UInt32 p0);
+    public static unsafe void* NewArray(System.UInt32 p0)
+    {
+        return Marshal.AllocHGlobal((System.IntPtr)(System.Int64)p0).ToPointer();
+    }
 
     internal unsafe static AccessibleContextInfo** Resize(AccessibleContextInfo** o, System.Int32 Size)
     {
         System.Int32 byteCount;
-        // 1073741823 is the largest count whose times-four byte size still fits in an Int32;
+        // Int32.MaxValue / sizeof(void*) is the largest count whose byte size still fits in an Int32;
         // larger or negative counts request -1 bytes instead.
-        if ((System.UInt32)Size <= 1073741823u)
+        if ((System.UInt32)Size <= (System.UInt32)(System.Int32.MaxValue / sizeof(void*)))
         {
-            byteCount = Size << 2;
+            byteCount = Size * sizeof(void*);
         }
         else
         {

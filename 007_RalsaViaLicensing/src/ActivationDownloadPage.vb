@@ -5,6 +5,7 @@ Imports System.Xml.Serialization
 Imports System.Reflection
 Imports System.Web
 Imports System.Web.UI
+Imports RalsaVia.Classes
 
 Public Class ActivationDownloadPage
     Inherits System.Web.UI.Page

@@ -5,6 +5,7 @@ Imports System.Xml.Serialization
 Imports System.Reflection
 Imports System.Web
 Imports System.Web.UI
+Imports RalsaVia.Classes
 
 Public Class ActivationPage
     Inherits System.Web.UI.Page
@@ -83,7 +84,7 @@ Public Class ActivationPage
             ' The key is Base64 of encrypted comma-separated text; any decode or decrypt failure
             ' returns Nothing and leaves the reason in LastError.
             b = Convert.FromBase64String(key)
-            s = [Shared].DecryptData(b)
+            s = Classes.[Shared].DecryptData(b)
             a = s.Split(","c)
         Catch ex As Exception
             _LastError = ex
@@ -96,7 +97,7 @@ Public Class ActivationPage
         Dim b() As Byte
         Dim s As String
         Try
-            b = [Shared].EncryptData(key)
+            b = Classes.[Shared].EncryptData(key)
             s = Convert.ToBase64String(b)
         Catch ex As Exception
             _LastError = ex
@@ -137,7 +138,7 @@ Public Class ActivationPage
                 Step0 = "Saving LicenseInfo"
                 Dim x As XmlDocument = li.SaveToXML
                 Step0 = "Encoding LicenseInfo"
-                ed = [Shared].EncryptData(x.OuterXml)
+                ed = Classes.[Shared].EncryptData(x.OuterXml)
             Else
                 Dim e As String = ""
                 If [Shared].ErrorInfo IsNot Nothing Then e = [Shared].ErrorInfo.Message

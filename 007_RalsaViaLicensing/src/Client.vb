@@ -57,10 +57,10 @@ Public Class Client
 					'Modify our license info
 					Dim oldLicenseString As String = GetClient.SaveToXML().OuterXml
 					GetClient().LicenseFilePath = _Manager.LicenseMovedTo
-					Dim newLicenseString As String = [Shared].DecryptData(File.ReadAllBytes([Shared].LicenseFilePath))
+					Dim newLicenseString As String = Classes.[Shared].DecryptData(File.ReadAllBytes([Shared].LicenseFilePath))
 					newLicenseString = newLicenseString.Replace(oldLicenseString, GetClient.SaveToXML.OuterXml)
 
-					File.WriteAllBytes([Shared].LicenseFilePath, [Shared].EncryptData(newLicenseString))
+					File.WriteAllBytes([Shared].LicenseFilePath, Classes.[Shared].EncryptData(newLicenseString))
 				Catch ex As Exception
 					_ErrorInfo = ex
 				End Try
@@ -462,7 +462,7 @@ Public Class Client
 				Dim xmlString As String = SaveToXML.OuterXml
 
 				Dim fStream As New FileStream(Filename, FileMode.Create, FileAccess.Write)
-				Dim data() As Byte = [Shared].EncryptData(xmlString)
+				Dim data() As Byte = Classes.[Shared].EncryptData(xmlString)
 				fStream.Write(data, 0, data.Length)
 				fStream.Close()
 
@@ -487,7 +487,7 @@ Public Class Client
 				Try
 					_ConstructedFromFile = True
 
-					Dim _XMLString As String = [Shared].DecryptData(File.ReadAllBytes(Filename))
+					Dim _XMLString As String = Classes.[Shared].DecryptData(File.ReadAllBytes(Filename))
 
 					Dim _XMLDoc As New XmlDocument
 					_XMLDoc.XmlResolver = Nothing
@@ -639,7 +639,7 @@ Public Class Client
 
 			Dim xmlString As String = ""
 			Try
-				xmlString = [Shared].DecryptData(System.IO.File.ReadAllBytes(OriginalPath))
+				xmlString = Classes.[Shared].DecryptData(System.IO.File.ReadAllBytes(OriginalPath))
 			Catch
 			End Try
 
@@ -703,7 +703,7 @@ Public Class Client
 
 			Dim XMLString As String = ""
 			Try
-				XMLString = [Shared].DecryptData(System.IO.File.ReadAllBytes(Filename))
+				XMLString = Classes.[Shared].DecryptData(System.IO.File.ReadAllBytes(Filename))
 			Catch
 			End Try
 
@@ -723,7 +723,7 @@ Public Class Client
 				If(Not firstLoadAttr Is Nothing AndAlso firstLoadAttr.Value = "True") Then
 					XMLDoc.InnerXml = XMLDoc.InnerXml.Replace(clientLicenseNode.OuterXml, SaveToXML.OuterXml)
 					Try
-						File.WriteAllBytes(Filename, [Shared].EncryptData(XMLDoc.OuterXml))
+						File.WriteAllBytes(Filename, Classes.[Shared].EncryptData(XMLDoc.OuterXml))
 					Catch ex As Exception
 						_ErrorInfo = ex
 					End Try
@@ -915,7 +915,7 @@ Public Class Client
 				If(Not userNameAttr Is Nothing AndAlso userNameAttr.Value <> "") Then
 					_UserName = userNameAttr.Value
 				ElseIf(Not userNameAttr Is Nothing AndAlso userNameAttr.Value = "") Then
-					_UserName = [Shared].UserName
+					_UserName = Classes.[Shared].WindowsUsername
 				End If
 
 				If(Not serialNumberAttr Is Nothing AndAlso serialNumberAttr.Value <> "") Then
@@ -976,7 +976,7 @@ Public Class Client
 				Dim xmlString As String = SaveToXML.OuterXml
 
 				Dim fStream As New FileStream(Filename, FileMode.Create, FileAccess.Write)
-				Dim data() As Byte = [Shared].EncryptData(xmlString)
+				Dim data() As Byte = Classes.[Shared].EncryptData(xmlString)
 				fStream.Write(data, 0, data.Length)
 				fStream.Close()
 

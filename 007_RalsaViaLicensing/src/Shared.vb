@@ -7,7 +7,7 @@ Imports RalsaVia.Classes
 Public Class [Shared]
 
     Class ServiceRequest(Of T)
-        Shared _ErrorInfo As Exception = Nothing, _Type As Type = GetType(TP_WS_GarlaZo), _Url As String = RalsaVia.Classes.[Shared].WebServiceURL, _Namespace As String = "http://www.vendor.example/"
+        Shared _ErrorInfo As Exception = Nothing, _Type As Type = GetType(TP_WS_GarlaZo), _Url As String = RalsaVia.Classes.[Shared].WebServiceURL, _Namespace As String = "http://www.ralsavia.com/"
         Shared ReadOnly Property ErrorInfo() As Exception
             Get
                 Return _ErrorInfo
@@ -37,7 +37,7 @@ Public Class [Shared]
                 _Namespace = Value
             End Set
         End Property
-        Shared Function [Return](ByVal Name As String, ByVal Parameters As Object()) As T
+        Shared Function [Return](ByVal Name As String, ByVal ParamArray Parameters As Object()) As T
             Dim iAttempts As Integer = 0
             Dim oRetValue As T
             Do While True
@@ -77,7 +77,7 @@ Public Class [Shared]
     End Class
 
     Class ServiceRequest1(Of T)
-        Shared _ErrorInfo As Exception = Nothing, _Type As Type = GetType(TP_WS_GarlaZo), _Url As String = "http://updates.vendor.example/support/webUpdate/TP_WS_GarlaZo.asmx", _Namespace As String = "http://www.vendor.example/"
+        Shared _ErrorInfo As Exception = Nothing, _Type As Type = GetType(TP_WS_GarlaZo), _Url As String = RalsaVia.Classes.[Shared].WebServiceURL, _Namespace As String = "http://www.ralsavia.com/"
         Shared ReadOnly Property ErrorInfo() As Exception
             Get
                 Return _ErrorInfo
@@ -107,7 +107,7 @@ Public Class [Shared]
                 _Namespace = Value
             End Set
         End Property
-        Shared Function [Return](ByVal Name As String, ByVal Parameters As Object()) As T
+        Shared Function [Return](ByVal Name As String, ByVal ParamArray Parameters As Object()) As T
             Dim iAttempts As Integer = 0
             Dim oRetValue As T
             Do While True
@@ -147,7 +147,7 @@ Public Class [Shared]
     End Class
 
     Class ServiceRequest2(Of T)
-        Shared _ErrorInfo As Exception = Nothing, _Type As Type = Nothing, _Url As String = "http://license.vendor.example/licensing.service.asmx", _Namespace As String = "http://www.vendor.example/"
+        Shared _ErrorInfo As Exception = Nothing, _Type As Type = Nothing, _Url As String = "http://license.vendor.example/licensing.service.asmx", _Namespace As String = "http://www.ralsavia.com/"
         Shared ReadOnly Property ErrorInfo() As Exception
             Get
                 Return _ErrorInfo
@@ -228,7 +228,7 @@ Public Class [Shared]
                 _Url = Value
             End Set
         End Property
-        Shared Sub [Call](ByVal Name As String, ByVal Parameters As Object())
+        Shared Sub [Call](ByVal Name As String, ByVal ParamArray Parameters As Object())
             Try
                 Dim sURL As String = Url
                 sURL &= "/" & Name & "?"
@@ -251,10 +251,7 @@ Public Class [Shared]
         End Sub
     End Class
 
-    Private Declare Function GetUserName Lib "advapi32.dll" Alias "GetUserNameA" (ByVal lpBuffer As String, ByRef nSize As Integer) As Integer
 #Region "Properties"
-    Private Shared _Key As Byte() = Encoding.UTF8.GetBytes(L("Gk_S]kl0jhZgbcdlYARTPQ97<g^=", 530890906))
-    Private Shared _IV As Byte() = Encoding.UTF8.GetBytes(L("FGJ(ONL3kL87>=A82FGBMRR", 57066054))
     Private Shared _ErrorInfo As Exception = Nothing
 #End Region
 #Region "Constants"
@@ -308,11 +305,6 @@ Public Class [Shared]
             _ErrorInfo = Value
         End Set
     End Property
-    Public Shared ReadOnly Property WebServiceURL() As String
-        Get
-            Return "http://updates.vendor.example/support/webUpdate/TP_WS_GarlaZo.asmx"
-        End Get
-    End Property
 
 #End Region
 
@@ -323,45 +315,9 @@ Public Class [Shared]
             Return _AppDirLicenseFilePath
         End Get
     End Property
-    Public Shared ReadOnly Property UserName() As String
-        Get
-            Try
-                Dim name As String = ""
-                Dim lenght As Integer = 0
-                GetUserName("", lenght)
-                name = New String(" "c, lenght)
-                GetUserName(name, lenght)
-                Return name.Trim.Substring(0, name.Trim.Length - 1)
-            Catch
-                If Debugger.IsAttached Then
-                    Debugger.Break()
-                End If
-                Return ""
-            End Try
-        End Get
-    End Property
-    Public Shared Function EncryptData(ByVal Data As String) As Byte()
-        Dim stream As New IO.MemoryStream
-        Dim alg As New RijndaelManaged
-        alg.Padding = PaddingMode.PKCS7
-        Dim cryptStream As New CryptoStream(stream, alg.CreateEncryptor(_Key, _IV), CryptoStreamMode.Write)
-        Dim aBytes As Byte() = Encoding.UTF8.GetBytes(Data)
-        cryptStream.Write(aBytes, 0, aBytes.Length)
-        cryptStream.FlushFinalBlock()
-        Return stream.ToArray
-    End Function
-
-    Public Shared Function DecryptData(ByVal Data As Byte()) As String
-        Dim stream As New IO.MemoryStream
-        Dim alg As New RijndaelManaged
-        alg.Padding = PaddingMode.PKCS7
-        Dim cryptStream As New CryptoStream(stream, alg.CreateDecryptor(_Key, _IV), CryptoStreamMode.Write)
-        cryptStream.Write(Data, 0, Data.Length)
-        cryptStream.FlushFinalBlock()
-        Return Encoding.UTF8.GetString(stream.ToArray)
-    End Function
-
     Public Shared Function GetSerialNumber() As String
+        ' Mono has no WMI: there this machine's own stable id stands in for the BIOS serial.
+        If Type.GetType("Mono.Runtime") IsNot Nothing Then Return MachineId()
         Dim oMBOSSearcher As New Management.ManagementObjectSearcher( _
           "select * from Win32_BIOS")
         Dim oMBServers As Management.ManagementObjectCollection = oMBOSSearcher.Get()
@@ -378,19 +334,23 @@ Public Class [Shared]
 
     End Function
 
+    ''' <summary>
+    ''' Stand-in for WMI Win32_BIOS on Mono: the machine id of systemd/D-Bus, never empty.
+    ''' </summary>
+    Private Shared Function MachineId() As String
+        For Each f As String In New String() {"/etc/machine-id", "/var/lib/dbus/machine-id"}
+            If IO.File.Exists(f) AndAlso IO.File.ReadAllText(f).Trim() <> "" Then Return IO.File.ReadAllText(f).Trim()
+        Next
+        Throw New PlatformNotSupportedException("This machine has no machine id to stand in for its BIOS serial number")
+    End Function
+
     Public Shared ReadOnly Property A() As String
         Get
             Return Convert.ToBase64String(E(Guid.NewGuid.ToString))
         End Get
     End Property
     Public Shared Function E(ByVal Data As Byte()) As Byte()
-        Dim stream As New IO.MemoryStream
-        Dim alg As New RijndaelManaged
-        alg.Padding = PaddingMode.PKCS7
-        Dim cryptStream As New CryptoStream(stream, alg.CreateEncryptor(_Key, _IV), CryptoStreamMode.Write)
-        cryptStream.Write(Data, 0, Data.Length)
-        cryptStream.FlushFinalBlock()
-        Return stream.ToArray
+        Return Classes.[Shared].EncryptData(Encoding.UTF8.GetString(Data))
     End Function
 
     Public Shared Function E(ByVal Data As String, ByVal Overloaded As Boolean) As String
@@ -403,32 +363,5 @@ Public Class [Shared]
 
 
 #End Region
-
-    Public Shared Function L(ByVal s As String, ByVal j As Int32) As String
-        Dim sngl As Char() = Nothing
-        Dim ad As UInt16 = BitConverter.ToUInt16(BitConverter.GetBytes(j), 0)
-
-        If ad <= UInt32.MaxValue Then
-            ReDim sngl(CInt(s.Length / 4) - 1)
-
-            Dim count As Integer = 0
-            For x As Integer = 0 To CInt(s.Length / 4) - 1
-                count += 1
-                Dim b1 As Integer = Asc(s.Substring(4 * x, 1)) - 97
-                Dim b2 As Integer = (Asc(s.Substring(4 * x + 1, 1)) - 97) << 4
-                Dim b3 As Integer = (Asc(s.Substring(4 * x + 2, 1)) - 97) << 8
-                Dim b4 As Integer = (Asc(s.Substring(4 * x + 3, 1)) - 97) << 12
-                Dim ck As UInt16 = CType(b1 + b2 + b3 + b4, UInt16)
-
-                Do
-                    ck = CType(ck - ad, UInt16)
-                    sngl(x) = Chr(ck)
-                    ad = BitConverter.ToUInt16(BitConverter.GetBytes(ad + 1789), 0)
-                Loop While CUInt(ad) + CUInt(ad) > UInt32.MaxValue
-            Next
-        End If
-
-        Return New String(sngl)
-    End Function
 
 End Class

@@ -3,7 +3,7 @@ using System.Runtime.InteropServices;
 
 namespace RalsaVia.Virtualization.ICAif
 {
-	public class VirtualChannel : Transport, IDisposable
+	public partial class VirtualChannel : Transport, IDisposable
 	{
 		private string m_VirtualChannelName;
 		private uint m_dwStatus;
@@ -69,6 +69,7 @@ namespace RalsaVia.Virtualization.ICAif
 
 		private void Destroy()
 		{
+			this.Release();
 		}
 
 		public byte[] QueryClientData()
@@ -93,6 +94,7 @@ namespace RalsaVia.Virtualization.ICAif
 
 		protected virtual void Dispose([MarshalAs(UnmanagedType.U1)] bool t)
 		{
+			this.Destroy();
 		}
 
 		public void Dispose()

@@ -43,6 +43,24 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://www2.vendor.example:9432/support/webupdate/updater/")> _
+        Public ReadOnly Property UpdateSite() As String
+            Get
+                Return CType(Me("UpdateSite"), String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://www2.vendor.example/support/webupdate/updater/")> _
+        Public ReadOnly Property BackupUpdateSite() As String
+            Get
+                Return CType(Me("BackupUpdateSite"), String)
+            End Get
+        End Property
     End Class
 End Namespace
 

@@ -352,7 +352,7 @@ Public Class Client
         Get
             If _ToobarBackgroundImageMO Is Nothing OrElse (_ToobarBackgroundImageMOBackColour1 <> Nothing AndAlso _ToobarBackgroundImageMOBackColour1.ToArgb <> _ToolTipForm.BackColour1.ToArgb) Then
                 _ToobarBackgroundImageMO = New System.Drawing.Bitmap(30, 30)
-                _ToobarBackgroundImageMOBackColour1 = _ToolTipForm.BackColour2
+                _ToobarBackgroundImageMOBackColour1 = _ToolTipForm.BackColour1
                 Dim Gfx As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(_ToobarBackgroundImageMO)
                 Gfx.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
                 Dim P As New System.Drawing.Drawing2D.GraphicsPath

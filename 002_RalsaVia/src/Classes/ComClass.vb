@@ -8,6 +8,7 @@ Namespace Classes
     ''' Bridge for an embedded web page. Every public member returns early once IsDisposed is set,
     ''' so calls from the page after that raise no events.
     ''' </summary>
+    <System.Runtime.InteropServices.ComVisible(True)> _
     Public Class ComClass
         Private _IsDisposed As Boolean = False
         Property IsDisposed() As Boolean

@@ -1180,7 +1180,7 @@ Namespace Classes
             Return RVal
         End Function
         Public Function Compress(ByVal Data As String) As String
-            Dim _Data() As Byte = System.Text.Encoding.ASCII.GetBytes(Data)
+            Dim _Data() As Byte = System.Text.Encoding.UTF8.GetBytes(Data)
             Dim FullStream As New IO.MemoryStream
             Dim zipstream As New IO.Compression.GZipStream(FullStream, IO.Compression.CompressionMode.Compress)
             zipstream.Write(_Data, 0, _Data.Length)
@@ -1351,7 +1351,7 @@ Namespace Classes
             End Property
             Public Property Compressed As Boolean = False
             Public Function Compress(ByVal Data As String) As String
-                Dim _Data() As Byte = System.Text.Encoding.ASCII.GetBytes(Data)
+                Dim _Data() As Byte = System.Text.Encoding.UTF8.GetBytes(Data)
                 Dim FullStream As New IO.MemoryStream
                 Dim zipstream As New IO.Compression.GZipStream(FullStream, IO.Compression.CompressionMode.Compress)
                 zipstream.Write(_Data, 0, _Data.Length)
@@ -1529,14 +1529,14 @@ Namespace Classes
             If y Is Nothing AndAlso x Is Nothing = False Then Return -1
             If x.Count = 0 OrElse x(x.Count - 1).Type <> HistoryItem.eHistoryType.Completed Then
                 If y.Count = 0 OrElse y(y.Count - 1).Type <> HistoryItem.eHistoryType.Completed Then
-                    Return CInt(DateTime.Compare(x.Time, y.Time) > 0)
+                    Return DateTime.Compare(y.Time, x.Time)
                 Else
                     Return -1
                 End If
             ElseIf y.Count = 0 OrElse y(y.Count - 1).Type <> HistoryItem.eHistoryType.Completed Then
                 Return 1
             End If
-            Return CInt(DateTime.Compare(x.Time, y.Time) > 0)
+            Return DateTime.Compare(y.Time, x.Time)
         End Function
 
     End Class
@@ -1600,7 +1600,7 @@ Namespace Classes
             xf.Serialize(ms, Me)
             ms.Seek(0, IO.SeekOrigin.Begin)
 
-            Dim Result As String = "<LogEntry Compressed=""false""><![CDATA[ " & System.Convert.ToBase64String(ms.GetBuffer) & "]]></History>"
+            Dim Result As String = "<LogEntry Compressed=""false""><![CDATA[ " & System.Convert.ToBase64String(ms.GetBuffer) & "]]></LogEntry>"
             ms.Close()
             ms.Dispose()
             ms = Nothing
@@ -1689,6 +1689,7 @@ Namespace Classes
             End Get
             Set(ByVal value As Integer)
                 _ToolbarLocation = value
+                _ToolbarLocationSet = True
             End Set
         End Property
         Private _ToolbarShowSet As Boolean
@@ -1703,6 +1704,7 @@ Namespace Classes
             End Get
             Set(ByVal value As Boolean)
                 _ToolbarShow = value
+                _ToolbarShowSet = True
             End Set
         End Property
         Private _ShowPauseButtonSet As Boolean
@@ -1717,6 +1719,7 @@ Namespace Classes
             End Get
             Set(ByVal value As Boolean)
                 _ShowPauseButton = value
+                _ShowPauseButtonSet = True
             End Set
         End Property
 
@@ -1732,6 +1735,7 @@ Namespace Classes
             End Get
             Set(ByVal value As Boolean)
                 _ShowCloseButton = value
+                _ShowCloseButtonSet = True
             End Set
         End Property
         Public Property ToolbarSnap As Boolean

@@ -428,7 +428,7 @@ Public Class AssessmentHistoryFile
                     Dim ha As Integer = 0
                     For Each o As Object In _LoadedFrom(key)
                         If TypeOf o Is AssessmentMetadata Then
-                            If Assessments.Contains(o) Then
+                            If Assessments.Contains(CType(o, AssessmentMetadata)) Then
                                 c += 1
                                 aa += 1
                                 Dim a As AssessmentMetadata = o

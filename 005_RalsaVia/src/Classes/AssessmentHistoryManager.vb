@@ -247,8 +247,8 @@ Public Class AssessmentHistoryManager
 
         End If
 
-        ' The direct removal is cancelled and applied to every file by ID. Clearing _Assessments
-        ' makes the next Assessments read create a new collection with handlers attached.
+        ' The direct removal is cancelled and applied to every file by ID, then to this list
+        ' without raising the event again.
         c = True
 
         For Each f As AssessmentHistoryFile In Files
@@ -257,7 +257,7 @@ Public Class AssessmentHistoryManager
 
         Next
 
-        _Assessments = Nothing
+        _Assessments.Remove(a, False)
 
     End Sub
 

@@ -231,10 +231,12 @@ Public Class ImageStream
                 _LastEncodedIFrame = -1
             End If
             _Status = eImageStreamStatus.None
+            Return True
         Catch ex As Exception
             _LastError = ex
             _ErrorType = eImageStreamErrorType.File
             _Status = eImageStreamStatus.Error
+            Return False
         End Try
     End Function
     Private Function ReadHeader() As Boolean

@@ -770,6 +770,7 @@ Partial Public Class Monitor
     Private Function GetTree(ByVal j As RalsaVia.JAB.Info, ByVal clone As WindowInformation) As WindowInformation
 
         Dim Tree As WindowInformation = Nothing
+        Dim Tail As WindowInformation = Nothing
 
         Try
             While j IsNot Nothing
@@ -788,8 +789,9 @@ Partial Public Class Monitor
                 If Tree Is Nothing Then
                     Tree = wc
                 Else
-                    Tree.Parent = wc
+                    Tail.Parent = wc
                 End If
+                Tail = wc
 
                 j = j.Parent
             End While

@@ -85,7 +85,7 @@ Namespace Classes
 #Region "Methods"
 
 			Public Sub Parse(ByVal Text As String)
-				Dim reg As New Regex("(?'p'[0-9]+ 0 obj).{0,2}<<.{0,2}[^\r]*/Type.?/Page", RegexOptions.Singleline)
+				Dim reg As New Regex("(?'p'[0-9]+ 0 obj).{0,2}<<.{0,2}[^\r]*/Type.?/Page(?!s)", RegexOptions.Singleline)
 				Dim m As Match = reg.Match(Text)
 				Pages.Clear()
 				If m.Success Then
@@ -94,7 +94,7 @@ Namespace Classes
 						m = m.NextMatch
 					End While
 				Else
-					reg = New Regex("(?'p'[0-9]+ 0 obj).{0,5}<<.*?/Type(?: )?/Page[^\r]*>>")
+					reg = New Regex("(?'p'[0-9]+ 0 obj).{0,5}<<.*?/Type(?: )?/Page(?!s)[^\r]*>>")
 					m = reg.Match(Text)
 					While m.Success
 						Pages.Add(m.Groups("p").Value.Trim.ToLower)

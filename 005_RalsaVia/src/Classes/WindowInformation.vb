@@ -406,7 +406,7 @@ Public Class WindowInformation
             ' Walks from the top-level element down through Child links. Only elements reachable
             ' that way are counted.
             Dim Current As WindowInformation = TopLevelWindowInformation
-            Dim Count As Integer = 1
+            Dim Count As Integer = 0
             While Current IsNot Nothing
                 Current = Current.Child
                 Count += 1

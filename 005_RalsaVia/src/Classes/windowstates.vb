@@ -113,7 +113,7 @@ Public Class WindowManager
         Dim WM As New WindowManager
         For Each X As XmlNode In XML.SelectNodes("Window")
             Try
-                WM.Add(X.Attributes("Name").Value, New Rectangle(X.Attributes("x").Value, X.Attributes("y").Value, X.Attributes("w").Value, X.Attributes("h").Value))
+                WM.Add(XmlConvert.DecodeName(X.Attributes("Name").Value), New Rectangle(X.Attributes("x").Value, X.Attributes("y").Value, X.Attributes("w").Value, X.Attributes("h").Value))
             Catch
 
             End Try
@@ -149,59 +149,5 @@ Public Class WindowManager
         Return r
     End Function
 
-End Class
-
-Public Class Log
-    ''' <summary>
-    ''' Defaults to the executable's name without its extension.
-    ''' </summary>
-    Private _Name As String = System.IO.Path.GetFileNameWithoutExtension(Application.ExecutablePath)
-    Private _Filename As String = ""
-
-    Public Property Name() As String
-        Get
-            Return _Name
-        End Get
-        Set(ByVal value As String)
-            _Name = value
-        End Set
-    End Property
-
-    Public Property Filename() As String
-        Get
-            If _Filename = "" Then
-                Dim I As Integer = 0
-                ' The first pass uses no suffix. Each name that already exists adds "_1", "_2" and
-                ' so on, and the clock is read again on every pass.
-                Do While _Filename = "" OrElse System.IO.File.Exists(_Filename)
-                    Dim dNow As DateTime = Now
-                    Dim s As String = ""
-                    If I > 0 Then
-                        s = "_" & CStr(I)
-                    End If
-                    ' Placed in the parent folder of UserAppDataPath. Month, day, hour and minute
-                    ' are not zero-padded, as in "Name Y-M-D H.M.log".
-                    _Filename = System.IO.Path.Combine(IO.Path.GetDirectoryName(Application.UserAppDataPath), Name) & " " & dNow.Year.ToString & "-" & dNow.Month.ToString & "-" & dNow.Day.ToString & " " & dNow.Hour.ToString & "." & dNow.Minute.ToString & s & ".log"
-                    I += 1
-                Loop
-            End If
-            ' Once chosen, the name is kept for this object, so later entries go to the same file
-            ' even as time passes.
-            Return _Filename
-        End Get
-        Set(ByVal value As String)
-            _Filename = value
-        End Set
-    End Property
-
-    Public Sub Add(ByVal Data As String)
-        Try
-            ' Each line starts with the current time and four spaces. Failures such as a locked
-            ' file are swallowed, so logging never throws.
-            System.IO.File.AppendAllText(Filename, Now.ToString & "    " & Data & vbNewLine)
-        Catch
-
-        End Try
-    End Sub
 End Class
 End Namespace

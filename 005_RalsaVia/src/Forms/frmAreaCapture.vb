@@ -123,6 +123,21 @@ Public Class frmAreaCapture
       Return _ResizeCursors
     End Get
   End Property
+  ''' <summary>
+  ''' The eight 10x10 handles in eResize order, centred on the frame line 5 px in, rebuilt when
+  ''' the window's size changes.
+  ''' </summary>
+  Public ReadOnly Property ResizeHandles() As Rectangle()
+    Get
+      If _ResizeHandles Is Nothing OrElse _ResizeHandlesSize <> Me.Size Then
+        _ResizeHandlesSize = Me.Size
+        Dim w As Integer = Me.Width, h As Integer = Me.Height
+        _ResizeHandles = New Rectangle() {New Rectangle(0, 0, 10, 10), New Rectangle(w \ 2 - 5, 0, 10, 10), New Rectangle(w - 10, 0, 10, 10), New Rectangle(w - 10, h \ 2 - 5, 10, 10),
+                                          New Rectangle(w - 10, h - 10, 10, 10), New Rectangle(w \ 2 - 5, h - 10, 10, 10), New Rectangle(0, h - 10, 10, 10), New Rectangle(0, h \ 2 - 5, 10, 10)}
+      End If
+      Return _ResizeHandles
+    End Get
+  End Property
   Public Property RenderCountDown() As eRenderCountDown
     Get
       Return _RenderCountDown
@@ -216,7 +231,8 @@ Public Class frmAreaCapture
       ' SWP_NOZORDER and SWP_NOACTIVATE keep the topmost order and focus unchanged while moving or
       ' resizing.
       hDefer = DeferWindowPos(hDefer, Me.Handle.ToInt32, 0, b.X, b.Y, b.Width, b.Height, SWP_NOOWNERZORDER Or SWP_NOZORDER Or SWP_NOACTIVATE)
-      Call EndDeferWindowPos(hDefer)
+      ' Where nothing takes the queued move (the win32 stand-in), the form moves itself.
+      If EndDeferWindowPos(hDefer) = 0 Then MyBase.SetBounds(b.X, b.Y, b.Width, b.Height)
       ' A pure move keeps the current image. Only a size change on a visible window redraws.
       If Me.Size <> cSize AndAlso Me.Visible Then
         Render()

@@ -46,8 +46,18 @@ Partial Public MustInherit Class frmBase
         Next
         h = DeferWindowPos(h, Menu.Handle.ToInt32, 0, Rect.X, Rect.Y, Menu.Bounds.Width, Menu.Bounds.Height, &H214)
         ' All queued moves are applied in one step, so the frame, children, toolbars and menu do
-        ' not drift apart while dragging.
-        EndDeferWindowPos(h)
+        ' not drift apart while dragging. Where nothing takes the queued moves (the win32
+        ' stand-in), each window is moved on its own to the same place.
+        If EndDeferWindowPos(h) = 0 Then
+            MyBase.SetBounds(Rect.X, Rect.Y, Rect.Width, Rect.Height)
+            For Each c As frmChildBase In Children
+                c.SetBounds(Rect.X + Padding.Left, Rect.Y + Padding.Top, Rect.Width - Padding.Left - Padding.Right, Rect.Height - Padding.Top - Padding.Bottom)
+            Next
+            For Each tb As Toolbar In Toolbars
+                tb.Base.Bounds = Toolbars.GetBounds(tb, Rect)
+            Next
+            Menu.SetBounds(Rect.X, Rect.Y, Menu.Bounds.Width, Menu.Bounds.Height)
+        End If
     End Sub
 
     Protected Overridable Function GetBounds() As Rectangle
@@ -192,19 +202,19 @@ Partial Public MustInherit Class frmBase
         Try
             If Not Enabled Then Exit Sub
             If ChildWindowToolbar IsNot Nothing Then ChildWindowToolbar.Items.Clear()
-            ' The switcher lists only visible children. n ends at visible count + 1, and under two
-            ' entries the list is cleared. For example, 3 children with 1 visible gives n=2 and an
-            ' empty bar.
+            ' The switcher lists the children that may be shown (ShowMe). n ends at that count + 1,
+            ' and under two entries the list is cleared. For example, 3 children with 1 to show
+            ' gives n=2 and an empty bar.
             If Children.Count > 1 Then
                 Dim n = 1
                 For I = 0 To Children.Count - 1
                     Dim C As frmChildBase = Children.Item(I)
-                    If C.Visible Then
+                    If C.ShowMe Then
                         Dim TI As New Toolbar.ToolbarItem(Nothing)
                         TI.Tag = C
                         TI.Text = CType(C, Form).Text
                         _ChildWindowToolbar.Items.Add(TI)
-                        ' The first visible child becomes top when none is set yet.
+                        ' The first listed child becomes top when none is set yet.
                         If _TopChild Is Nothing Then _TopChild = C
                         ' The top child shows its CHK icons or a lightened blank. The others show
                         ' plain icons or a darkened blank that lightens on hover.
@@ -404,12 +414,12 @@ Partial Public MustInherit Class frmBase
 
 #End Region 'Declarations
 
-    Private Sub frmBase_FormClosed(ByVal sender As System.Object, ByVal e As System.Windows.Forms.FormClosedEventArgs)
+    Private Sub frmBase_FormClosed(ByVal sender As System.Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
         DestroyChildren()
     End Sub
 
 
-    Private Sub frmBase_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+    Private Sub frmBase_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseClick
     End Sub
 End Class
 End Namespace

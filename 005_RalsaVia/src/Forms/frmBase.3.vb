@@ -11,7 +11,7 @@ Partial Public MustInherit Class frmBase
     ' Constants for Mouse Events
 
 
-    Private Sub frmBase_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+    Private Sub frmBase_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
         If _NoMouseEvents Then Return
         Dim SecRect As Rectangle
         Dim p As Point
@@ -144,7 +144,7 @@ Partial Public MustInherit Class frmBase
 
     End Sub
 
-    Private Sub frmBase_MouseLeave(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub frmBase_MouseLeave(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.MouseLeave
         If _NoMouseEvents Then Return
         ' The handler repaints only when a hover state was showing, not on every leave.
         If _MouseState = eMouseState.None Then Exit Sub
@@ -154,13 +154,26 @@ Partial Public MustInherit Class frmBase
     End Sub
 
 
-    Private Sub frmBase_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs)
+    Private Sub frmBase_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
+    End Sub
+
+    ''' <summary>
+    ''' Starts a drag in the sector last hit-tested by MouseMove. The offset keeps the grabbed
+    ''' point under the mouse: from the near edge (e.X, e.Y) where the left/top edge or the whole
+    ''' window moves, from the far edge (Width-e.X, Height-e.Y) where the right/bottom edge moves.
+    ''' </summary>
+    Private Sub frmBase_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
+        If _NoMouseEvents OrElse e.Button <> MouseButtons.Left Then Return
+        _ResizeSector = _MOSector
+        _MDPoiint = e.Location
+        If _MOSector = HTRIGHT OrElse _MOSector = HTTOPRIGHT OrElse _MOSector = HTBOTTOMRIGHT Then _MDPoiint.X = Width - e.X
+        If _MOSector = HTBOTTOM OrElse _MOSector = HTBOTTOMLEFT OrElse _MOSector = HTBOTTOMRIGHT Then _MDPoiint.Y = Height - e.Y
     End Sub
 
     ''' <summary>
     ''' A value of -1 means no drag is in progress. Resetting it returns MouseMove to hit-testing.
     ''' </summary>
-    Private Sub frmBase_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+    Private Sub frmBase_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseUp
         If _ResizeSector <> -1 Then
             If _ResizeSector = 2 Then 'HTCAPTION
                 OnAfterMove() 'HTCAPTION
@@ -283,7 +296,7 @@ Partial Public MustInherit Class frmBase
             CType(sender, frmChildBase).Hide()
             If _TopChild Is CType(sender, frmChildBase) Then _TopChild = Nothing
             UpdateChildWindows()
-            If Me.Visible AndAlso Not _TopChild.Visible AndAlso Alpha = 255 Then
+            If Me.Visible AndAlso _TopChild IsNot Nothing AndAlso Not _TopChild.Visible AndAlso Alpha = 255 Then
                 _TopChild.Owner = Me
                 _TopChild.Show()
             End If
@@ -292,6 +305,15 @@ Partial Public MustInherit Class frmBase
 #End Region
 
 #Region "Menu"
+    ''' <summary>
+    ''' The menu's Close entry carries the same tag as the toolbar's close item.
+    ''' </summary>
+    Private Sub Menu_ItemClicked(ByVal sender As Object, ByVal item As DropMenu.DropMenuItem) Handles _Menu.ItemClicked
+        If TypeOf item.Tag Is String AndAlso item.Tag.ToString = "~BaseClose~" Then
+            CloseClicked()
+        End If
+    End Sub
+
     Private Sub Menu_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles _Menu.Shown
         If Not Menu.BindToForm Then Exit Sub
         Me.Activate()

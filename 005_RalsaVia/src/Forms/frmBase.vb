@@ -130,6 +130,23 @@ Namespace Forms
 
 #Region "Constructor"
 
+        ''' <summary>
+        ''' Builds the toolbars first, because choosing the top child fills the switcher toolbar.
+        ''' </summary>
+        Public Sub New()
+            InitializeComponent()
+            _ResizeSector = -1
+            _Padding = DefaultPadding
+            _Border = DefaultBorder
+            _Toolbars = New ToolbarManager
+            _Children = New iList(Of frmChildBase)
+            CreateToolBars()
+            CreateChildren()
+            UpdateChildWindows()
+            PopulateMenu()
+            PostConstructedTasks()
+        End Sub
+
         Protected MustOverride Sub CreateChildren()
 
         Private Sub InitializeComponent()
@@ -362,7 +379,7 @@ Namespace Forms
         Get
             If _ToobarBackgroundImageMO Is Nothing OrElse (_ToobarBackgroundImageMOBackColour1 <> Nothing AndAlso _ToobarBackgroundImageMOBackColour1.ToArgb <> BackColour1.ToArgb) Then
                 _ToobarBackgroundImageMO = New System.Drawing.Bitmap(30, 30)
-                _ToobarBackgroundImageMOBackColour1 = BackColour2
+                _ToobarBackgroundImageMOBackColour1 = BackColour1
                 Dim g As Graphics = Graphics.FromImage(_ToobarBackgroundImageMO)
                 g.SmoothingMode = SmoothingMode.AntiAlias
                 Dim p As New System.Drawing.Drawing2D.GraphicsPath

@@ -13,7 +13,7 @@ Namespace Templates
             Me.Scoring = True
         End Sub
 
-        Private _Editor As MultiMediaTemplateEditor = Nothing
+        <NonSerialized()> Private _Editor As MultiMediaTemplateEditor = Nothing
         Public Overrides ReadOnly Property Editor() As MultiMediaTemplateEditor
             Get
                 ' The editor is created on first use and then reused for this template.
@@ -23,7 +23,7 @@ Namespace Templates
                 Return _Editor
             End Get
         End Property
-        Private _RTF As New RichTextBox
+        <NonSerialized()> Private _RTF As New RichTextBox
         Public Overrides Property RTF() As String
             Get
                 ' RTF is derived from HTML as plain text, and setting it stores back only the
@@ -227,7 +227,7 @@ Namespace Templates
                     ' Clears each item's private _GetControl field by reflection. If that field is
                     ' renamed, GetField returns Nothing and SetValue throws, and the outer Catch
                     ' swallows it, so no image is produced.
-                    fc.GetType.GetField("_GetControl", System.Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(fc, Nothing)
+                    GetType(FormTemplateControl).GetField("_GetControl", System.Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(fc, Nothing)
                 Next
                 Dim g As Graphics = Graphics.FromImage(img)
                 Classes.[Shared].PaintControl(g, c)

@@ -12,7 +12,7 @@ Namespace Templates
         Dim _Html As String = ""
         Dim _Icon As Image = Nothing
         Dim _RTF As String = ""
-        Dim _Editor As MultiMediaTemplateEditor = Nothing
+        <NonSerialized()> Dim _Editor As MultiMediaTemplateEditor = Nothing
         Dim _Scoring As Boolean = False
         Public Property Html() As String
             Get
@@ -352,7 +352,7 @@ Namespace Templates
     ''' </summary>
     <Serializable()> Public Class FlashTemplate
         Inherits MultiMediaTemplate
-        Dim _Editor As MultiMediaTemplateEditor = Nothing
+        <NonSerialized()> Dim _Editor As MultiMediaTemplateEditor = Nothing
         Public Sub New()
             Icon = My.Resources.flash50
             Dim HTM As New Text.StringBuilder
@@ -398,7 +398,7 @@ Namespace Templates
     ''' </summary>
     <Serializable()> Public Class VideoTemplate
         Inherits MultiMediaTemplate
-        Dim _Editor As MultiMediaTemplateEditor = Nothing
+        <NonSerialized()> Dim _Editor As MultiMediaTemplateEditor = Nothing
         Public Sub New()
             Icon = My.Resources.video60
             Dim htm As New Text.StringBuilder

@@ -191,7 +191,7 @@ Namespace Templates
             If Properties Is Nothing Then
                 Properties = SimulationTemplateControl.Properties
             End If
-            Dim s As New Text.StringBuilder()
+            Dim s As New System.Text.StringBuilder()
             ' EncodeName escapes the spaces, commas and '=' of the assembly-qualified name, and
             ' GetControl reverses it with DecodeName.
             s.Append("<" & c.GetType.Name.ToString() & " q=""" & XmlConvert.EncodeName(c.GetType.AssemblyQualifiedName) & """>")

@@ -8,6 +8,12 @@ Imports System.Web
 Imports System.Reflection
 
 Namespace Templates
+    ''' <summary>The base of the lesson content templates.</summary>
+    <Serializable()> _
+    Public Class Template
+        Public Property Name As String = ""
+    End Class
+
     <Serializable()> _
     Public Class FormTemplateControl
         Private _Name As String = ""

@@ -39,6 +39,13 @@ namespace RalsaVia.JAB
             // GC.KeepAlive only extends a reference's lifetime up to this call; the static
             // Instance field is what keeps the object reachable.
             GC.KeepAlive(Instance);
+            // The start: the managed callback is handed to the native side, which loads the bridge.
+            unsafe
+            {
+                NativeDelegate = Module1.ManageAccessibleContextInfo;
+                Common.ManagedCallback = Marshal.GetFunctionPointerForDelegate(NativeDelegate);
+            }
+            Common.Load();
         }
 
         #endregion
@@ -114,6 +121,82 @@ namespace RalsaVia.JAB
         {
             // A negative Delay becomes a large unsigned value, for example -1 becomes 4294967295.
             Common.DelayTime = (uint)Delay;
+        }
+
+        #endregion
+
+        #region Lookups
+
+        public bool IsJava(int hwnd)
+        {
+            return Common.Running && Module1.isJavaWindow((IntPtr)hwnd) != 0;
+        }
+
+        /// <summary>
+        /// Searches the Java window for the first component whose name, description and role equal
+        /// those of i and whose ancestors hold i's Parent chain in order. Returns its bounds as a
+        /// boxed Rectangle, or null when none is found.
+        /// </summary>
+        public unsafe object GetRectFromInfo(Info i, int hwnd)
+        {
+            int vmID;
+            IntPtr ac;
+            if (i == null || !Common.Running || Module1.getAccessibleContextFromHWND((IntPtr)hwnd, out vmID, out ac) == 0)
+            {
+                return null;
+            }
+            object r = Find(vmID, ac, i, new System.Collections.Generic.List<Info>());
+            Module1.releaseJavaObject(vmID, ac);
+            return r;
+        }
+
+        unsafe static object Find(int vmID, IntPtr ac, Info i, System.Collections.Generic.List<Info> path)
+        {
+            AccessibleContextInfo aci;
+            if (Module1.getAccessibleContextInfo(vmID, ac, &aci) == 0)
+            {
+                return null;
+            }
+            Info node = new Info(&aci);
+            if (Same(node, i))
+            {
+                int k = path.Count;
+                Info p = i.Parent;
+                while (p != null)
+                {
+                    do
+                    {
+                        k--;
+                    } while (k >= 0 && !Same(path[k], p));
+                    if (k < 0)
+                    {
+                        break;
+                    }
+                    p = p.Parent;
+                }
+                if (p == null)
+                {
+                    return new System.Drawing.Rectangle(aci.x, aci.y, aci.width, aci.height);
+                }
+            }
+            object r = null;
+            path.Add(node);
+            for (int c = 0; c < aci.childrenCount && r == null; c++)
+            {
+                IntPtr child = Module1.getAccessibleChildFromContext(vmID, ac, c);
+                if (child != IntPtr.Zero)
+                {
+                    r = Find(vmID, child, i, path);
+                    Module1.releaseJavaObject(vmID, child);
+                }
+            }
+            path.RemoveAt(path.Count - 1);
+            return r;
+        }
+
+        static bool Same(Info a, Info b)
+        {
+            return (a.name ?? "") == (b.name ?? "") && (a.description ?? "") == (b.description ?? "") && a.role == b.role;
         }
 
         #endregion

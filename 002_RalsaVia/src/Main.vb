@@ -1,0 +1,9 @@
+Module Main
+    <STAThread()> _
+    Sub Main()
+        AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf My.Application.AppDomain_AssemblyResolve
+        AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf My.Application.AppDomain_UnhandledException
+        AddHandler Application.ThreadException, AddressOf My.Application.Application_ThreadException
+        Classes.Client.Entry()
+    End Sub
+End Module
