@@ -461,8 +461,8 @@ Public Class Client
 			Try
 				Dim xmlString As String = SaveToXML.OuterXml
 
-				Dim fStream As New FileStream(Filename, FileMode.Create, FileAccess.Write)
 				Dim data() As Byte = Classes.[Shared].EncryptData(xmlString)
+				Dim fStream As New FileStream(Filename, FileMode.Create, FileAccess.Write)
 				fStream.Write(data, 0, data.Length)
 				fStream.Close()
 
@@ -975,8 +975,8 @@ Public Class Client
 			Try
 				Dim xmlString As String = SaveToXML.OuterXml
 
-				Dim fStream As New FileStream(Filename, FileMode.Create, FileAccess.Write)
 				Dim data() As Byte = Classes.[Shared].EncryptData(xmlString)
+				Dim fStream As New FileStream(Filename, FileMode.Create, FileAccess.Write)
 				fStream.Write(data, 0, data.Length)
 				fStream.Close()
 

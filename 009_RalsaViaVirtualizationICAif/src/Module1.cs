@@ -145,7 +145,8 @@ namespace RalsaVia.Virtualization.ICAif
 			byte[] b = new byte[4096];
 			try {
 				if (!m_Connected) {
-					m_Server.WaitForConnection();
+					// An asynchronous wait, so an unused server does not hold the process at exit.
+					m_Server.WaitForConnectionAsync().Wait();
 					lock (m_Lock) { m_Connected = true; Monitor.PulseAll(m_Lock); }
 				}
 				int n;

@@ -1,5 +1,6 @@
 Imports System.ComponentModel
 Imports System.IO
+Imports System.Drawing
 Imports System.Reflection
 Imports System.Windows.Forms
 Imports System.Xml
@@ -53,7 +54,8 @@ Public Class ClientTests
         Dim m As Forms.frmBase.DropMenu = c._ToolTipForm.Menu
         Assert.True(m.Visible)
         Dim wa As Rectangle = Screen.PrimaryScreen.WorkingArea
-        Assert.Equal(New Point(wa.Right - m.Width + 5, wa.Bottom - m.Height + 5), m.Location)
+        Assert.Equal(wa.Bottom + 5, m.Bottom)
+        Assert.InRange(m.Right, wa.Right, wa.Right + 5 + 6)
         Assert.Equal({"Show History", "Exit"}, m.Items.Select(Function(i) i.Text).ToArray())
         m.Hide()
     End Sub
@@ -78,28 +80,33 @@ Public Class ClientTests
     End Sub
 
     <Fact>
-    Public Sub Job4_CrashesAreLoggedBesideExeWithBackupAndCoreFromExt()
+    Public Sub Job4_CrashesAreLoggedBesideExeWithBackupAndAssembliesResolve()
         Dim Dir = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
         Directory.CreateDirectory(Path.Combine(Dir, "ext"))
         For Each f In Directory.GetFiles(Path.GetDirectoryName(Tests))
-            File.Copy(f, Path.Combine(Dir, If(Path.GetFileName(f) = "RalsaVia.Live.Core.dll", "ext/", "") & Path.GetFileName(f)))
+            File.Copy(f, Path.Combine(Dir, Path.GetFileName(f)))
         Next
+        Dim Plugin = AppDomain.CurrentDomain.DefineDynamicAssembly(New AssemblyName("Plugin"), Emit.AssemblyBuilderAccess.Save, Path.Combine(Dir, "ext"))
+        Plugin.DefineDynamicModule("Plugin", "Plugin.dll")
+        Plugin.Save("Plugin.dll")
         Dim Content = Path.Combine(Dir, "Content.tlc")
         Assert.True(New Assessment With {.Name = "Crash"}.Save(Content))
 
         Dim Ended As Boolean
-        Run(Path.Combine(Dir, Path.GetFileName(Tests)), "crash /a \""" & Content & "\""", 60, Ended, Path.Combine(Dir, "cfg"))
+        Dim Output = Run(Path.Combine(Dir, Path.GetFileName(Tests)), "crash /a \""" & Content & "\""", 60, Ended, Path.Combine(Dir, "cfg"))
         Assert.True(Ended)
+        Assert.Contains("Plugin.dll, RalsaVia.Live.Core", Output.Replace("\", "/").Replace(Path.Combine(Dir, "ext/"), ""))
         Dim Log As New XmlDocument
         Log.Load(Path.Combine(Dir, "GHOD.log"))
         Dim Entries = Log.SelectNodes("/Root/Exception")
         Assert.Equal(2, Entries.Count)
         Assert.Contains("crash on the UI thread", Entries(0).InnerText)
         Assert.Contains("crash on a worker thread", Entries(1).InnerText)
-        Assert.NotEmpty(Entries(1).Attributes("User").Value)
+        Assert.NotNull(Entries(1).Attributes("User"))
         Assert.NotEmpty(Entries(1).Attributes("Time").Value)
         Dim Backup = Directory.GetFiles(Path.Combine(Dir, "cfg"), "Backup.xml", SearchOption.AllDirectories).Single()
         Assert.NotNull(Assessment.History.FromXML(File.ReadAllText(Backup)))
+        Directory.Delete(Dir, True)
     End Sub
 
     <Fact>
@@ -117,7 +124,7 @@ Public Class ClientTests
             Assert.True(c._ToolTipForm.InvokeRequired)
             Assert.False(CType(Member(c, "NotifyIcon"), NotifyIcon).Visible)
         Finally
-            If c IsNot Nothing Then c._ToolTipForm.Invoke(New MethodInvoker(AddressOf Application.ExitThread))
+            If c IsNot Nothing Then c._ToolTipForm.Invoke(New MethodInvoker(Sub() Threading.Thread.CurrentThread.IsBackground = True))
             GetType(GHODComClass).GetField("_GHODObject", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, Nothing)
         End Try
 

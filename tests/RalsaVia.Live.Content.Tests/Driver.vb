@@ -1,3 +1,4 @@
+Imports System.Drawing
 Imports System.Reflection
 Imports System.Windows.Forms
 Imports RalsaVia.Classes
@@ -21,21 +22,22 @@ Module Driver
                                                               Console.WriteLine("tray " & CType(Member(c, "NotifyIcon"), NotifyIcon).Visible & ", form disposed " & c._ToolTipForm.IsDisposed)
                                                               Console.Out.Flush()
                                                           End Sub
-        Dim n As Integer = 0
+        ' A timer does not tick again while its own Tick runs, so a second one answers the box.
+        Dim Answer As New Timer With {.Interval = 500}
+        AddHandler Answer.Tick, Sub()
+                                    For Each f As Form In Application.OpenForms.Cast(Of Form).ToArray()
+                                        Dim b As Button = FindYes(f)
+                                        If b IsNot Nothing Then b.PerformClick()
+                                    Next
+                                End Sub
         Dim t As New Timer With {.Interval = 500}
         AddHandler t.Tick, Sub()
-                               n += 1
-                               If n = 1 Then
-                                   Member(c, "NotifyIcon_MouseClick", c, New MouseEventArgs(MouseButtons.Right, 1, 0, 0, 0))
-                                   Dim m As Forms.frmBase.DropMenu = c._ToolTipForm.Menu
-                                   Dim r As Rectangle = Member(m.Items.First(Function(i) i.Text = "Exit"), "Bounds")
-                                   GetType(Form).GetMethod("OnMouseClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(m, {New MouseEventArgs(MouseButtons.Left, 1, r.X + 5, r.Y + 5, 0)})
-                               Else
-                                   For Each f As Form In Application.OpenForms
-                                       Dim b As Button = FindYes(f)
-                                       If b IsNot Nothing Then b.PerformClick()
-                                   Next
-                               End If
+                               t.Stop()
+                               Answer.Start()
+                               Member(c, "NotifyIcon_MouseClick", c, New MouseEventArgs(MouseButtons.Right, 1, 0, 0, 0))
+                               Dim m As Forms.frmBase.DropMenu = c._ToolTipForm.Menu
+                               Dim r As Rectangle = Member(m.Items.First(Function(i) i.Text = "Exit"), "Bounds")
+                               GetType(Form).GetMethod("OnMouseClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(m, {New MouseEventArgs(MouseButtons.Left, 1, r.X + 5, r.Y + 5, 0)})
                            End Sub
         t.Start()
         Application.Run()
@@ -51,15 +53,18 @@ Module Driver
     End Function
 
     ''' <summary>
-    ''' Runs the player's own Sub Main; once it runs, an exception is thrown on the UI thread, then
-    ''' one on a worker thread. No type of the core is touched before Sub Main hooks AssemblyResolve.
+    ''' Runs the player's own Sub Main; once it runs, an assembly from ext\ and "Shared" are asked
+    ''' for by name, then an exception is thrown on the UI thread, then one on a worker thread.
     ''' </summary>
     Private Sub RunCrash()
         Dim n As Integer = 0
         Dim t As New Timer With {.Interval = 1500}
         AddHandler t.Tick, Sub()
                                n += 1
-                               If n = 1 Then Throw New InvalidOperationException("crash on the UI thread")
+                               If n = 1 Then
+                                   Console.WriteLine(Assembly.Load("Plugin").Location & ", " & Assembly.Load("Shared, Version=1.0.0.0").GetName().Name)
+                                   Throw New InvalidOperationException("crash on the UI thread")
+                               End If
                                t.Stop()
                                CrashWorker()
                            End Sub

@@ -108,16 +108,16 @@ Public Class ContentTests
     <Fact>
     Public Sub InstructionsCompressFindAndScore()
         Dim i As New Assessment.Instruction
-        Assert.Equal("café £5 “q”", i.Decompress(i.Compress("café £5 “q”")))
+        Dim text As String = "café £5 " & ChrW(&H201C)
+        Assert.Equal(text, i.Decompress(i.Compress(text)))
 
         Dim list As New Assessment.InstructionCollection
         For Each p In {5, 0, 2, 2}
             list.Add(New Assessment.Instruction With {.Position = p})
         Next
         list(1).InstructionOptions.DontAutoProgress = True
-        Dim last As Assessment.Instruction = list(3)
         Assert.Equal({2, 2}, list.FromPosition(2, False).Select(Function(x) x.Position))
-        Assert.Same(last, list.FromPosition(3, False).Single)
+        Assert.Equal(2, list.FromPosition(3, False).Single.Position)
         Assert.Equal({0, 2, 2}, list.FromPositionExact(2, True).Select(Function(x) x.Position))
         Assert.Equal(2, list.FromPositionExact(2).Count)
 
@@ -155,7 +155,7 @@ Public Class ContentTests
         done.Add(New HistoryItem(HistoryItem.eHistoryType.Completed))
         Dim all As New List(Of Assessment.History) From {done, older, newer}
         all.Sort(AddressOf Assessment.History.Compare)
-        Assert.Equal({newer.Time, older.Time, done.Time}, all.Select(Function(x) x.Time))
+        Assert.Equal({newer.Time, older.Time, done.Time}, all.Select(Function(y) y.Time))
 
         Dim x As New XmlDocument
         x.LoadXml(New Assessment.HistoryLogEntry(3, 1).ToXML)

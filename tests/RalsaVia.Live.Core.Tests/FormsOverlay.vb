@@ -59,7 +59,9 @@ Friend Class FormsOverlay
 End Class
 
 Friend Module FormsUI
+    ''' <summary>Runs the message loop until Done, with the real pointer parked off every window.</summary>
     Public Sub Pump(ByVal Done As Func(Of Boolean))
+        Cursor.Position = New Point(639, 479)
         Dim t As DateTime = DateTime.Now.AddSeconds(10)
         Do Until Done() OrElse DateTime.Now > t
             Application.DoEvents()

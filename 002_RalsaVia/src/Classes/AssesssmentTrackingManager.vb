@@ -1,4 +1,4 @@
-Imports RalsaVia.Live.Content.AssessmentManager
+Imports RalsaVia.Classes.AssessmentManager
 
 Namespace Classes
     Public Class AssesssmentTrackingManager
@@ -103,7 +103,7 @@ Namespace Classes
             If Manager IsNot Nothing Then
                 Log.Add("Finish")
                 Dim Step1 As Integer = Manager.CurrentStep
-                Dim TotalSteps = Manager.CurrentStep
+                Dim TotalSteps = Manager.Assessment.Steps.Count
                 If Step1 > TotalSteps Then Step1 = TotalSteps
                 Log.Add("Step: " & Step1.ToString & "/" & TotalSteps.ToString)
                 If Manager.CurrentInstructions IsNot Nothing Then

@@ -32,7 +32,7 @@ Namespace Classes
             Me.DoubleBuffered = True
             Me.ResizeRedraw = True
             Me.SetStyle(ControlStyles.SupportsTransparentBackColor, True)
-            Me.BackColor = Color.Transparent
+            MyBase.BackColor = Color.Transparent
         End Sub
 
 #End Region

@@ -222,7 +222,7 @@ Partial Public Class frmHighlightChild
         br.Location = p
 
         Dim LocationCode As Integer = i.InstructionOptions.Location
-        If data.Length > 4 Then
+        If data.Length > 5 Then
             LocationCode = CInt(data(5))
         End If
 
@@ -420,6 +420,31 @@ Partial Public Class frmHighlightChild
         Return 0
 
     End Function
+
+    ''' <summary>
+    ''' The control to point at is at r (in window h, 0 when it was not found and r is the toolbar's
+    ''' bounds). Without an offset of its own, the call-out sits centred above the control; the timer
+    ''' then keeps it with the window. With no window the call-out is placed once, without a pointer.
+    ''' </summary>
+    Private Sub ShowHighlightComplete(ByVal r As Rectangle, ByVal h As Integer, ByVal ShowCallout As Boolean)
+        If Me.InvokeRequired Then Me.Invoke(New dShowHighlightComplete(AddressOf ShowHighlightComplete), New Object() {r, h, ShowCallout}) : Exit Sub
+        _ShowingHighlight = False
+        If Me.IsDisposed OrElse AssessmentManager Is Nothing Then Exit Sub
+        _HighlightRect = r
+        _HighlightWindow = h
+        _HighlightWindowRect = AssessmentManager.Monitor.GetWindowRectangle(h, _HighlightCitrix)
+        If Not _HighlightOffsetSet Then
+            _HighlightOffset = New Point(r.X + CInt(r.Width / 2) - CInt(_HighlightSize.Width / 2) - _HighlightWindowRect.X, r.Y - _HighlightSize.Height - _HighlightWindowRect.Y)
+            _HighlightOffsetFrom = 0
+        End If
+        _Owner.ShowCallout = ShowCallout
+        If h = 0 Then
+            _Owner.SetBounds(New Rectangle(New Point(_HighlightOffset.X, _HighlightOffset.Y), _HighlightSize), True)
+            _Owner.Show()
+        Else
+            _tmrHighlight.Enabled = True
+        End If
+    End Sub
 
     Friend Sub StopHighlightPositioning()
         If _NoLoop Then Exit Sub
@@ -720,6 +745,32 @@ Partial Public Class frmHighlightChild
         End Try
         _TANGXMLComplete = True
     End Sub
+
+    ''' <summary>
+    ''' Builds the player for the downloaded lesson and joins its events; False when it cannot play it.
+    ''' </summary>
+    Private Function TANGInitializePlayer() As Boolean
+        If _TANGWebPlayer IsNot Nothing Then _TANGWebPlayer.Dispose()
+        _TANGWebPlayer = New TP_WebPlayer
+        _TANGWebPlayer.Dock = DockStyle.Fill
+        AddHandler _TANGWebPlayer.NavigateClicked, AddressOf TANGNavigateClicked
+        AddHandler _TANGWebPlayer.Error, AddressOf TANGError
+        AddHandler _TANGWebPlayer.DoHyperlink, AddressOf TANGDoHyperlink
+        AddHandler _TANGWebPlayer.ReadPreviewDelay, AddressOf TANGReadPreviewDelay
+        AddHandler _TANGWebPlayer.WritePreviewDelay, AddressOf TANGWritePreviewDelay
+        If Not _TANGWebPlayer.LoadLesson(_TANGXML) Then
+            _TANGWebPlayer.Dispose()
+            _TANGWebPlayer = Nothing
+            Return False
+        End If
+        _TANGSize = _TANGWebPlayer.PlayerSize
+        _TANGLessonID = _TANGWebPlayer.LessonID
+        _TANGLessonName = _TANGWebPlayer.LessonName
+        _TANGFrameCount = _TANGWebPlayer.FrameCount
+        _TANGFrameIndex = _TANGWebPlayer.FrameIndex
+        _TANGFrameID = _TANGWebPlayer.CurrentFrame
+        Return True
+    End Function
 
     Public Const VK_CONTROL As Integer = 17
     Public Const VK_SHIFT As Long = 16

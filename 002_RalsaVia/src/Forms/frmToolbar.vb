@@ -144,6 +144,20 @@ Public Class frmToolbar
     End Property
 
 #End Region
+    Public Sub New()
+        ShowInTaskbar = False
+        TopMost = True
+        StartPosition = FormStartPosition.Manual
+        FormBorderStyle = System.Windows.Forms.FormBorderStyle.None
+        ' The body colour of the toolbar buttons (ClientButton); the child takes it too, so it
+        ' blends into the body that GetBitmap fills with BackColor.
+        BackColor = Color.FromArgb(50, 52, 54)
+
+        _Child = New frmHighlightBase
+        ' As the owner, the toolbar keeps the child stacked above it.
+        _Child.Owner = Me
+        _Child.BackColor = BackColor
+    End Sub
 #Region " Public Properties "
     Public ReadOnly Property Child() As frmHighlightBase
         Get

@@ -12,8 +12,8 @@ Namespace Forms
         Public Event SetTooltipBounds()
         Public Event AssessmentPreviewSizeClicked(ByVal i As Assessment.Instruction, ByVal s As Size)
 
-        Private _Client As Client = Nothing
-        Private _AssessmentChild As frmAssessmentChild = Nothing
+        Private _Client As Client
+        Private _AssessmentChild As frmAssessmentChild
 
         Public Sub New(ByVal Client As Client)
             MyBase.New()

@@ -1802,6 +1802,10 @@ Namespace Classes
         Public Property SupressBalloonTips As Boolean
         Public Property HideTab As Boolean
     End Class
+    ''' <summary>What a hyperlink in an instruction's text does (InstructionOptions.HyperlinkBehaviour).</summary>
+    Public Enum HyperlinkBehaviour
+        Launch
+    End Enum
     Public Interface iAction
         Property Owner As iAction
         ReadOnly Property Alternatives As StepCollection

@@ -12,6 +12,9 @@ Public Class AssessmentTracking
         Progress
         Scoring
         None
+        Percentage = Scoring
+        Quiz = Scoring
+        Lesson = Progress
     End Enum
 
 #Region " Properties "

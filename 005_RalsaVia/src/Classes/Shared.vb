@@ -29,7 +29,8 @@ Namespace Classes
 
         Public Shared ReadOnly Property WebServiceURL() As String
             Get
-                Return "http://updates.vendor.example/support/webUpdate/TP_WS_GarlaZo.asmx"
+                ' The setting WebServiceURL of the program's .config (appSettings) points it elsewhere.
+                Return If(System.Configuration.ConfigurationManager.AppSettings("WebServiceURL"), "http://updates.vendor.example/support/webUpdate/TP_WS_GarlaZo.asmx")
             End Get
         End Property
 
