@@ -15,8 +15,8 @@ Namespace Citrix
         ''' <summary>
         ''' Packet types: a WindowInformation for {Point, RecordTree}, a Rectangle for {hwnd, False}.
         ''' </summary>
-        Public Const WindowInformationFromPoint As Integer = 1
-        Public Const WindowRectangle As Integer = 2
+        Private Const WindowInformationFromPoint As Integer = 1
+        Private Const WindowRectangle As Integer = 2
 
         Private Shared _PipeName As String = "RalsaVia.Virtualization"
         Private Shared _Timeout As Integer = 10000
@@ -102,7 +102,7 @@ Namespace Citrix
             End SyncLock
         End Function
 
-        Public Shared Function ToBytes(ByVal p As _Packet) As Byte()
+        Private Shared Function ToBytes(ByVal p As _Packet) As Byte()
             Dim b(Marshal.SizeOf(GetType(_Packet)) - 1) As Byte
             Dim h As GCHandle = GCHandle.Alloc(b, GCHandleType.Pinned)
             Try
@@ -113,7 +113,7 @@ Namespace Citrix
             Return b
         End Function
 
-        Public Shared Function FromBytes(ByVal b() As Byte) As _Packet
+        Private Shared Function FromBytes(ByVal b() As Byte) As _Packet
             Dim h As GCHandle = GCHandle.Alloc(b, GCHandleType.Pinned)
             Try
                 Return CType(Marshal.PtrToStructure(h.AddrOfPinnedObject, GetType(_Packet)), _Packet)

@@ -150,7 +150,7 @@ namespace RalsaVia.Virtualization.ICAif
 					lock (m_Lock) { m_Connected = true; Monitor.PulseAll(m_Lock); }
 				}
 				int n;
-				while ((n = m_Stream.Read(b, 0, b.Length)) > 0) {
+				while ((n = m_Stream.ReadAsync(b, 0, b.Length).Result) > 0) {
 					lock (m_Lock) {
 						long p = m_Buffer.Position;
 						m_Buffer.Seek(0, SeekOrigin.End);
@@ -352,7 +352,9 @@ namespace RalsaVia.Virtualization.ICAif
 			if (c != null) {
 				GCHandle.FromIntPtr(p->hEndpoint).Free();
 				p->hEndpoint = IntPtr.Zero;
-				c.Close();
+				// At process exit the system closes the handles; closing a pipe that still waits
+				// for its client from the finalizer then would hang the exit.
+				if (!Environment.HasShutdownStarted) c.Close();
 			}
 			delete(p);
 		}

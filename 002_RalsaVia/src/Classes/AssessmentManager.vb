@@ -30,6 +30,16 @@ Namespace Classes
         Private WithEvents _tmrAutoAdvance As New Timer
         Private _AutoAdvanceAt As Date = Nothing
         Private _Context As Threading.SynchronizationContext = Nothing
+        Private _Tracking As AssesssmentTrackingManager = Nothing
+
+        ''' <summary>The URL the content was launched from, if any: Start picks the LMS tracking for it.</summary>
+        Public Property LaunchURL As String = ""
+        ''' <summary>The run's LMS tracking (AICC, SCORM or none), told the result when the run ends.</summary>
+        Public ReadOnly Property Tracking() As AssesssmentTrackingManager
+            Get
+                Return _Tracking
+            End Get
+        End Property
 
         Public Sub New(ByVal a As Assessment)
             _Assessment = a
@@ -98,6 +108,7 @@ Namespace Classes
             _Context = Threading.SynchronizationContext.Current
             _History = New Assessment.History(_Assessment.ID)
             _Mode = eMode.Running
+            If LaunchURL <> "" Then _Tracking = AssesssmentTrackingManager.GetCompatibleType(LaunchURL)
             _Path = Nothing
             _ActionIndex = 0
             _Monitor = New Monitor
@@ -239,6 +250,7 @@ Namespace Classes
             _Mode = eMode.Stopped
             _tmrAutoAdvance.Enabled = False
             If _Monitor IsNot Nothing Then _Monitor.Dispose()
+            If _Tracking IsNot Nothing Then _Tracking.Finish(Me)
             RaiseEvent Stopped(Completed)
         End Sub
 

@@ -220,7 +220,7 @@ Namespace Classes
                 For Each k In nvc.AllKeys
                     query &= "<input type=""hidden"" name=""" & k & """ value=""" & nvc(k) & """ />"
                 Next
-                query &= "<form/></body></html>"
+                query &= "</form></body></html>"
                 web.Document.Write(query)
                 web.Document.Forms(0).InvokeMember("submit")
                 Do While web.Document.Url.ToString = "about:blank"
@@ -281,7 +281,7 @@ Namespace Classes
 
             End Sub
             Public Sub New(ByVal d As String)
-                For Each row As String In d.Split(vbCrLf)
+                For Each row As String In d.Split(vbCrLf.ToCharArray)
                     If row.Contains("=") Then
                         Try
                             Dim fn As String = "_" & row.Split("=")(0).ToLower.Replace(vbLf, "")

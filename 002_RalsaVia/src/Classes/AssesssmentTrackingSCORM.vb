@@ -258,7 +258,7 @@ Namespace Classes
                                     Dim win As mshtml.IHTMLWindow2 = CType(document.frames.item(i), mshtml.IHTMLWindow2)
                                     document = win.document
                                     docURL = document.url
-                                    If Not docURL.ToLower().Replace("%20", "") = URL.ToLower().Replace("%20", "") Then Exit For
+                                    If docURL.ToLower().Replace("%20", "") = URL.ToLower().Replace("%20", "") Then Exit For
                                 Next
                             End If
                             ' The starting window is kept in p, and the close step later targets
@@ -288,6 +288,7 @@ Namespace Classes
                             End While
                             ' The SCORM 2004 object is looked for only when no 1.2 API was found,
                             ' so a page exposing both is driven as 1.2.
+                            If Not s Is Nothing Then v = 0
                             If s Is Nothing Then
                                 current = document.parentWindow
                                 While (current IsNot Nothing AndAlso s Is Nothing)
@@ -449,11 +450,11 @@ Namespace Classes
                         End If
                     Else
                         If _SCORM_API_BROWSER = "IE" Then
-                            s = IEGet("Finish('')")
+                            s = IEGet("Terminate('')")
                         ElseIf _SCORM_API_BROWSER = "FF" Then
-                            s = FirefoxGet("Finish('')")
+                            s = FirefoxGet("Terminate('')")
                         ElseIf _SCORM_API_BROWSER = "CH" Then
-                            s = ChromeGet("Finish('')")
+                            s = ChromeGet("Terminate('')")
                         End If
                     End If
                 Catch ex As Exception
@@ -503,7 +504,7 @@ Namespace Classes
             ' opener. Finding API_1484_11 sets v to 1, which callers read back as the SCORM 2004
             ' flag; otherwise v stays 0 for SCORM 1.2. The command appended after it can use both
             ' "api" and "v".
-            Return "var p=window;var api=p.API;;var v=0;while(p&&!(p==p.parent)&&!api){p=p.parent;api=p.API;if(p.API_1484_11){api=API_1484_11;v=1}}if (!api){p=window;while(p&&!(p==p.opener)&&!api){p=p.opener;api=p.API;if(p.API_1484_11){api=API_1484_11;v=1}}};"
+            Return "var p=window;var api=p.API;;var v=0;while(p&&!(p==p.parent)&&!api){p=p.parent;api=p.API;if(p.API_1484_11){api=p.API_1484_11;v=1}}if (!api){p=window;while(p&&!(p==p.opener)&&!api){p=p.opener;api=p.API;if(p.API_1484_11){api=p.API_1484_11;v=1}}};"
         End Function
         Private Function FirefoxGet(ByVal f As String) As String
             ' The call's result is written into the page's "cmd" element and read back through the

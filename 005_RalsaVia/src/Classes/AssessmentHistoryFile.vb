@@ -173,7 +173,7 @@ Public Class AssessmentHistoryFile
                     ' limit.
                     httpRequest.Timeout = Integer.MaxValue
                     responseStream = httpRequest.GetResponse().GetResponseStream()
-                    responseFilename = New StreamReader(responseStream).ReadToEnd
+                    responseFilename = New StreamReader(responseStream).ReadToEnd : responseStream.Close()
                     If responseFilename.ToLower.Trim = "directory" Then
                         httpRequest = CType(WebRequest.Create(Filename), HttpWebRequest)
                         httpRequest.Method = "POST"
@@ -184,7 +184,7 @@ Public Class AssessmentHistoryFile
                         httpRequest.GetRequestStream().Write(requestBytes, 0, requestBytes.Length)
                         httpRequest.Timeout = Integer.MaxValue
                         responseStream = httpRequest.GetResponse().GetResponseStream()
-                        responseFilename = New StreamReader(responseStream).ReadToEnd
+                        responseFilename = New StreamReader(responseStream).ReadToEnd : responseStream.Close()
 
                         Dim i As Integer = 0
                         Dim cb As Exception = Nothing
@@ -588,7 +588,7 @@ Public Class AssessmentHistoryFile
                     httpRequest.GetRequestStream().Write(requestBytes, 0, requestBytes.Length)
                     httpRequest.Timeout = Integer.MaxValue
                     Dim responseStream As Stream = httpRequest.GetResponse().GetResponseStream()
-                    responseFilename = New StreamReader(responseStream).ReadToEnd
+                    responseFilename = New StreamReader(responseStream).ReadToEnd : responseStream.Close()
                     modeName = responseFilename.ToLower.Trim
                     Dim s = xml
                     ' The chunk size is 150000 characters, counted before URL encoding. For
@@ -615,7 +615,7 @@ Public Class AssessmentHistoryFile
                         httpRequest.GetRequestStream().Write(requestBytes, 0, requestBytes.Length)
                         httpRequest.Timeout = Integer.MaxValue
                         responseStream = httpRequest.GetResponse().GetResponseStream()
-                        responseFilename = New StreamReader(responseStream).ReadToEnd
+                        responseFilename = New StreamReader(responseStream).ReadToEnd : responseStream.Close()
                     Next
 
                     httpRequest = CType(WebRequest.Create(Filename), HttpWebRequest)
@@ -641,7 +641,7 @@ Public Class AssessmentHistoryFile
                     ' assemble a large update.
                     httpRequest.Timeout = 20000000
                     responseStream = httpRequest.GetResponse().GetResponseStream()
-                    responseFilename = New StreamReader(responseStream).ReadToEnd
+                    responseFilename = New StreamReader(responseStream).ReadToEnd : responseStream.Close()
 
                 Else
                     httpRequest = CType(WebRequest.Create(Filename), HttpWebRequest)
@@ -653,7 +653,7 @@ Public Class AssessmentHistoryFile
                     httpRequest.GetRequestStream().Write(requestBytes, 0, requestBytes.Length)
                     httpRequest.Timeout = 20000000
                     Dim responseStream As Stream = httpRequest.GetResponse.GetResponseStream()
-                    responseFilename = New StreamReader(responseStream).ReadToEnd
+                    responseFilename = New StreamReader(responseStream).ReadToEnd : responseStream.Close()
                 End If
             Catch ex As Exception
                 ' When an .xml target fails, the same content is retried against the .asp, .php

@@ -1,0 +1,90 @@
+' Stand-in for an LMS's AICC HACP service (the aicc_url an LMS hands the content at launch), on
+' 127.0.0.1 only. Each session holds the learner's data it was given; a POST to any path with
+'   command=GetParam&session_id=S            answers error=0 and aicc_data= the learner's data
+'   command=PutParam&session_id=S&aicc_data=D  stores D (Puts) and answers error=0
+'   command=ExitAU&session_id=S              ends the session and answers error=0
+' An unknown or ended session answers error=3, an unknown command error=1 (HACP's codes).
+Imports System.Threading
+Imports System.Web
+
+Public Class Server
+    Public Class Session
+        Public ReadOnly Learner As String
+        ''' <summary>The aicc_data of each PutParam, in order.</summary>
+        Public ReadOnly Puts As New List(Of String)
+        Public Ended As Boolean = False
+        Public Sub New(ByVal Learner As String)
+            Me.Learner = Learner
+        End Sub
+    End Class
+
+    Private _Listener As New HttpListener
+    Public ReadOnly Sessions As New Dictionary(Of String, Session)(StringComparer.OrdinalIgnoreCase)
+    Public ReadOnly Url As String
+
+    Public Sub New(ByVal Port As Integer)
+        Url = "http://127.0.0.1:" & Port & "/aicc/"
+        _Listener.Prefixes.Add("http://127.0.0.1:" & Port & "/")
+    End Sub
+
+    ''' <summary>Makes a session for the learner's data (AICC text) and returns its id.</summary>
+    Public Function AddSession(ByVal Learner As String) As String
+        Dim sid As String = Guid.NewGuid.ToString("N")
+        SyncLock Sessions
+            Sessions.Add(sid, New Session(Learner))
+        End SyncLock
+        Return sid
+    End Function
+
+    Public Sub Start()
+        _Listener.Start()
+        Dim t As New Thread(AddressOf Serve)
+        t.IsBackground = True
+        t.Start()
+    End Sub
+
+    Public Sub [Stop]()
+        _Listener.Close()
+    End Sub
+
+    Private Sub Serve()
+        While _Listener.IsListening
+            Dim c As HttpListenerContext
+            Try
+                c = _Listener.GetContext()
+            Catch ex As Exception
+                Exit While
+            End Try
+            Dim form = HttpUtility.ParseQueryString(New StreamReader(c.Request.InputStream).ReadToEnd)
+            Dim reply As String = Answer(form)
+            Console.WriteLine(form("command") & " " & form("session_id") & ": " & reply.Split(ChrW(13))(0))
+            Dim b As Byte() = System.Text.Encoding.UTF8.GetBytes(reply)
+            Try
+                c.Response.ContentType = "text/plain"
+                c.Response.ContentLength64 = b.Length
+                c.Response.OutputStream.Write(b, 0, b.Length)
+                c.Response.Close()
+            Catch ex As Exception
+            End Try
+        End While
+    End Sub
+
+    Private Function Answer(ByVal form As Specialized.NameValueCollection) As String
+        Dim s As Session = Nothing
+        SyncLock Sessions
+            Dim sid As String = If(form("session_id"), "")
+            If Not Sessions.TryGetValue(sid, s) OrElse s.Ended Then Return "error=3" & vbCrLf & "error_text=Invalid Session ID" & vbCrLf
+            Select Case If(form("command"), "").ToLower
+                Case "getparam"
+                    Return "error=0" & vbCrLf & "error_text=Successful" & vbCrLf & "aicc_data=" & vbCrLf & s.Learner
+                Case "putparam"
+                    s.Puts.Add(If(form("aicc_data"), ""))
+                Case "exitau"
+                    s.Ended = True
+                Case Else
+                    Return "error=1" & vbCrLf & "error_text=Invalid Command" & vbCrLf
+            End Select
+        End SyncLock
+        Return "error=0" & vbCrLf & "error_text=Successful" & vbCrLf
+    End Function
+End Class
