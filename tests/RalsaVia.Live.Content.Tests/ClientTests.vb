@@ -19,7 +19,7 @@ Public Class ClientTests
     ''' <summary>
     ''' Starts mono on an exe and returns what it wrote, once it has ended or Seconds passed.
     ''' </summary>
-    Private Shared Function Run(ByVal Exe As String, ByVal Args As String, ByVal Seconds As Integer, ByRef Ended As Boolean, Optional ByVal Config As String = Nothing) As String
+    Friend Shared Function Run(ByVal Exe As String, ByVal Args As String, ByVal Seconds As Integer, ByRef Ended As Boolean, Optional ByVal Config As String = Nothing) As String
         Dim psi As New ProcessStartInfo("mono", """" & Exe & """ " & Args) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
         If Config IsNot Nothing Then psi.EnvironmentVariables("XDG_CONFIG_HOME") = Config
         Using p = Process.Start(psi)
@@ -90,7 +90,10 @@ Public Class ClientTests
         Plugin.DefineDynamicModule("Plugin", "Plugin.dll")
         Plugin.Save("Plugin.dll")
         Dim Content = Path.Combine(Dir, "Content.tlc")
-        Assert.True(New Assessment With {.Name = "Crash"}.Save(Content))
+        ' A step to do keeps the content running: at its end the player stops.
+        Dim Crash As New Assessment With {.Name = "Crash"}
+        Crash.Steps.Add(New Assessment.Step)
+        Assert.True(Crash.Save(Content))
 
         Dim Ended As Boolean
         Dim Output = Run(Path.Combine(Dir, Path.GetFileName(Tests)), "crash /a \""" & Content & "\""", 60, Ended, Path.Combine(Dir, "cfg"))

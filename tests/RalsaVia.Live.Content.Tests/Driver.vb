@@ -4,12 +4,17 @@ Imports System.Windows.Forms
 Imports RalsaVia.Classes
 
 ''' <summary>
-''' The tests start this assembly as a child process ("exit" or "crash") for the paths that end
-''' the process: Exit ends with End, a crash on a worker thread ends the runtime.
+''' The tests start this assembly as a child process ("exit", "crash", or a PlayerTests scenario)
+''' for the paths that end the process: Exit ends with End, a crash on a worker thread ends the
+''' runtime.
 ''' </summary>
 Module Driver
     Sub Main(ByVal args() As String)
-        If args(0) = "exit" Then RunExit() Else RunCrash()
+        Select Case args(0)
+            Case "exit" : RunExit()
+            Case "crash" : RunCrash()
+            Case Else : PlayerTests.RunScenario(args(0))
+        End Select
     End Sub
 
     ''' <summary>

@@ -98,6 +98,8 @@ Public Class MonitorTests
             Assert.False(citrix)
             Assert.Equal(Rectangle.Empty, m.GetRectFromWI(Nothing, h))
             Assert.True(m.GetRectDelay() > 0)
+            ' A recorded control and its window: two elements.
+            Assert.Equal(2, New WindowInformation With {.Parent = New WindowInformation}.TreeCount)
         End Using
     End Sub
 

@@ -17,11 +17,21 @@ Public Class ResultsTests
         Server = New ResultsServer.Server(Root, port)
         Server.Start()
         Url = "http://127.0.0.1:" & port & "/"
+        AddHandler Assessment.GetLicenseInformation, AddressOf HostLicence
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        RemoveHandler Assessment.GetLicenseInformation, AddressOf HostLicence
         Server.Stop()
         Directory.Delete(Root, True)
+    End Sub
+
+    ''' <summary>
+    ''' The host hands its licence information to each save: without the key, a loaded lesson
+    ''' carries "Invalid", which cannot be stamped again.
+    ''' </summary>
+    Private Shared Sub HostLicence(ByRef Info As String)
+        Info = "HostLicence"
     End Sub
 
     ''' <summary>A results document holding the given assessments and histories.</summary>

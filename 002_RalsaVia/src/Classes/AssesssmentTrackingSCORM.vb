@@ -255,7 +255,7 @@ Namespace Classes
                             ' ".../My%20Lesson.htm" matches ".../mylesson.htm".
                             If (Not docURL.ToLower().Replace("%20", "") = URL.ToLower().Replace("%20", "")) AndAlso (document.frames.length > 0) Then
                                 For i As Integer = 0 To document.frames.length - 1
-                                    Dim win As mshtml.IHTMLWindow2 = CType(document.frames.item(i), mshtml.IHTMLWindow2)
+                                    Dim win As mshtml.IHTMLWindow2 = CType(CType(ie.Document, mshtml.IHTMLDocument2).frames.item(i), mshtml.IHTMLWindow2)
                                     document = win.document
                                     docURL = document.url
                                     If docURL.ToLower().Replace("%20", "") = URL.ToLower().Replace("%20", "") Then Exit For

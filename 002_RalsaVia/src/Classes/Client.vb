@@ -191,6 +191,7 @@ Public Class Client
         _AssessmentPreviewForceScore = ForceScore
 
         k(False)
+        CType(_AssessmentPreviewManager, PreviewManager).Register()
 
         ' The handler is attached before StartAssessment, so a stop raised during start-up still
         ' reaches Exit.
@@ -605,6 +606,8 @@ Public Class Client
 
         _ToolTipForm = New RalsaVia.Forms.frmTooltip(Me)
         AddHandler _ToolTipForm.SetTooltipBounds, AddressOf SetTooltipBounds
+        AddHandler _ToolTipForm.Toolbars.OnGetBounds, AddressOf Toolbars_OnGetBounds
+        AddHandler _ToolTipForm.AssessmentStarted, AddressOf ToolTipForm_AssessmentStarted
 
         _ToolTipForm.Icon = Me.Icon
 
@@ -759,6 +762,31 @@ Public Class Client
 
     Public Sub SetTooltipBounds()
 
+    End Sub
+
+    ''' <summary>
+    ''' The running content's Monitor is the one the player follows.
+    ''' </summary>
+    Private Sub ToolTipForm_AssessmentStarted(ByVal Manager As AssessmentManager)
+        If _Monitor IsNot Nothing Then RemoveHandler _Monitor.Event, AddressOf MonitorEvent
+        _Monitor = Manager.Monitor
+        AddHandler _Monitor.Event, AddressOf MonitorEvent
+    End Sub
+
+    ''' <summary>
+    ''' The authoring tool calls the tooltip form's own public methods by name (StopAssessment,
+    ''' SetSize …), the message's Params being the arguments in order. Command is raised on the
+    ''' preview manager's thread, so the call runs on the form's.
+    ''' </summary>
+    Private Sub PreviewManager_Command(ByVal sender As Object, ByVal e As PreviewManagerEventArgs)
+        Try
+            If e.Type <> PreviewManagerEventType.Function Then Exit Sub
+            Dim m As MethodInfo = GetType(Forms.frmTooltip).GetMethods(BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.DeclaredOnly).FirstOrDefault(Function(x) x.Name = e.Name AndAlso x.GetParameters.Length = e.Params.Count)
+            If m Is Nothing Then Exit Sub
+            Dim args() As Object = m.GetParameters.Select(Function(p, n) Convert.ChangeType(e.Params(n).Value, p.ParameterType)).ToArray
+            _ToolTipForm.Invoke(New dParameterless(Sub() m.Invoke(_ToolTipForm, args)))
+        Catch
+        End Try
     End Sub
 
     ''' <summary>
@@ -1194,6 +1222,13 @@ Public Class Client
 
         End Sub
 
+        ''' <summary>
+        ''' Exit calls this by name as the player ends: the authoring tool is told.
+        ''' </summary>
+        Private Sub AssessmentPreview_Exiting()
+            [Call]("AssessmentPreview_Exiting")
+        End Sub
+
         Public Sub [Call](ByVal func As String)
             WriteFunction(func, New System.Collections.Generic.KeyValuePair(Of String, String)() {})
         End Sub
@@ -1303,6 +1338,17 @@ Public Class Client
 
             _Dispatch = New System.Threading.Thread(AddressOf Dispatch)
             _Dispatch.Start()
+
+            If _Client IsNot Nothing AndAlso _Client._ToolTipForm IsNot Nothing Then
+                RemoveHandler _Client._ToolTipForm.AssessmentPreviewSizeClicked, AddressOf AssessmentPreviewSizeClicked
+                AddHandler _Client._ToolTipForm.AssessmentPreviewSizeClicked, AddressOf AssessmentPreviewSizeClicked
+                RemoveHandler _Client._ToolTipForm.AssessmentPreviewHighlightClicked, AddressOf AssessmentPreviewHighlightClicked
+                AddHandler _Client._ToolTipForm.AssessmentPreviewHighlightClicked, AddressOf AssessmentPreviewHighlightClicked
+                RemoveHandler _Client._ToolTipForm.AssessmentPreviewInstructionChanged, AddressOf AssessmentPreviewInstructionChanged
+                AddHandler _Client._ToolTipForm.AssessmentPreviewInstructionChanged, AddressOf AssessmentPreviewInstructionChanged
+                RemoveHandler Command, AddressOf _Client.PreviewManager_Command
+                AddHandler Command, AddressOf _Client.PreviewManager_Command
+            End If
 
         End Sub
 

@@ -385,7 +385,12 @@ Namespace Forms
                 ' The child gets Rect shrunk by Padding. For Rect (10,10,200,70) and Padding
                 ' (14,14,14,24), the child is at (24,24) with size 172x32.
                 I = DeferWindowPos(I, Child.Handle.ToInt32, 0, (Rect.X + Padding.Left), (Rect.Y + Padding.Top), (Rect.Width - Padding.Left - Padding.Right), (Rect.Height - Padding.Top - Padding.Bottom), SWP_NOZORDER Or SWP_NOACTIVATE Or SWP_NOOWNERZORDER)
-                EndDeferWindowPos(I)
+                ' Where nothing takes the queued moves (the win32 stand-in), each window is moved
+                ' on its own to the same place.
+                If EndDeferWindowPos(I) = 0 Then
+                    MyBase.SetBounds(Rect.X, Rect.Y, Rect.Width, Rect.Height)
+                    Child.SetBounds(Rect.X + Padding.Left, Rect.Y + Padding.Top, Rect.Width - Padding.Left - Padding.Right, Rect.Height - Padding.Top - Padding.Bottom)
+                End If
             End If
         End Sub
 

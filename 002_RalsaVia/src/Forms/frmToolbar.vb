@@ -242,7 +242,12 @@ Public Class frmToolbar
             Else
                 RetVal = DeferWindowPos(RetVal, Me.Child.Handle.ToInt32, 0, Rect.X + Me.Border.Left, Rect.Y + Me.Border.Top, Rect.Width - Me.Border.Left - Me.Border.Right, Rect.Height - Me.Border.Top - Me.Border.Bottom, 4 Or 512 Or 16)
             End If
-            Call EndDeferWindowPos(RetVal)
+            ' Where nothing takes the queued moves (the win32 stand-in), each window is moved on
+            ' its own to the same place.
+            If EndDeferWindowPos(RetVal) = 0 Then
+                MyBase.SetBounds(Rect.X, Rect.Y, Rect.Width, Rect.Height)
+                Me.Child.SetBounds(Rect.X + Me.Border.Left, Rect.Y + Me.Border.Top, Rect.Width - Me.Border.Left - Me.Border.Right, Rect.Height - Me.Border.Top - Me.Border.Bottom - If(AutoNaivgateMax > 0, 16, 0))
+            End If
         End If
     End Sub
     Public Overloads Sub Refresh()

@@ -102,7 +102,12 @@ Public Class frmToolbarGallery
                 hDwp = DeferWindowPos(hDwp, Child.Handle.ToInt32, 0, Rect.X + Border.Left, Rect.Y + Border.Top, Rect.Width - Border.Left - Border.Right, Rect.Height - Border.Top - Border.Bottom, SWP_NOACTIVATE Or SWP_NOZORDER Or SWP_NOOWNERZORDER)
             End If
 
-            EndDeferWindowPos(hDwp)
+            ' Where nothing takes the queued moves (the win32 stand-in), each window is moved on
+            ' its own to the same place.
+            If EndDeferWindowPos(hDwp) = 0 Then
+                MyBase.SetBounds(Rect.X, Rect.Y, Rect.Width, Rect.Height)
+                Child.SetBounds(Rect.X + Border.Left, Rect.Y + Border.Top, Rect.Width - Border.Left - Border.Right, Rect.Height - Border.Top - Border.Bottom - If(AutoNaivgateMax > 0, 16, 0))
+            End If
 
 
         End If
