@@ -250,7 +250,7 @@ Namespace Forms
                 If _Toolbar IsNot Nothing Then _Toolbar.Hide() : _Gallery.Hide() : _ToolbarTooltip.Hide()
                 If a Is Nothing Then Exit Sub
                 If _Toolbar Is Nothing Then CreateToolbar()
-                _Manager = New AssessmentManager(a)
+                _Manager = New AssessmentManager(a) With {.LaunchURL = _Parent._Client.CommandLineAssessment}
                 _Highlight = New frmHighlight(Me, _Manager)
                 _Running = Me
                 _Manager.Start(InstructionIndex)

@@ -11,8 +11,8 @@ Partial Public Class Monitor
         Inherits AccessibleObjectBase
 
         Private Declare Function WindowFromAccessibleObject Lib "oleacc" (ByVal pacc As Accessibility.IAccessible, ByRef phwnd As Integer) As Integer
-        Private Declare Auto Function GetWindowText Lib "user32" (ByVal hwnd As Integer, ByVal lpString As StringBuilder, ByVal cch As Integer) As Integer
-        Private Declare Auto Function GetClassName Lib "user32" (ByVal hwnd As Integer, ByVal lpClassName As StringBuilder, ByVal nMaxCount As Integer) As Integer
+        Private Declare Function GetWindowText Lib "user32" Alias "GetWindowTextA" (ByVal hwnd As Integer, ByVal lpString As StringBuilder, ByVal cch As Integer) As Integer
+        Private Declare Function GetClassName Lib "user32" Alias "GetClassNameA" (ByVal hwnd As Integer, ByVal lpClassName As StringBuilder, ByVal nMaxCount As Integer) As Integer
         Private Declare Function GetParent Lib "user32" (ByVal hwnd As Integer) As Integer
         Private Declare Function GetWindow Lib "user32" (ByVal hwnd As Integer, ByVal wCmd As Integer) As Integer
         Private Const GW_HWNDNEXT As Integer = 2, GW_CHILD As Integer = 5
