@@ -87,7 +87,10 @@ Public Class PlayerTests
         Assert.Contains("shown True: Instruction  0|Completed  1", Output)
     End Sub
 
-    ''' <summary>The test is the authoring tool: it waits for the instruction, then stops the preview.</summary>
+    ''' <summary>
+    ''' The test is the authoring tool: it waits for the instruction, asks for its size (SetSize),
+    ''' then stops the preview.
+    ''' </summary>
     <Fact>
     Public Sub Job4_PreviewFromAuthoringToolExchangesMessagesThroughTheSharedFile()
         Dim Dir = NewDir()
@@ -96,15 +99,21 @@ Public Class PlayerTests
         File.WriteAllText(x, "")
         Dim psi As New ProcessStartInfo("mono", """" & Player & """ /pf \""" & Path.Combine(Dir, "Content.tlc") & "\"" /pmf \""" & x & "\"" /pci \""1\"" /pqe \""True\""") With {.UseShellExecute = False}
         psi.EnvironmentVariables("XDG_CONFIG_HOME") = Path.Combine(Dir, "cfg")
+        Dim WaitFor = Function(Name As String) As String
+                        Dim Message = ""
+                        For n = 1 To 300
+                            Message = File.ReadAllText(x)
+                            If Message.Contains("<Name>" & Name & "</Name>") Then Exit For
+                            Threading.Thread.Sleep(100)
+                        Next
+                        Return Message
+                    End Function
+        Dim Send = Sub(Name As String, Params As String) File.WriteAllText(x, "<RalsaVia.Live.Content.PreviewManager Type=""1""><Name>" & Name & "</Name><Params>" & Params & "</Params></RalsaVia.Live.Content.PreviewManager>")
         Using p = Process.Start(psi)
-            Dim Message = ""
-            For n = 1 To 300
-                Message = File.ReadAllText(x)
-                If Message.Contains("<Name>AssessmentPreviewInstructionChanged</Name>") Then Exit For
-                Threading.Thread.Sleep(100)
-            Next
-            Assert.Contains("<Name>i</Name><Value>1</Value>", Message)
-            File.WriteAllText(x, "<RalsaVia.Live.Content.PreviewManager Type=""1""><Name>StopAssessment</Name><Params><Param><Name>Force</Name><Value>True</Value></Param></Params></RalsaVia.Live.Content.PreviewManager>")
+            Assert.Contains("<Name>i</Name><Value>1</Value>", WaitFor("AssessmentPreviewInstructionChanged"))
+            Send("SetSize", "")
+            Assert.Contains("<Name>i</Name><Value>1</Value></Param><Param><Name>Size</Name><Value>200,60</Value>", WaitFor("AssessmentPreviewSizeClicked"))
+            Send("StopAssessment", "<Param><Name>Force</Name><Value>True</Value></Param>")
             Assert.True(p.WaitForExit(30000))
         End Using
         Assert.Contains("<Name>AssessmentPreview_Exiting</Name>", File.ReadAllText(x))
@@ -126,37 +135,16 @@ Public Class PlayerTests
     ''' </summary>
     <Fact>
     Public Sub Job6_InstructionShowsAsCalloutOnTheGridOrAtItsControl()
+        Dim Dir = NewDir()
         Dim i0 = Text(0), i1 = Text(0)
         i0.InstructionOptions.Location = 8
         i1.InstructionOptions.LocationControl = Wi("Missing")
-        Dim a = Tlc(NewDir(), i0, i1)
-        Dim c As New Client()
-        c._ToolTipForm.StartAssessment(a, 0)
-        Dim Child = Member(c._ToolTipForm, "_AssessmentChild")
-        Try
-            Dim h As Form = Member(Child, "_Highlight")
-            Pump(Function() h.Visible)
-            Dim wa = Screen.PrimaryScreen.WorkingArea
-            Assert.Equal(New Point(wa.Right - 20, wa.Bottom - 30), New Point(h.Right, h.Bottom))
-            Dim Bitmap As Bitmap = Member(Member(h, "Child"), "_RTFi")
-            Assert.True(Bitmap.Height >= 10)
-
-            Dim Toolbar As Form = Child.Toolbar
-            GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Member(Child, "_Buttons")(1), {EventArgs.Empty})
-            Pump(Function() h.Visible AndAlso h.Bottom = Toolbar.Top, 400)
-            Assert.Equal(Toolbar.Top, h.Bottom)
-            Assert.InRange(h.Left + h.Width \ 2 - (Toolbar.Left + Toolbar.Width \ 2), -1, 1)
-        Finally
-            Child.Start(Nothing, -1)
-        End Try
-    End Sub
-
-    Private Shared Sub Pump(ByVal Until As Func(Of Boolean), Optional ByVal Times As Integer = 100)
-        For n = 1 To Times
-            Application.DoEvents()
-            If Until() Then Exit Sub
-            Threading.Thread.Sleep(50)
-        Next
+        Tlc(Dir, i0, i1)
+        Dim Ended As Boolean
+        Dim Output = Play("callout", Dir, """" & Path.Combine(Dir, "Content.tlc") & """", Ended)
+        Dim wa = Screen.PrimaryScreen.WorkingArea
+        Assert.Contains("grid {X=" & (wa.Right - 20) & ",Y=" & (wa.Bottom - 30) & "} text True", Output)
+        Assert.Contains("above the toolbar True, centred True", Output)
     End Sub
 
 #Region " Driver scenarios (run in the child process) "
@@ -191,6 +179,23 @@ Public Class PlayerTests
                                   Console.WriteLine("shown " & (c._ToolTipForm.Visible AndAlso l.Visible) & ": " & String.Join("|", l.Items.Cast(Of String).Select(Function(s) s.Substring(10))))
                                   c.Exit()
                               End Sub)
+            Case "callout"
+                c = New Client()
+                c._ToolTipForm.StartAssessment(Assessment.Load(Environment.GetCommandLineArgs()(2)), 0)
+                Dim h As Form = Member(Child(c), "_Highlight")
+                Steps.Enqueue(Sub()
+                                  Console.WriteLine("grid " & New Point(h.Right, h.Bottom).ToString & " text " & (Member(Member(h, "Child"), "_RTFi").Height >= 10))
+                                  GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Member(Child(c), "_Buttons")(1), {EventArgs.Empty})
+                              End Sub)
+                For n = 1 To 20
+                    Steps.Enqueue(Sub()
+                                      Dim tb As Form = Child(c).Toolbar
+                                      If h.Visible AndAlso h.Bottom = tb.Top OrElse Steps.Count = 0 Then
+                                          Console.WriteLine("above the toolbar " & (h.Bottom = tb.Top) & ", centred " & (Math.Abs(h.Left + h.Width \ 2 - tb.Left - tb.Width \ 2) <= 1))
+                                          c.Exit()
+                                      End If
+                                  End Sub)
+                Next
             Case "preview"
                 Dim a = Assessment.Load(Environment.GetCommandLineArgs()(2))
                 c = New Client(a, New AuthoringTool, 1, False, -1)

@@ -153,11 +153,8 @@ Namespace Forms
                     _Resized = False
                     MyBase.Rtf = value
                     If _Resized OrElse TextLength = 0 Then Exit Property
-                    Dim s As Integer = SelectionStart, l As Integer = SelectionLength
-                    MyBase.Select(TextLength - 1, 1)
-                    Dim h As Integer = GetPositionFromCharIndex(TextLength - 1).Y + SelectionFont.Height
-                    MyBase.Select(s, l)
-                    OnContentsResized(New ContentsResizedEventArgs(New Rectangle(0, 0, Width, h)))
+                    ' The caret stays where it is: moving it would scroll the box.
+                    OnContentsResized(New ContentsResizedEventArgs(New Rectangle(0, 0, Width, GetPositionFromCharIndex(TextLength - 1).Y + SelectionFont.Height)))
                 End Set
             End Property
 
