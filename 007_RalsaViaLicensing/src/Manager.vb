@@ -6,29 +6,21 @@ Imports System.Xml
 ''' </summary>
 Public Class Manager
 
-    Private Shared _IsConnected As Boolean = True
     Private Shared _LicenseInformation As New LicenseInfo
 
     ''' <summary>
-    ''' True while the licence server is asked directly; an offline manager sets it False and
-    ''' serves the licence held in LicenseInformation instead.
+    ''' The licence server is always asked directly: no offline manager exists here.
     ''' </summary>
-    Public Shared Property IsConnected() As Boolean
+    Public Shared ReadOnly Property IsConnected() As Boolean
         Get
-            Return _IsConnected
+            Return True
         End Get
-        Set(ByVal value As Boolean)
-            _IsConnected = value
-        End Set
     End Property
 
-    Public Shared Property LicenseInformation() As LicenseInfo
+    Public Shared ReadOnly Property LicenseInformation() As LicenseInfo
         Get
             Return _LicenseInformation
         End Get
-        Set(ByVal value As LicenseInfo)
-            _LicenseInformation = value
-        End Set
     End Property
 
     ''' <summary>

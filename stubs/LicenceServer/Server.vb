@@ -2,7 +2,7 @@
 ' GET as <url>/<Method>?<parameter>=<value>&… and whose replies it reads with XmlSerializer in the
 ' namespace http://www.ralsavia.com/. Loopback only. It ALWAYS REFUSES: it holds no licence, knows
 ' no key and accepts nothing.
-'   GetInfoFromKey, GetInfoFromID   a GHOD_LicenceInfo whose CompanyName is "Error#…", TotalDays 0
+'   GetInfoFromKey                  a GHOD_LicenceInfo whose CompanyName is "Error#…", TotalDays 0
 '   Activate                        "InvalidKey"
 '   RemoveClientLicenses            403 Forbidden with "Error#…": a removal is never accepted
 '   any other method                "Error#…"
@@ -25,10 +25,6 @@ Public Class Server
         t.Start()
     End Sub
 
-    Public Sub [Stop]()
-        _Listener.Close()
-    End Sub
-
     Private Sub Serve()
         While _Listener.IsListening
             Dim c As HttpListenerContext
@@ -41,7 +37,7 @@ Public Class Server
             Dim refusal As String = Security.SecurityElement.Escape("Error#The licence server refused " & method)
             Dim body As String = "<string xmlns=""" & [Namespace] & """>" & refusal & "</string>"
             Select Case method
-                Case "GetInfoFromKey", "GetInfoFromID"
+                Case "GetInfoFromKey"
                     body = "<GHOD_LicenceInfo xmlns=""" & [Namespace] & """><CompanyName>" & refusal & "</CompanyName><TotalDays>0</TotalDays></GHOD_LicenceInfo>"
                 Case "Activate"
                     body = "<string xmlns=""" & [Namespace] & """>InvalidKey</string>"
