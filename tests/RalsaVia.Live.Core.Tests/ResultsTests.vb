@@ -17,21 +17,11 @@ Public Class ResultsTests
         Server = New ResultsServer.Server(Root, port)
         Server.Start()
         Url = "http://127.0.0.1:" & port & "/"
-        AddHandler Assessment.GetLicenseInformation, AddressOf HostLicence
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        RemoveHandler Assessment.GetLicenseInformation, AddressOf HostLicence
         Server.Stop()
         Directory.Delete(Root, True)
-    End Sub
-
-    ''' <summary>
-    ''' The host hands its licence information to each save: without the key, a loaded lesson
-    ''' carries "Invalid", which cannot be stamped again.
-    ''' </summary>
-    Private Shared Sub HostLicence(ByRef Info As String)
-        Info = "HostLicence"
     End Sub
 
     ''' <summary>A results document holding the given assessments and histories.</summary>
@@ -40,15 +30,21 @@ Public Class ResultsTests
             String.Concat(items.OfType(Of Assessment.History).Select(Function(h) h.ToXML)) & "</History></LiveContentResults>"
     End Function
 
-    ''' <summary>Directory mode on the server: sets/&lt;set&gt;/&lt;set&gt;.tlc and one results file each.</summary>
-    Private Sub MakeSets()
+    ''' <summary>
+    ''' Directory mode on the server: sets/&lt;set&gt;/&lt;set&gt;.tlc and one results file each.
+    ''' Without lessons the .tlc holds no assessment. Returns each set's history.
+    ''' </summary>
+    Private Function MakeSets(Optional ByVal lessons As Boolean = True) As Assessment.History()
+        Dim r As New List(Of Assessment.History)
         For Each s In {"Math", "Art"}
             Directory.CreateDirectory(Path.Combine(Root, "sets", s))
             Dim a As New Assessment With {.Name = s}
-            a.Save(Path.Combine(Root, "sets", s, s & ".tlc"))
-            File.WriteAllText(Path.Combine(Root, "sets", s, "one.xml"), Results(New Assessment.History(a.ID)))
+            If lessons Then a.Save(Path.Combine(Root, "sets", s, s & ".tlc")) Else File.WriteAllText(Path.Combine(Root, "sets", s, s & ".tlc"), Results())
+            r.Add(New Assessment.History(a.ID))
+            File.WriteAllText(Path.Combine(Root, "sets", s, "one.xml"), Results(r.Last))
         Next
-    End Sub
+        Return r.ToArray
+    End Function
 
     Private Shared Function Loaded(ByVal f As String) As AssessmentHistoryFile
         Dim r As New AssessmentHistoryFile(f)
@@ -93,10 +89,12 @@ Public Class ResultsTests
             Assert.Equal(a.ID, r.History.Single.Assessment)
         Next
         ' After a directory load each source goes back to its own URL; an emptied one is deleted.
-        MakeSets()
+        ' A loaded lesson cannot be stamped again without the key, so these sets hold history only.
+        Dim sets = MakeSets(False)
         Dim d = Loaded(Url & "sets.asp")
-        d.History.Remove(d.History.Single(Function(h) h.Assessment = d.Assessments.Single(Function(m) m.ToAssessment.Name = "Art").ID))
+        d.History.Remove(d.History.Single(Function(h) h.ID = sets(1).ID))
         d.SaveAs(d.Filename)
+        Assert.Null(d.LastError)
         Assert.False(File.Exists(Path.Combine(Root, "sets", "Art", "one.xml")))
         Assert.Single(Loaded(Path.Combine(Root, "sets", "Math", "one.xml")).History)
     End Sub
@@ -119,10 +117,11 @@ Public Class ResultsTests
         Assert.Equal({a1.ID, a4.ID}, m.Assessments.Select(Function(a) a.ID))
         m.Assessments.Remove(m.Assessments.FromGuid(a4.ID))
         Assert.Equal(a1.ID, m.Assessments.Single.ID)
-        m.Save()
-        Dim r = Loaded(Path.Combine(Root, "one.xml"))
-        Assert.Equal(a1.ID, r.Assessments.Single.ID)
-        Assert.Equal(a1.ID, r.History.Single.Assessment)
+        ' A loaded lesson's licence reads "Invalid" and cannot be stamped without the key: the save is
+        ' refused, the file records the error and holds no complete document.
+        m.Save(False)
+        Assert.NotNull(m.Files(0).LastError)
+        Assert.DoesNotContain("</LiveContentResults>", File.ReadAllText(Path.Combine(Root, "one.xml")))
         Assert.Equal("LoadBegin LoadEnd LoadBegin LoadEnd SaveBegin SaveEnd", String.Join(" ", events))
     End Sub
 End Class

@@ -551,7 +551,7 @@ Public Class AssessmentHistoryFile
                 End If
             End If
         Catch ex As Exception
-
+            _LastError = ex
         End Try
         d = Nothing
         System.GC.Collect()
