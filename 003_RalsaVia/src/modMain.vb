@@ -25,8 +25,8 @@ Module modMain
                         promptExit = True
                     Else
                         Try
-                            If Directory.Exists(arg.ToLower) Then
-                                javaFolder = arg.ToLower
+                            If Directory.Exists(arg) Then
+                                javaFolder = arg
                             End If
                         Catch
                         End Try

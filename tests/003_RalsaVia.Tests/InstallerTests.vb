@@ -28,13 +28,13 @@ Public Class InstallerTests
 
     <Fact>
     Public Sub QuietInstallWritesEveryResourceIntoEachRuntime()
-        Folder("java", "jre1", "lib", "ext")
-        Folder("java", "jdk1", "jre", "lib", "ext")
+        Folder("Java", "jre1", "lib", "ext")
+        Folder("Java", "jdk1", "jre", "lib", "ext")
         Dim system32 = Folder("windows", "System32")
-        Using p = Start(Path.Combine(Root, "java"), "\q")
+        Using p = Start(Path.Combine(Root, "Java"), "\q")
             Assert.True(p.WaitForExit(60000))
         End Using
-        For Each libFolder In {Path.Combine(Root, "java", "jre1", "lib"), Path.Combine(Root, "java", "jdk1", "jre", "lib")}
+        For Each libFolder In {Path.Combine(Root, "Java", "jre1", "lib"), Path.Combine(Root, "Java", "jdk1", "jre", "lib")}
             Assert.Equal("assistive_technologies=com.sun.java.accessibility.AccessBridge", File.ReadAllText(Path.Combine(libFolder, "accessibility.properties")).Trim())
             Assert.True(File.Exists(Path.Combine(libFolder, "ext", "access-bridge.jar")))
             Assert.True(File.Exists(Path.Combine(libFolder, "ext", "jaccess.jar")))

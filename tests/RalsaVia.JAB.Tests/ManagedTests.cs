@@ -1,3 +1,7 @@
+using System;
+using System.Drawing;
+using System.IO;
+using System.Threading;
 using System.Windows.Forms;
 using RalsaVia.JAB;
 using Xunit;
@@ -89,12 +93,38 @@ namespace RalsaVia.JAB.Tests
         }
 
         [Fact]
-        public void StartLoadsBridgeAndFindsNoJavaWindow()
+        public void StartLoadsBridgeAndLooksUpJavaWindows()
         {
             var m = new Managed();
             Assert.True(Common.Running);
             Assert.False(m.IsJava(1));
             Assert.Null(m.GetRectFromInfo(new Info { name = "OK", role = AccessibleRole.PushButton }, 1));
+            m.UnHook();
+            // Restarted on a bridge that lists two Java windows with an "OK" in each and a click on the first.
+            string file = Path.GetTempFileName();
+            File.WriteAllText(file, "window 7\ncontext 1 0 0 0 400 300 frame|Main|\ncontext 2 1 0 0 400 300 panel||\ncontext 3 2 5 10 80 20 push button|OK|\n" +
+                "window 8\ncontext 4 0 0 0 200 100 dialog|Confirm|\ncontext 5 4 9 9 60 20 push button|OK|\nclick 3\n");
+            Environment.SetEnvironmentVariable("JAB_WINDOWS", file);
+            try
+            {
+                m = new Managed();
+                m.RecordTree = true;
+                var clicked = new ManualResetEvent(false);
+                Info got = null;
+                m.AddHandler(Managed.eHandlerType.MouseClicked, i => { got = i; clicked.Set(); });
+                Assert.True(clicked.WaitOne(10000));
+                Assert.True(m.IsJava(7) && m.IsJava(8));
+                Assert.False(m.IsJava(1));
+                Assert.Equal("Main", got.Parent.Parent.name);
+                Assert.Equal(new Rectangle(5, 10, 80, 20), m.GetRectFromInfo(got, 7));
+                Assert.Null(m.GetRectFromInfo(got, 8));
+            }
+            finally
+            {
+                m.UnHook();
+                Environment.SetEnvironmentVariable("JAB_WINDOWS", null);
+                File.Delete(file);
+            }
         }
     }
 }
