@@ -160,9 +160,9 @@ Public Class EventWorker
                         End If
 
                         ' The next wait is the smallest delay any event asked for in this pass. If
-                        ' one event returns 200, the wait becomes 200 ms instead of 5000. A return
-                        ' of 0 makes the next wait 0 ms, which is an immediate poll.
-                        If nto >= 0 AndAlso nto < nextTimeoutMs Then
+                        ' one event returns 200, the wait becomes 200 ms instead of 5000. A finished
+                        ' event (0 or less) leaves the wait as it is.
+                        If nto > 0 AndAlso nto < nextTimeoutMs Then
                             nextTimeoutMs = nto
                         End If
 
@@ -182,19 +182,15 @@ Public Class EventWorker
                         currentEvent = Nothing
                     End If
                     _wtLock.Lock()
-                    _eventList.AddRange(eventCompletions)
-                    ' Take another event only if the list holds more than the repeats just
-                    ' re-queued. With one repeating event and nothing new, the count is 1, not
-                    ' greater than 1, so the inner loop ends and that event waits for the next
-                    ' wake-up instead of spinning.
-                    If _eventList.Count > eventCompletions.Count Then
+                    ' Repeats are re-queued only after this pass, so they wait for the next
+                    ' wake-up instead of running again at once.
+                    If _eventList.Count > 0 Then
                         currentEvent = _eventList(0)
                         _eventList.RemoveAt(0)
                     Else
                         currentEvent = Nothing
                     End If
                     _wtLock.Unlock()
-                    eventCompletions.Clear()
                 Catch ex As Exception
                     currentEvent = Nothing
                 Finally
@@ -202,9 +198,7 @@ Public Class EventWorker
                 End Try
             Loop
 
-            ' Normally the inner loop has already re-queued and cleared the repeats. This covers
-            ' the exception path, where repeats collected before the failure would otherwise be
-            ' lost.
+            ' The repeats of this pass go back into the list for the next wake-up.
             If _finished Then
             Else
                 _wtLock.Lock()
@@ -436,7 +430,7 @@ Public Class EventWorker
             WaitForCompletion = False
             If Not _posted Then Exit Function
             If _processedEvent Is Nothing Then Exit Function
-            If _processedEvent.WaitOne(iTimeout) Then Exit Function
+            If Not _processedEvent.WaitOne(iTimeout) Then Exit Function
             _pool.ReturnToPool(_processedEvent)
             _processedEvent = Nothing
             WaitForCompletion = True

@@ -32,6 +32,7 @@ void *GetMenu(void *hWnd) { return NULL; }
 int32_t GetMenuItemRect(void *hWnd, void *hMenu, uint32_t uItem, int32_t *lprcItem) { memset(lprcItem, 0, 4 * sizeof(int32_t)); return 0; }
 int32_t GetMenuStringA(void *hMenu, uint32_t uIDItem, char *lpString, int32_t cchMax, uint32_t flags) { if (lpString && cchMax > 0) lpString[0] = 0; return 0; }
 void *GetParent(void *hWnd) { return NULL; }
+void *GetWindow(void *hWnd, uint32_t uCmd) { return NULL; } /* no windows: no child, no next */
 int32_t GetWindowInfo(void *hwnd, void *pwi) { memset(pwi, 0, 60); return 0; } /* WINDOWINFO: 60 bytes */
 int32_t GetWindowTextA(void *hWnd, char *lpString, int32_t nMaxCount) { if (nMaxCount > 0) lpString[0] = 0; return 0; }
 int32_t GetWindowTextLengthA(void *hWnd) { return 0; }

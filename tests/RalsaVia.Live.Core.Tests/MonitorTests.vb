@@ -40,14 +40,15 @@ Public Class MonitorTests
 
     Private Class CountingEvent
         Inherits EventWorker.EventWorkerThreadEvent
-        Public Runs As Integer
-        Public Sub New()
+        Public Runs As New List(Of Date), Limit As Integer
+        Public Sub New(ByVal limit As Integer)
             MyBase.New(0, Nothing)
+            Me.Limit = limit
         End Sub
-        ' Asks to run again after 20 ms twice, then is done.
+        ' Asks to run again after 100 ms until its limit of runs, then is done.
         Public Overrides Function Process(ByVal msg As EventWorker.EventWorkerThreadEvent, Optional ByRef blnShutdown As Boolean = False) As Integer
-            Runs += 1
-            Return If(Runs < 3, 20, 0)
+            Runs.Add(Now)
+            Return If(Runs.Count < Limit, 100, 0)
         End Function
     End Class
 
@@ -98,8 +99,11 @@ Public Class MonitorTests
             Assert.False(citrix)
             Assert.Equal(Rectangle.Empty, m.GetRectFromWI(Nothing, h))
             Assert.True(m.GetRectDelay() > 0)
-            ' A recorded control and its window: two elements.
-            Assert.Equal(2, New WindowInformation With {.Parent = New WindowInformation}.TreeCount)
+            ' A recorded control and its window: two elements. In window mode the window takes the
+            ' control's process.
+            Dim c As New WindowInformation With {.Parent = New WindowInformation, .Bounds = New Rectangle(1, 2, 3, 4), .ProccessName = "notepad.exe", .ProccessDescription = "Notepad"}
+            Assert.Equal(2, c.TreeCount)
+            Assert.Equal("Notepad", c.GetWindowMode2.ProccessDescription)
         End Using
     End Sub
 
@@ -114,6 +118,11 @@ Public Class MonitorTests
             Assert.True(m.IsSameProcess(New Point(5, 5), New WindowInformation With {.ProccessName = "explorer.exe"}))
             Assert.False(m.IsSameProcess(New Point(5, 5), New WindowInformation With {.ProccessName = "notepad.exe"}))
             Assert.Equal("", Monitor.GetExecutablePath(h))
+            ' The player's window icon: none from the window, none from its class.
+            Dim icon As Integer = -1
+            Monitor.SendMessageTimeout(h, &H7F, 0, 0, 2, 1000, icon)
+            Assert.Equal(0, icon)
+            Assert.Equal(0, Monitor.GetClassLong(h, -34))
             m.BringProcessToFront(Process.GetCurrentProcess.ProcessName)
             m.BringWindowToFront(h)
         End Using
@@ -138,14 +147,23 @@ Public Class MonitorTests
     Public Sub Job6_EventWorkerRepeatsEventsAndTerminates()
         Dim w As New EventWorker
         w.StartWorkerThread()
-        Dim e As New CountingEvent
+        Dim other As New CountingEvent(6), e As New CountingEvent(3)
+        w.PostMonitorMessage(other)
         w.PostMonitorMessage(e)
+        ' Still repeating: the wait times out.
+        Assert.False(e.WaitForCompletion(1))
         Dim t = Now
-        While e.Runs < 3 AndAlso Now.Subtract(t).TotalSeconds < 5
+        While other.Runs.Count < 6 AndAlso Now.Subtract(t).TotalSeconds < 5
             Threading.Thread.Sleep(10)
         End While
         Threading.Thread.Sleep(200)
-        Assert.Equal(3, e.Runs)
+        Assert.Equal(3, e.Runs.Count)
+        Assert.Equal(6, other.Runs.Count)
+        ' Sharing passes (and e finishing in one), other still waits its 100 ms each time; only
+        ' its second run may come at once, when the second post wakes the worker again.
+        For i = 2 To 5
+            Assert.InRange(other.Runs(i).Subtract(other.Runs(i - 1)).TotalMilliseconds, 50, 1000)
+        Next
         Assert.True(w.TerminateWorkerThread())
         w.Dispose()
     End Sub

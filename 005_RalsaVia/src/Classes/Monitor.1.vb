@@ -13,14 +13,14 @@ Partial Public Class Monitor
     Private Declare Function GetDesktopWindow Lib "user32" () As Integer
     Private Declare Function GetForegroundWindow Lib "user32" () As Integer
     Private Declare Function SetForegroundWindow Lib "user32" (ByVal hwnd As Integer) As Integer
-    Private Declare Function GetClassName Lib "user32" (ByVal hwnd As Integer, ByVal lpClassName As StringBuilder, ByVal nMaxCount As Integer) As Integer
-    Private Declare Function GetWindowText Lib "user32" (ByVal hwnd As Integer, ByVal lpString As StringBuilder, ByVal cch As Integer) As Integer
-    Private Declare Function GetWindowTextLength Lib "user32" (ByVal hwnd As Integer) As Integer
-    Private Declare Function SendMessage Lib "user32" (ByVal hwnd As Integer, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Integer
-    Private Declare Function SendMessage Lib "user32" (ByVal hwnd As Integer, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As StringBuilder) As Integer
-    Private Declare Function SendMessage Lib "user32" (ByVal hwnd As Integer, ByVal wMsg As Integer, ByVal wParam As Integer, ByRef lParam As RECT) As Integer
-    Public Declare Function SendMessageTimeout Lib "user32" (ByVal hwnd As Integer, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Integer, ByVal fuFlags As Integer, ByVal uTimeout As Integer, ByRef lpdwResult As Integer) As Integer
-    Public Declare Function GetClassLong Lib "user32" (ByVal hwnd As Integer, ByVal nIndex As Integer) As Integer
+    Private Declare Function GetClassName Lib "user32" Alias "GetClassNameA" (ByVal hwnd As Integer, ByVal lpClassName As StringBuilder, ByVal nMaxCount As Integer) As Integer
+    Private Declare Function GetWindowText Lib "user32" Alias "GetWindowTextA" (ByVal hwnd As Integer, ByVal lpString As StringBuilder, ByVal cch As Integer) As Integer
+    Private Declare Function GetWindowTextLength Lib "user32" Alias "GetWindowTextLengthA" (ByVal hwnd As Integer) As Integer
+    Private Declare Function SendMessage Lib "user32" Alias "SendMessageA" (ByVal hwnd As Integer, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Integer
+    Private Declare Function SendMessage Lib "user32" Alias "SendMessageA" (ByVal hwnd As Integer, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As StringBuilder) As Integer
+    Private Declare Function SendMessage Lib "user32" Alias "SendMessageA" (ByVal hwnd As Integer, ByVal wMsg As Integer, ByVal wParam As Integer, ByRef lParam As RECT) As Integer
+    Public Declare Function SendMessageTimeout Lib "user32" Alias "SendMessageTimeoutA" (ByVal hwnd As Integer, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Integer, ByVal fuFlags As Integer, ByVal uTimeout As Integer, ByRef lpdwResult As Integer) As Integer
+    Public Declare Function GetClassLong Lib "user32" Alias "GetClassLongA" (ByVal hwnd As Integer, ByVal nIndex As Integer) As Integer
     Private Declare Function GetWindowThreadProcessId Lib "user32" (ByVal hwnd As Integer, ByRef lpdwProcessId As Integer) As Integer
     Private Declare Function EnumChildWindows Lib "user32" (ByVal hWndParent As Integer, ByVal lpEnumFunc As dEnumChildWindows, ByVal lParam As Integer) As Boolean
     Private Declare Function EnumThreadWindows Lib "user32" (ByVal dwThreadId As Integer, ByVal lpfn As dEnumChildWindows, ByVal lParam As Integer) As Boolean
@@ -30,15 +30,15 @@ Partial Public Class Monitor
     Private Declare Function MapWindowPoints Lib "user32" (ByVal hwndFrom As Integer, ByVal hwndTo As Integer, ByRef lppt As RECT, ByVal cPoints As Integer) As Integer
     Private Declare Function GetMenu Lib "user32" (ByVal hwnd As Integer) As Integer
     Private Declare Function GetMenuItemRect Lib "user32" (ByVal hwnd As Integer, ByVal hMenu As Integer, ByVal uItem As Integer, ByRef lprcItem As RECT) As Boolean
-    Private Declare Function GetMenuString Lib "user32" (ByVal hMenu As Integer, ByVal uIDItem As Integer, ByVal lpString As StringBuilder, ByVal nMaxCount As Integer, ByVal uFlag As Integer) As Integer
-    Private Declare Function SetWindowsHookEx Lib "user32" (ByVal idHook As Integer, ByVal lpfn As dLowLevelMouseProc, ByVal hMod As IntPtr, ByVal dwThreadId As Integer) As Integer
+    Private Declare Function GetMenuString Lib "user32" Alias "GetMenuStringA" (ByVal hMenu As Integer, ByVal uIDItem As Integer, ByVal lpString As StringBuilder, ByVal nMaxCount As Integer, ByVal uFlag As Integer) As Integer
+    Private Declare Function SetWindowsHookEx Lib "user32" Alias "SetWindowsHookExA" (ByVal idHook As Integer, ByVal lpfn As dLowLevelMouseProc, ByVal hMod As IntPtr, ByVal dwThreadId As Integer) As Integer
     Private Declare Function UnhookWindowsHookEx Lib "user32" (ByVal hHook As Integer) As Boolean
     Private Declare Function CallNextHookEx Lib "user32" (ByVal hHook As Integer, ByVal nCode As Integer, ByVal wParam As Integer, ByRef lParam As MSLLHOOKSTRUCT) As Integer
 
     Private Declare Function OpenProcess Lib "kernel32" (ByVal dwDesiredAccess As Integer, ByVal bInheritHandle As Boolean, ByVal dwProcessId As Integer) As IntPtr
     Private Declare Function CloseHandle Lib "kernel32" (ByVal hObject As IntPtr) As Boolean
-    Private Declare Function QueryFullProcessImageName Lib "kernel32" (ByVal hProcess As IntPtr, ByVal dwFlags As Integer, ByVal lpExeName As StringBuilder, ByRef lpdwSize As Integer) As Boolean
-    Private Declare Function QueryDosDevice Lib "kernel32" (ByVal lpDeviceName As String, ByVal lpTargetPath As StringBuilder, ByVal ucchMax As Integer) As Integer
+    Private Declare Function QueryFullProcessImageName Lib "kernel32" Alias "QueryFullProcessImageNameA" (ByVal hProcess As IntPtr, ByVal dwFlags As Integer, ByVal lpExeName As StringBuilder, ByRef lpdwSize As Integer) As Boolean
+    Private Declare Function QueryDosDevice Lib "kernel32" Alias "QueryDosDeviceA" (ByVal lpDeviceName As String, ByVal lpTargetPath As StringBuilder, ByVal ucchMax As Integer) As Integer
     Private Declare Function VirtualAllocEx Lib "kernel32" (ByVal hProcess As IntPtr, ByVal lpAddress As Integer, ByVal dwSize As Integer, ByVal flAllocationType As Integer, ByVal flProtect As Integer) As Integer
     Private Declare Function VirtualFreeEx Lib "kernel32" (ByVal hProcess As IntPtr, ByVal lpAddress As Integer, ByVal dwSize As Integer, ByVal dwFreeType As Integer) As Boolean
     Private Declare Function ReadProcessMemory Lib "kernel32" (ByVal hProcess As IntPtr, ByVal lpBaseAddress As Integer, ByVal lpBuffer As Integer, ByVal nSize As Integer, ByVal lpNumberOfBytesRead As Integer) As Integer
@@ -51,7 +51,7 @@ Partial Public Class Monitor
     Private Declare Function WriteProcessMemory Lib "kernel32" (ByVal hProcess As IntPtr, ByVal lpBaseAddress As Integer, ByRef lpBuffer As TVITEM, ByVal nSize As Integer, ByVal lpNumberOfBytesWritten As Integer) As Integer
     Private Declare Function WriteProcessMemory Lib "kernel32" (ByVal hProcess As IntPtr, ByVal lpBaseAddress As Integer, ByRef lpBuffer As TCITEM, ByVal nSize As Integer, ByVal lpNumberOfBytesWritten As Integer) As Integer
 
-    Private Declare Function GetProcessImageFileName Lib "psapi" (ByVal hProcess As IntPtr, ByVal lpImageFileName As StringBuilder, ByVal nSize As Integer) As Integer
+    Private Declare Function GetProcessImageFileName Lib "psapi" Alias "GetProcessImageFileNameA" (ByVal hProcess As IntPtr, ByVal lpImageFileName As StringBuilder, ByVal nSize As Integer) As Integer
 
     Private Declare Function AccessibleObjectFromWindow Lib "oleacc" (ByVal hwnd As Integer, ByVal dwObjectID As Integer, ByRef riid As Guid, ByRef ppvObject As Accessibility.IAccessible) As Integer
     Private Declare Function AccessibleObjectFromPoint Lib "oleacc" (ByVal x As Integer, ByVal y As Integer, ByRef ppacc As Accessibility.IAccessible, ByRef pvarChild As Object) As Integer

@@ -1015,7 +1015,7 @@ Public Class WindowInformation
             ' This writes into the ancestor object itself, which is shared with every chain that
             ' links to it.
             WorkWindowInformation.ProccessName = Me.ProccessName
-            WorkWindowInformation.ProccessDescription = Me.ProccessName
+            WorkWindowInformation.ProccessDescription = Me.ProccessDescription
         End If
 
         Return WorkWindowInformation
