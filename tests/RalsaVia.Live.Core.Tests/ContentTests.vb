@@ -47,6 +47,11 @@ Public Class ContentTests
         Finally
             server.Stop()
         End Try
+        ' A corrupt payload that fails to parse is kept for the launch log.
+        Dim bad As String = "<Assessment ID=""x""><![CDATA[ not*base64 ]]></Assessment>"
+        File.WriteAllText(Path.Combine(Dir, "bad.tlc"), bad)
+        Assert.ThrowsAny(Of Exception)(Function() Assessment.Load(Path.Combine(Dir, "bad.tlc")))
+        Assert.Equal(bad, Assessment.LastData)
         Dim c As Assessment = a.Clone
         Assert.Equal(a.ID, c.ID)
         Assert.Equal(a.Revision, c.Revision)
@@ -97,12 +102,12 @@ Public Class ContentTests
             f.Controls.AddRange(c)
             f.Show()
             Dim m As Message = Message.Create(c(1).Handle, &H100, New IntPtr(66), IntPtr.Zero)
-            GetType(Action.EditBox).GetMethod("ProcessCmdKey", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(c(1), New Object() {m, Keys.B})
-            Assert.Equal("[B]", c(1).Text)
+            GetType(Action.EditBox).GetMethod("ProcessCmdKey", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(c(1), New Object() {m, Keys.B Or Keys.Shift Or Keys.Alt})
+            Assert.Equal("Shift+Alt+[B]", c(1).Text)
             a.SetEditControls(c)
         End Using
         Assert.Equal(66, k.vk)
-        Assert.False(k.c)
+        Assert.Equal({False, True, True}, {k.c, k.s, k.a})
     End Sub
 
     <Fact>

@@ -26,9 +26,10 @@ Public Class ImageStreamTests
         Assert.True(f2.ComposeBitmap(f1.Bitmap))
         Assert.Equal({eImageStreamFrameType.IFrame, eImageStreamFrameType.PFrame}, {f1.Type, f2.Type})
         Assert.Equal(New Point(2, 2), f2.Cursor)
-        ' GIF keeps 5 bits a channel under Mono, so colours are compared loosely.
-        Assert.True(f1.Bitmap.GetPixel(20, 20).R > 240 AndAlso f1.Bitmap.GetPixel(20, 20).B < 10)
-        Assert.True(f2.Bitmap.GetPixel(1, 1).B > 240 AndAlso f2.Bitmap.GetPixel(1, 1).R < 10)
+        Assert.Equal(Color.Red.ToArgb, f1.Bitmap.GetPixel(20, 20).ToArgb)
+        Assert.Equal(Color.Blue.ToArgb, f2.Bitmap.GetPixel(1, 1).ToArgb)
+        ' An unchanged area of the P-frame shows the previous picture.
+        Assert.Equal(Color.Red.ToArgb, f2.Bitmap.GetPixel(20, 20).ToArgb)
         File.Delete(p)
     End Sub
 End Class

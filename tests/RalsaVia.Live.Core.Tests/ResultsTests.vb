@@ -97,6 +97,9 @@ Public Class ResultsTests
         Assert.Null(d.LastError)
         Assert.False(File.Exists(Path.Combine(Root, "sets", "Art", "one.xml")))
         Assert.Single(Loaded(Path.Combine(Root, "sets", "Math", "one.xml")).History)
+        ' An upload the server refuses is reported.
+        d.SaveAs(Url & "refused.htm")
+        Assert.IsType(Of Net.WebException)(d.LastError)
     End Sub
 
     <Fact>

@@ -48,13 +48,19 @@ Public Class TemplatesTests
 
     <Fact>
     Public Sub FormTemplateSnapshotsAFormAndPaintsItsPreview()
-        Dim tb As New TextBox With {.Name = "answer", .Text = "42", .Location = New Point(5, 5), .Font = New Font(FontFamily.GenericSansSerif, 14)}
+        Dim tb As New TextBox With {.Name = "answer", .Text = "1250.00", .Location = New Point(5, 5), .Font = New Font(FontFamily.GenericSansSerif, 14)}
         Dim cb As New CheckBox With {.Name = "sure", .Checked = True, .Location = New Point(5, 40)}
         Dim ft As New FormTemplate With {.Name = "Quiz", .PreferredSize = New Size(120, 80)}
+        Dim s As SimulationTemplateControl
+        ' The design form is on screen when its controls are taken, so the text box has its text
+        ' selected.
         Using f As New Form
             f.Controls.AddRange({tb, cb})
+            f.Show()
+            Application.DoEvents()
             ft.Controls.Add(New FormTemplateControl(tb))
             ft.Controls.Add(New FormTemplateControl(cb))
+            s = SimulationTemplateControl.FromXML(New SimulationTemplateControl(tb).ToXML)
         End Using
         ft.ScoringStates.Add(5, "half")
         ft.ScoringStates.Add(10, "all")
@@ -62,20 +68,23 @@ Public Class TemplatesTests
         Assert.Equal("Quiz", back.Name)
         Assert.Equal(10, back.MaxScore)
         Dim answer As Control = back.ControlFromID(ft.Controls(0).ID).GetControl()
-        Assert.Equal("42", answer.Text)
+        Assert.Equal("1250.00", answer.Text)
         Assert.Equal(14, answer.Font.Size)
         Assert.True(CType(back.ControlFromID(ft.Controls(1).ID).GetControl(), CheckBox).Checked)
 
+        ' The caller reads Image, which starts drawing it, and reads it again on LoadImageComplete.
         Dim done As New Threading.ManualResetEvent(False)
         Dim loaded As FormTemplate.LoadImageCompleteEventHandler = Sub() done.Set()
         AddHandler FormTemplate.LoadImageComplete, loaded
-        back.LoadImage()
+        Dim started As Image = back.Image
         Assert.True(done.WaitOne(20000))
         RemoveHandler FormTemplate.LoadImageComplete, loaded
-        Assert.Equal(New Size(120, 80), back.Image.Size)
-        Assert.Equal(Color.White.ToArgb, CType(back.Image, Bitmap).GetPixel(110, 75).ToArgb)
+        Dim preview As Bitmap = CType(back.Image, Bitmap)
+        Assert.Equal(New Size(120, 80), preview.Size)
+        Assert.Equal(Color.White.ToArgb, preview.GetPixel(110, 75).ToArgb)
+        ' The text box's text is drawn inside its bounds.
+        Assert.Contains(Enumerable.Range(5, 100).SelectMany(Function(x) Enumerable.Range(5, 25).Select(Function(y) preview.GetPixel(x, y))), Function(p) p.GetBrightness < 0.5)
 
-        Dim s As SimulationTemplateControl = SimulationTemplateControl.FromXML(New SimulationTemplateControl(tb).ToXML)
-        Assert.Equal({"42", "14"}, {s.GetControl().Text, s.GetControl().Font.Size.ToString})
+        Assert.Equal({"1250.00", "14"}, {s.GetControl().Text, s.GetControl().Font.Size.ToString})
     End Sub
 End Class

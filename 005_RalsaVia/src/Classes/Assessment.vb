@@ -248,6 +248,7 @@ Namespace Classes
                 If XDoc Is Nothing AndAlso [Shared].ErrorInfo <> "" Then Throw New Exception([Shared].ErrorInfo)
                 If XDoc Is Nothing Then Throw New Exception("The assessment appears to be corrupt")
 
+                _LastData = Result
                 Load = FromXML(XDoc.OuterXml)
                 Try
                     XDoc.InnerXml = "<a/>"
@@ -989,9 +990,9 @@ Namespace Classes
                 Dim key As New KeyInformation
                 Dim vscan As Integer
                 With key
-                    .c = CBool(GetAsyncKeyState(VK_CONTROL) And &H8000) AndAlso msg.WParam.ToInt32 <> VK_CONTROL
-                    .a = CBool(GetAsyncKeyState(VK_MENU) And &H8000) AndAlso msg.WParam.ToInt32 <> VK_MENU
-                    .s = CBool(GetAsyncKeyState(VK_SHIFT) And &H8000) AndAlso msg.WParam.ToInt32 <> VK_SHIFT
+                    .c = (keyData And Keys.Control) = Keys.Control AndAlso msg.WParam.ToInt32 <> VK_CONTROL
+                    .a = (keyData And Keys.Alt) = Keys.Alt AndAlso msg.WParam.ToInt32 <> VK_MENU
+                    .s = (keyData And Keys.Shift) = Keys.Shift AndAlso msg.WParam.ToInt32 <> VK_SHIFT
                 End With
 
                 Dim code As Short = 0

@@ -658,10 +658,19 @@ Public Class AssessmentHistoryFile
             Catch ex As Exception
                 ' When an .xml target fails, the same content is retried against the .asp, .php
                 ' and .wml names. These retries pass two elements, so no Url or Delete is sent.
+                ' A server holds one of these scripts, so the upload is refused only when all
+                ' three fail.
                 If Filename.ToLower.EndsWith("xml") Then
-                    Save(New Object() {Filename.Substring(0, Filename.Length - 3) & "asp", xml})
-                    Save(New Object() {Filename.Substring(0, Filename.Length - 3) & "php", xml})
-                    Save(New Object() {Filename.Substring(0, Filename.Length - 3) & "wml", xml})
+                    Dim before As Exception = _LastError
+                    Dim refused As Boolean = True
+                    For Each ext As String In {"asp", "php", "wml"}
+                        _LastError = Nothing
+                        Save(New Object() {Filename.Substring(0, Filename.Length - 3) & ext, xml})
+                        refused = refused AndAlso _LastError IsNot Nothing
+                    Next
+                    If Not refused Then _LastError = before
+                Else
+                    _LastError = ex
                 End If
             End Try
         End If

@@ -477,7 +477,7 @@ Public Class ImageStreamFrame
             Dim myImageCodecInfo As ImageCodecInfo
             Dim myEncoderParameter As EncoderParameter
             Dim myEncoderParameters As EncoderParameters
-            myImageCodecInfo = GetEncoderInfo("image/gif")
+            myImageCodecInfo = GetEncoderInfo("image/png")
             myEncoderParameter = New EncoderParameter(Encoder.Quality, 25&)
             myEncoderParameters = New EncoderParameters(1)
             myEncoderParameters.Param(0) = myEncoderParameter

@@ -126,7 +126,6 @@ Namespace Templates
 
                     'combo
                     _Properties.Add("SelectedItem".ToLower)
-                    _Properties.Add("SelectedText".ToLower)
 
                     'textbox
                     _Properties.Add("PasswordChar".ToLower)

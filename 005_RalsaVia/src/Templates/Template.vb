@@ -145,7 +145,6 @@ Namespace Templates
                     _Properties.Add("ErrorImage".ToLower)
                     _Properties.Add("InitialImage".ToLower)
                     _Properties.Add("SelectedItem".ToLower)
-                    _Properties.Add("SelectedText".ToLower)
                     _Properties.Add("PasswordChar".ToLower)
                     _Properties.Add("Size".ToLower)
                     _Properties.Add("Location".ToLower)
