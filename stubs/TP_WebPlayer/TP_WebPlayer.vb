@@ -40,6 +40,8 @@ Public Class TP_WebPlayer
     Private _PreviewShown As Boolean = False
 
     Public Sub New()
+        ' A font of its own: the host's call-out window has a 1 px one.
+        Font = New Font("Segoe UI", 8.25!)
         Dim bNext As New Button With {.Text = "Next"}
         Dim bBack As New Button With {.Text = "Back"}
         AddHandler bNext.Click, Sub() Navigate(_FrameIndex + 1)

@@ -105,7 +105,7 @@ Public Class ClientTests
         Assert.Equal(2, Entries.Count)
         Assert.Contains("crash on the UI thread", Entries(0).InnerText)
         Assert.Contains("crash on a worker thread", Entries(1).InnerText)
-        Assert.NotNull(Entries(1).Attributes("User"))
+        Assert.All(Entries.Cast(Of XmlNode), Sub(e) Assert.Equal(XmlConvert.EncodeName(Environment.UserDomainName & "\" & Environment.UserName), e.Attributes("User").Value))
         Assert.NotEmpty(Entries(1).Attributes("Time").Value)
         Dim Backup = Directory.GetFiles(Path.Combine(Dir, "cfg"), "Backup.xml", SearchOption.AllDirectories).Single()
         Assert.NotNull(Assessment.History.FromXML(File.ReadAllText(Backup)))

@@ -119,6 +119,7 @@ Public Class PlayerTests
         Assert.Contains("<Name>AssessmentPreview_Exiting</Name>", File.ReadAllText(x))
     End Sub
 
+    ''' <summary>Started with quick exit, the toolbar's Close ends the preview without asking.</summary>
     <Fact>
     Public Sub Job5_InProcessPreviewStartsAtTheInstructionAndTellsTheManagerOnExit()
         Dim Dir = NewDir()
@@ -130,21 +131,25 @@ Public Class PlayerTests
     End Sub
 
     ''' <summary>
-    ''' A text call-out drawn from its RTF at grid position 8 (bottom right); then one anchored to a
-    ''' control that is not found, which ends up above the toolbar.
+    ''' A text call-out drawn from its RTF at grid position 8 (bottom right), with the toolbar's list
+    ''' of the step's instructions; then one anchored to a control that is not found, which ends up
+    ''' above the toolbar; then an HTML one.
     ''' </summary>
     <Fact>
     Public Sub Job6_InstructionShowsAsCalloutOnTheGridOrAtItsControl()
         Dim Dir = NewDir()
-        Dim i0 = Text(0), i1 = Text(0)
+        Dim i0 = Text(0), i1 = Text(0), i2 = Text(0)
         i0.InstructionOptions.Location = 8
         i1.InstructionOptions.LocationControl = Wi("Missing")
-        Tlc(Dir, i0, i1)
+        i2.Data = {"HTML", "{\rtf1 <b>Instruction</b>}"}
+        Tlc(Dir, i0, i1, i2)
         Dim Ended As Boolean
         Dim Output = Play("callout", Dir, """" & Path.Combine(Dir, "Content.tlc") & """", Ended)
         Dim wa = Screen.PrimaryScreen.WorkingArea
         Assert.Contains("grid {X=" & (wa.Right - 20) & ",Y=" & (wa.Bottom - 30) & "} text True", Output)
+        Assert.Contains("listed 3, readable True", Output)
         Assert.Contains("above the toolbar True, centred True", Output)
+        Assert.Contains("html True", Output)
     End Sub
 
 #Region " Driver scenarios (run in the child process) "
@@ -185,23 +190,29 @@ Public Class PlayerTests
                 Dim h As Form = Member(Child(c), "_Highlight")
                 Steps.Enqueue(Sub()
                                   Console.WriteLine("grid " & New Point(h.Right, h.Bottom).ToString & " text " & (Member(Member(h, "Child"), "_RTFi").Height >= 10))
-                                  GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Member(Child(c), "_Buttons")(1), {EventArgs.Empty})
+                                  Press(c, "Instructions")
+                                  Dim l As ListBox = Member(Child(c), "_InstructionList")
+                                  Console.WriteLine("listed " & l.Items.Count & ", readable " & (l.Font.Height >= 10))
+                                  Press(c, "Next")
                               End Sub)
                 For n = 1 To 20
                     Steps.Enqueue(Sub()
                                       Dim tb As Form = Child(c).Toolbar
                                       If h.Visible AndAlso h.Bottom = tb.Top OrElse Steps.Count = 0 Then
                                           Console.WriteLine("above the toolbar " & (h.Bottom = tb.Top) & ", centred " & (Math.Abs(h.Left + h.Width \ 2 - tb.Left - tb.Width \ 2) <= 1))
+                                          Steps.Clear()
+                                          Press(c, "Next")
+                                          Console.WriteLine("html " & CType(Member(Member(h, "Child"), "webMessage"), Control).Visible)
                                           c.Exit()
                                       End If
                                   End Sub)
                 Next
             Case "preview"
                 Dim a = Assessment.Load(Environment.GetCommandLineArgs()(2))
-                c = New Client(a, New AuthoringTool, 1, False, -1)
+                c = New Client(a, New AuthoringTool, 1, True, -1)
                 Steps.Enqueue(Sub()
                                   Console.WriteLine("instruction " & a.Instructions.IndexOf(Child(c).CurrentInstruction))
-                                  c._ToolTipForm.StopAssessment(True)
+                                  Press(c, "Close")
                               End Sub)
         End Select
         If c Is Nothing Then c = New Client()
@@ -215,6 +226,12 @@ Public Class PlayerTests
     Private Shared Function Child(ByVal c As Client) As Object
         Return Member(c._ToolTipForm, "_AssessmentChild")
     End Function
+
+    ''' <summary>Clicks the toolbar's button of that name.</summary>
+    Private Shared Sub Press(ByVal c As Client, ByVal Name As String)
+        Dim b = CType(Member(Child(c), "_Buttons"), List(Of ClientButton)).Single(Function(x) CStr(x.Tag) = Name)
+        GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(b, {EventArgs.Empty})
+    End Sub
 
     ''' <summary>The in-process preview's host: the player calls its private method by name on exit.</summary>
     Private Class AuthoringTool

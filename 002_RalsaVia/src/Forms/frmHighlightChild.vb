@@ -328,7 +328,12 @@ Partial Public Class frmHighlightChild
             webMessage.Navigate(New Uri("about:blank"))
             Dim do_rtb As New Windows.Forms.RichTextBox
             do_rtb.Rtf = data(1)
-            webMessage.Document.Write(do_rtb.Text)
+            If webMessage.Document IsNot Nothing Then
+                webMessage.Document.Write(do_rtb.Text)
+            Else
+                ' A browser without an engine (Mono's) gives no Document: the HTML goes in as its text.
+                webMessage.DocumentText = do_rtb.Text
+            End If
             webMessage.Show()
             webMessage.BringToFront()
         End If

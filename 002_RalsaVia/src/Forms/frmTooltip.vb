@@ -261,7 +261,7 @@ Namespace Forms
                 _Toolbar = New frmToolbar With {.Border = New Padding(8, 8, 8, 8), .CornerSize = 10, .AutoNaivgateLabel = "%"}
                 _ToolbarTooltip = New frmToolbarTooltip
                 _Gallery = New frmToolbarGallery With {.Size = New Size(220, 160)}
-                _InstructionList = New ListBox With {.Dock = DockStyle.Fill, .BorderStyle = Windows.Forms.BorderStyle.None, .BackColor = _Gallery.Child.BackColor, .ForeColor = Color.White}
+                _InstructionList = New ListBox With {.Dock = DockStyle.Fill, .BorderStyle = Windows.Forms.BorderStyle.None, .BackColor = _Gallery.Child.BackColor, .ForeColor = Color.White, .Font = _Gallery.Font}
                 _Gallery.Child.Controls.Add(_InstructionList)
                 For Each Name As String In {"Previous", "Next", "Pause", "Close", "Instructions"}
                     Dim b As New ClientButton With {.Size = New Size(30, 30), .Tag = Name, .PaintHandler = AddressOf Button_Paint}
@@ -316,7 +316,7 @@ Namespace Forms
                 p.Dispose()
             End Sub
 
-            ''' <summary>Close asks as the tray's Exit does.</summary>
+            ''' <summary>Close asks as the tray's Exit does; a preview started with quick exit ends at once.</summary>
             Private Sub Button_Click(ByVal sender As Object, ByVal e As EventArgs)
                 Dim m As AssessmentManager = _Manager
                 If m Is Nothing Then Exit Sub
@@ -329,7 +329,8 @@ Namespace Forms
                         b.Checked = (m.Mode = AssessmentManager.eMode.Paused)
                         _tmrProgress.Enabled = (m.AutoAdvanceIn > 0)
                         b.Refresh()
-                    Case "Close" : Client.cmsNotify.Items("tsmiExit").PerformClick()
+                    Case "Close"
+                        If _Parent._Client._AssessmentPreviewQuickExit Then _Parent.StopAssessment(True) Else Client.cmsNotify.Items("tsmiExit").PerformClick()
                     Case Else
                         _InstructionList.Items.Clear()
                         For Each i As Assessment.Instruction In m.CurrentInstructions
