@@ -3,7 +3,9 @@
 '   command=GetParam&session_id=S            answers error=0 and aicc_data= the learner's data
 '   command=PutParam&session_id=S&aicc_data=D  stores D (Puts) and answers error=0
 '   command=ExitAU&session_id=S              ends the session and answers error=0
-' An unknown or ended session answers error=3, an unknown command error=1 (HACP's codes).
+' An unknown or ended session answers error=3, an unknown command error=1 (HACP's codes). Each
+' command is printed with its answer, and a PutParam with the data it stored. Paths under /scorm/
+' are the learner's browser with the LMS's SCORM API (see Scorm.vb).
 Imports System.Threading
 Imports System.Web
 
@@ -20,12 +22,25 @@ Public Class Server
 
     Private _Listener As New HttpListener
     Public ReadOnly Sessions As New Dictionary(Of String, Session)(StringComparer.OrdinalIgnoreCase)
+    Public ReadOnly ScormSessions As New List(Of ScormSession)
     Public ReadOnly Url As String
 
     Public Sub New(ByVal Port As Integer)
         Url = "http://127.0.0.1:" & Port & "/aicc/"
         _Listener.Prefixes.Add("http://127.0.0.1:" & Port & "/")
     End Sub
+
+    ''' <summary>
+    ''' Opens the learner's browser for a SCORM session (Version "1.2" or "2004") whose content's
+    ''' launch page is LaunchUrl, with the learner's cmi data, and returns the session.
+    ''' </summary>
+    Public Function AddScormSession(ByVal Version As String, ByVal LaunchUrl As String, ByVal Learner As IDictionary(Of String, String)) As ScormSession
+        SyncLock ScormSessions
+            Dim s As New ScormSession(Guid.NewGuid.ToString("N"), Version, LaunchUrl, Learner, &H10010 + 4 * ScormSessions.Count)
+            ScormSessions.Add(s)
+            Return s
+        End SyncLock
+    End Function
 
     ''' <summary>Makes a session for the learner's data (AICC text) and returns its id.</summary>
     Public Function AddSession(ByVal Learner As String) As String
@@ -56,8 +71,14 @@ Public Class Server
                 Exit While
             End Try
             Dim form = HttpUtility.ParseQueryString(New StreamReader(c.Request.InputStream).ReadToEnd)
-            Dim reply As String = Answer(form)
-            Console.WriteLine(form("command") & " " & form("session_id") & ": " & reply.Split(ChrW(13))(0))
+            Dim reply As String
+            If c.Request.Url.AbsolutePath.StartsWith("/scorm/") Then
+                reply = ScormAnswer(c.Request.Url.AbsolutePath, form)
+            Else
+                reply = Answer(form)
+                Console.WriteLine(form("command") & " " & form("session_id") & ": " & reply.Split(ChrW(13))(0))
+                If reply.StartsWith("error=0") AndAlso If(form("command"), "").ToLower = "putparam" Then Console.WriteLine(form("aicc_data"))
+            End If
             Dim b As Byte() = System.Text.Encoding.UTF8.GetBytes(reply)
             Try
                 c.Response.ContentType = "text/plain"
@@ -86,5 +107,16 @@ Public Class Server
             End Select
         End SyncLock
         Return "error=0" & vbCrLf & "error_text=Successful" & vbCrLf
+    End Function
+
+    Private Function ScormAnswer(ByVal Path As String, ByVal form As Specialized.NameValueCollection) As String
+        Dim Answer As String = ""
+        SyncLock ScormSessions
+            For Each s As ScormSession In ScormSessions
+                If Path = "/scorm/windows" AndAlso s.State <> ScormSession.eState.Terminated Then Answer &= s.Windows(Url.Replace("/aicc/", "/scorm/lms/" & s.Id))
+                If Path = "/scorm/api" AndAlso s.Id = form("session_id") Then Return s.Call(form("command"), If(form("name"), ""), If(form("value"), ""))
+            Next
+        End SyncLock
+        Return Answer
     End Function
 End Class

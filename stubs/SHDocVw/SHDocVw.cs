@@ -1,49 +1,67 @@
 // Stand-in for the Internet Explorer interop assemblies Interop.SHDocVw (ShellWindows, the open
 // browser windows) and Microsoft.mshtml (their documents, frames and windows). Internet Explorer
-// is a host program that is not here: these are in-memory windows with only the members 002's
-// AssesssmentTrackingSCORM calls. A page's script globals API and API_1484_11 are fields of its
-// window, where an LMS (a test) puts an Lms.ScormApi12 or Lms.ScormApi2004 (see Lms.cs). No script
+// is a host program that is not here: the windows are those of the learner's browser that the LMS
+// stand-in stubs/AiccLms holds, read from it when the environment variable SCORM_LMS names its
+// address (http://127.0.0.1:PORT/), with only the members 002's AssesssmentTrackingSCORM calls.
+// With nothing named, no window is open. A page's script globals API and API_1484_11 are fields of
+// its window, holding an Lms.ScormApi that forwards each call to the LMS (see Lms.cs). No script
 // engine runs here: setTimeout only keeps the script it is given.
+using System;
 using System.Collections;
 using System.Collections.Generic;
+using System.Net;
 
 namespace SHDocVw
 {
-    /// <summary>The Internet Explorer windows open now, in the order they were opened.</summary>
+    /// <summary>The Internet Explorer windows open now, as the LMS stand-in lists them.</summary>
     public class ShellWindows : IEnumerable
     {
-        internal static readonly List<InternetExplorer> Open = new List<InternetExplorer>();
-
         public IEnumerator GetEnumerator()
         {
-            lock (Open) return new List<InternetExplorer>(Open).GetEnumerator();
+            var open = new List<InternetExplorer>();
+            var lms = Environment.GetEnvironmentVariable("SCORM_LMS");
+            if (string.IsNullOrEmpty(lms)) return open.GetEnumerator();
+            string list;
+            using (var c = new WebClient { Proxy = null }) list = c.DownloadString(new Uri(new Uri(lms), "scorm/windows"));
+            // One window a line: id, url, parent frame's id, opener's id, API object's name, session.
+            var windows = new Dictionary<string, mshtml.HTMLWindow2Class>();
+            var lines = new List<string[]>();
+            foreach (var l in list.Split('\n'))
+            {
+                var f = l.Split('\t');
+                if (f.Length < 6) continue;
+                mshtml.HTMLDocumentClass d;
+                if (f[2] == "")
+                {
+                    var ie = new InternetExplorer(int.Parse(f[0]), new mshtml.HTMLDocumentClass(f[1], null));
+                    open.Add(ie);
+                    d = (mshtml.HTMLDocumentClass)ie.Document;
+                }
+                else d = ((mshtml.HTMLDocumentClass)windows[f[2]].document).AddFrame(f[1]);
+                var w = windows[f[0]] = (mshtml.HTMLWindow2Class)d.parentWindow;
+                if (f[4] == "API") w.API = new Lms.ScormApi(lms, f[5]);
+                if (f[4] == "API_1484_11") w.API_1484_11 = new Lms.ScormApi(lms, f[5]);
+                lines.Add(f);
+            }
+            foreach (var f in lines)
+                if (f[3] != "") windows[f[0]].opener = windows[f[3]];
+            return open.GetEnumerator();
         }
     }
 
-    /// <summary>One browser window: opened by New, closed by Quit.</summary>
+    /// <summary>One browser window.</summary>
     public class InternetExplorer
     {
-        private static int _NextHWND = 0x10010;
-
-        public InternetExplorer()
+        internal InternetExplorer(int hwnd, object document)
         {
-            lock (ShellWindows.Open) { HWND = _NextHWND += 2; ShellWindows.Open.Add(this); }
+            HWND = hwnd;
+            Document = document;
         }
 
         public string FullName => @"C:\Program Files\Internet Explorer\iexplore.exe";
         public int HWND { get; }
         /// <summary>The mshtml.HTMLDocumentClass of the page shown.</summary>
-        public object Document { get; private set; }
-
-        public void Navigate(string URL)
-        {
-            Document = new mshtml.HTMLDocumentClass(URL, null);
-        }
-
-        public void Quit()
-        {
-            lock (ShellWindows.Open) ShellWindows.Open.Remove(this);
-        }
+        public object Document { get; }
     }
 }
 
@@ -88,7 +106,7 @@ namespace mshtml
         private readonly Dictionary<string, HTMLElement> _Elements = new Dictionary<string, HTMLElement>();
         private readonly HTMLWindow2Class _Window;
 
-        public HTMLDocumentClass(string url, HTMLWindow2Class parent)
+        internal HTMLDocumentClass(string url, HTMLWindow2Class parent)
         {
             this.url = url;
             _Window = new HTMLWindow2Class(this, parent);
@@ -99,7 +117,7 @@ namespace mshtml
         public IHTMLWindow2 parentWindow => _Window;
 
         /// <summary>Adds a frame showing url to this page and returns its document.</summary>
-        public HTMLDocumentClass AddFrame(string url)
+        internal HTMLDocumentClass AddFrame(string url)
         {
             var d = new HTMLDocumentClass(url, _Window);
             frames.Windows.Add(d._Window);
@@ -132,7 +150,7 @@ namespace mshtml
         public readonly List<string> Timeouts = new List<string>();
         private readonly HTMLWindow2Class _Parent;
 
-        public HTMLWindow2Class(IHTMLDocument2 document, HTMLWindow2Class parent)
+        internal HTMLWindow2Class(IHTMLDocument2 document, HTMLWindow2Class parent)
         {
             this.document = document;
             _Parent = parent;

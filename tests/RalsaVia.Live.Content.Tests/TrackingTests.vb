@@ -3,8 +3,8 @@ Imports Xunit
 
 ''' <summary>
 ''' 002 part 3 (issue 10): LMS tracking of content launched from an LMS, through the player's
-''' AssessmentManager; one test per job. The LMS is stubs/AiccLms (AICC) or an API object in a
-''' stubs/SHDocVw browser window (SCORM).
+''' AssessmentManager; one test per job. The LMS is stubs/AiccLms: AICC, or SCORM through the browser
+''' windows it holds, which stubs/SHDocVw shows the player (started as a user does).
 ''' </summary>
 <Collection("Forms")>
 Public Class TrackingTests
@@ -34,8 +34,40 @@ Public Class TrackingTests
         l.Stop()
     End Function
 
-    Private Shared Function Window(ByVal ie As SHDocVw.InternetExplorer) As mshtml.HTMLWindow2Class
-        Return CType(ie.Document, mshtml.IHTMLDocument2).parentWindow
+    ''' <summary>
+    ''' Saves content of one step (one click worth 8, of 10) in Mode in a new folder; its one
+    ''' instruction moves on by itself after 2 seconds, so with no click the run ends there, the
+    ''' instruction seen and the step not done.
+    ''' </summary>
+    Private Shared Function Content(ByVal Mode As AssessmentTracking.eMode) As String
+        Dim a As New Assessment With {.MaximumScore = 10}
+        a.Tracking.TrackingMode = Mode
+        Dim s As New Assessment.Step
+        s.Actions.Add(New Assessment.Action(Assessment.Action.eType.Click) With {.Score = 8})
+        a.Steps.Add(s)
+        Dim i As New Assessment.Instruction({"Text", "{\rtf1 Wait.}"}) With {.Position = 0, .SectionTimer = 2}
+        i.InstructionOptions.Size = New Drawing.Size(200, 60)
+        a.Instructions.Add(i)
+        Content = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName(), "Content.tlc")
+        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(Content))
+        Assert.True(a.Save(Content))
+    End Function
+
+    ''' <summary>
+    ''' Starts the player as a user does, /a naming Content, with SCORM_LMS naming Lms, and waits
+    ''' for it to end by itself; returns the seconds it ran.
+    ''' </summary>
+    Private Shared Function RunPlayer(ByVal Content As String, ByVal Lms As String) As Double
+        Dim psi As New ProcessStartInfo("mono", """" & GetType(Client).Assembly.Location & """ /a \""" & Content & "\""") With {.UseShellExecute = False}
+        psi.EnvironmentVariables("SCORM_LMS") = Lms
+        psi.EnvironmentVariables("XDG_CONFIG_HOME") = IO.Path.Combine(IO.Path.GetDirectoryName(Content), "cfg")
+        Dim w = Stopwatch.StartNew()
+        Using p = Process.Start(psi)
+            Dim Ended = p.WaitForExit(60000)
+            If Not Ended Then p.Kill()
+            Assert.True(Ended)
+        End Using
+        Return w.Elapsed.TotalSeconds
     End Function
 
     <Fact>
@@ -56,48 +88,44 @@ Public Class TrackingTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Issue 16: two learners, each in the LMS's browser (stubs/AiccLms) with the content as a frame
+    ''' of the LMS page; each starts the player on it: a completed lesson, then a failed quiz.
+    ''' </summary>
     <Fact>
-    Public Sub Job2_Scorm12FindsApiAboveTheContentFrameSetsCommitsAndFinishes()
-        Dim Url = "http://127.0.0.1/lms/content12.htm"
-        Dim Api As New Lms.ScormApi12(New Dictionary(Of String, String) From {{"cmi.core.student_name", "Doe, Jo"}, {"cmi.core.lesson_mode", "normal"}, {"cmi.core.credit", "credit"}, {"cmi.student_data.mastery_score", "90"}})
-        Dim ie As New SHDocVw.InternetExplorer
+    Public Sub Job2_Scorm12FromThePlayersStartStoresEachLearnersStatusScoreAndTime()
+        Dim Server As New AiccLms.Server(FreePort())
+        Dim Lesson = Server.AddScormSession("1.2", Content(AssessmentTracking.eMode.Lesson), New Dictionary(Of String, String) From {{"cmi.core.student_name", "Doe, Jo"}, {"cmi.core.lesson_mode", "normal"}, {"cmi.core.credit", "credit"}})
+        Dim Quiz = Server.AddScormSession("1.2", Content(AssessmentTracking.eMode.Quiz), New Dictionary(Of String, String) From {{"cmi.core.student_name", "Roe, Al"}, {"cmi.student_data.mastery_score", "90"}})
+        Server.Start()
         Try
-            ie.Navigate("http://127.0.0.1/lms/player.htm")
-            Dim Top As mshtml.HTMLDocumentClass = ie.Document
-            Top.AddFrame("http://127.0.0.1/lms/menu.htm")
-            Dim Content = Top.AddFrame(Url)
-            Window(ie).API = Api
-            Dim t = Assert.IsType(Of AssesssmentTrackingSCORM)(Play(Url, AssessmentTracking.eMode.Quiz).Tracking)
-            Assert.Equal("Doe, Jo", t.InitialData.student_name)
-            Assert.Equal("failed", Api.Stored("cmi.core.lesson_status"))
-            Assert.Equal("80", Api.Stored("cmi.core.score.raw"))
-            Assert.Matches("^00:00:\d\d$", Api.Stored("cmi.core.session_time"))
-            Assert.Equal(Lms.ScormSession.eState.Terminated, Api.State)
-            Assert.Contains("Ended", Content.getElementById("c").innerHTML)
+            For Each s In {Lesson, Quiz}
+                Dim Seconds = RunPlayer(s.LaunchUrl, Server.Url.Replace("aicc/", ""))
+                Assert.Equal(AiccLms.ScormSession.eState.Terminated, s.State)
+                Assert.InRange(TimeSpan.Parse(s.Stored("cmi.core.session_time")).TotalSeconds, 2, Seconds)
+            Next
+            Assert.Equal({"completed", "100"}, {Lesson.Stored("cmi.core.lesson_status"), Lesson.Stored("cmi.core.score.raw")})
+            Assert.Equal({"failed", "0"}, {Quiz.Stored("cmi.core.lesson_status"), Quiz.Stored("cmi.core.score.raw")})
         Finally
-            ie.Quit()
+            Server.Stop()
         End Try
     End Sub
 
+    ''' <summary>Issue 16: SCORM 2004, the content in a pop-up window the LMS page opened.</summary>
     <Fact>
-    Public Sub Job3_Scorm2004FindsApiOnTheOpenerSetsCommitsAndTerminates()
-        Dim Url = "http://127.0.0.1/lms/content2004.htm"
-        Dim Api As New Lms.ScormApi2004(New Dictionary(Of String, String) From {{"cmi.learner_name", "Doe, Jo"}, {"cmi.mode", "normal"}, {"cmi.credit", "credit"}})
-        Dim Popup As New SHDocVw.InternetExplorer, Course As New SHDocVw.InternetExplorer
+    Public Sub Job3_Scorm2004FromThePlayersStartStoresCompletionSuccessScoreTimeAndTerminates()
+        Dim Server As New AiccLms.Server(FreePort())
+        Dim Quiz = Server.AddScormSession("2004", Content(AssessmentTracking.eMode.Quiz), New Dictionary(Of String, String) From {{"cmi.learner_name", "Doe, Jo"}, {"cmi.mode", "normal"}, {"cmi.credit", "credit"}})
+        Server.Start()
         Try
-            Popup.Navigate(Url)
-            Course.Navigate("http://127.0.0.1/lms/course.htm")
-            Window(Course).API_1484_11 = Api
-            Window(Popup).opener = Window(Course)
-            Dim t = Assert.IsType(Of AssesssmentTrackingSCORM)(Play(Url, AssessmentTracking.eMode.Lesson).Tracking)
-            Assert.Equal("Doe, Jo", t.InitialData.student_name)
-            Assert.Equal("completed", Api.Stored("cmi.completion_status"))
-            Assert.Equal("1.00", Api.Stored("cmi.progress_measure"))
-            Assert.Matches("^PT(\d+M)?\d+S$", Api.Stored("cmi.session_time"))
-            Assert.Equal(Lms.ScormSession.eState.Terminated, Api.State)
+            Dim Seconds = RunPlayer(Quiz.LaunchUrl, Server.Url.Replace("aicc/", ""))
+            Assert.Equal("completed", Quiz.Stored("cmi.completion_status"))
+            Assert.Equal("failed", Quiz.Stored("cmi.success_status"))
+            Assert.Equal("0.00", Quiz.Stored("cmi.score.scaled"))
+            Assert.InRange(Xml.XmlConvert.ToTimeSpan(Quiz.Stored("cmi.session_time")).TotalSeconds, 2, Seconds)
+            Assert.Equal(AiccLms.ScormSession.eState.Terminated, Quiz.State)
         Finally
-            Popup.Quit()
-            Course.Quit()
+            Server.Stop()
         End Try
     End Sub
 
@@ -108,5 +136,14 @@ Public Class TrackingTests
         Assert.Equal(80.0, m.Tracking.Score)
         Dim t = AssesssmentTrackingManager.GetCompatibleType("http://127.0.0.1/c.html?aicc_sid=1&aicc_url=http://127.0.0.1:" & FreePort() & "/aicc/")
         Assert.Equal(GetType(AssesssmentTrackingManager), t.GetType())
+    End Sub
+
+    ''' <summary>Issue 16: SCORM_LMS names a stand-in that is not running: the run plays to its end untracked.</summary>
+    <Fact>
+    Public Sub Job5_ScormLmsNamedButNotRunningPlaysUntracked()
+        Dim Lesson = Content(AssessmentTracking.eMode.Lesson)
+        RunPlayer(Lesson, "http://127.0.0.1:" & FreePort() & "/")
+        Dim Backup = IO.Directory.GetFiles(IO.Path.Combine(IO.Path.GetDirectoryName(Lesson), "cfg"), "Backup.xml", IO.SearchOption.AllDirectories).Single()
+        Assert.Equal(Assessment.History.HistoryItem.eHistoryType.Completed, Assessment.History.FromXML(IO.File.ReadAllText(Backup)).Last().Type)
     End Sub
 End Class

@@ -86,7 +86,7 @@ Namespace Classes
                     End If
                 End If
                 ' Pass keeps its inherited value unless the LMS supplies a positive mastery score.
-                If CDbl(Me.InitialData.score) > 0 Then
+                If Me.InitialData.score <> "" AndAlso CDbl(Me.InitialData.score) > 0 Then
                     Me.Pass = CDbl(Me.InitialData.score)
                 End If
                 ' Live is False only when lesson_mode is non-empty, does not start with "n", and
