@@ -15,13 +15,13 @@ Public Module Program
                 Console.WriteLine("SCORM " & args(1) & " session " & s.AddScormSession(args(1), args(n), ScormSession.ReadLearner(args(n + 1))).Id & " launches " & args(n))
             Next
             s.Start()
-            Console.WriteLine("SCORM LMS on http://127.0.0.1:" & port & "/: start the player with SCORM_LMS=http://127.0.0.1:" & port & "/")
-            Threading.Thread.Sleep(Threading.Timeout.Infinite)
+            Console.WriteLine("SCORM LMS on " & s.Root & ": start the player with SCORM_LMS=" & s.Root)
+        Else
+            Dim learner As String = If(args.Length > 1, File.ReadAllText(args(1)), "[Core]" & vbCrLf & "Student_ID=learner" & vbCrLf & "Student_Name=Learner" & vbCrLf & "Lesson_Mode=Normal" & vbCrLf & "Credit=Credit" & vbCrLf)
+            Dim sid As String = s.AddSession(learner)
+            s.Start()
+            Console.WriteLine("AICC LMS on " & s.Url & ": launch with aicc_sid=" & sid & "&aicc_url=" & Uri.EscapeDataString(s.Url))
         End If
-        Dim learner As String = If(args.Length > 1, File.ReadAllText(args(1)), "[Core]" & vbCrLf & "Student_ID=learner" & vbCrLf & "Student_Name=Learner" & vbCrLf & "Lesson_Mode=Normal" & vbCrLf & "Credit=Credit" & vbCrLf)
-        Dim sid As String = s.AddSession(learner)
-        s.Start()
-        Console.WriteLine("AICC LMS on " & s.Url & ": launch with aicc_sid=" & sid & "&aicc_url=" & Uri.EscapeDataString(s.Url))
         Threading.Thread.Sleep(Threading.Timeout.Infinite)
     End Sub
 End Module

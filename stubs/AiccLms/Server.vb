@@ -23,11 +23,13 @@ Public Class Server
     Private _Listener As New HttpListener
     Public ReadOnly Sessions As New Dictionary(Of String, Session)(StringComparer.OrdinalIgnoreCase)
     Public ReadOnly ScormSessions As New List(Of ScormSession)
-    Public ReadOnly Url As String
+    ''' <summary>The server's address; the AICC service is under it, at Url.</summary>
+    Public ReadOnly Root, Url As String
 
     Public Sub New(ByVal Port As Integer)
-        Url = "http://127.0.0.1:" & Port & "/aicc/"
-        _Listener.Prefixes.Add("http://127.0.0.1:" & Port & "/")
+        Root = "http://127.0.0.1:" & Port & "/"
+        Url = Root & "aicc/"
+        _Listener.Prefixes.Add(Root)
     End Sub
 
     ''' <summary>
@@ -113,7 +115,7 @@ Public Class Server
         Dim Answer As String = ""
         SyncLock ScormSessions
             For Each s As ScormSession In ScormSessions
-                If Path = "/scorm/windows" AndAlso s.State <> ScormSession.eState.Terminated Then Answer &= s.Windows(Url.Replace("/aicc/", "/scorm/lms/" & s.Id))
+                If Path = "/scorm/windows" AndAlso s.State <> ScormSession.eState.Terminated Then Answer &= s.Windows(Root & "scorm/lms/" & s.Id)
                 If Path = "/scorm/api" AndAlso s.Id = form("session_id") Then Return s.Call(form("command"), If(form("name"), ""), If(form("value"), ""))
             Next
         End SyncLock

@@ -100,7 +100,7 @@ Public Class TrackingTests
         Server.Start()
         Try
             For Each s In {Lesson, Quiz}
-                Dim Seconds = RunPlayer(s.LaunchUrl, Server.Url.Replace("aicc/", ""))
+                Dim Seconds = RunPlayer(s.LaunchUrl, Server.Root)
                 Assert.Equal(AiccLms.ScormSession.eState.Terminated, s.State)
                 Assert.InRange(TimeSpan.Parse(s.Stored("cmi.core.session_time")).TotalSeconds, 2, Seconds)
             Next
@@ -118,7 +118,7 @@ Public Class TrackingTests
         Dim Quiz = Server.AddScormSession("2004", Content(AssessmentTracking.eMode.Quiz), New Dictionary(Of String, String) From {{"cmi.learner_name", "Doe, Jo"}, {"cmi.mode", "normal"}, {"cmi.credit", "credit"}})
         Server.Start()
         Try
-            Dim Seconds = RunPlayer(Quiz.LaunchUrl, Server.Url.Replace("aicc/", ""))
+            Dim Seconds = RunPlayer(Quiz.LaunchUrl, Server.Root)
             Assert.Equal("completed", Quiz.Stored("cmi.completion_status"))
             Assert.Equal("failed", Quiz.Stored("cmi.success_status"))
             Assert.Equal("0.00", Quiz.Stored("cmi.score.scaled"))
