@@ -80,9 +80,15 @@ Public Class AssessmentManagerTests
         File.WriteAllText(x, "<lesson id=""L1"" name=""Lesson"" width=""300"" height=""200""><frame id=""F1"">One</frame></lesson>")
         Dim a As New Assessment
         a.Instructions.Add(New Assessment.Instruction({"TutorAuthor NG Content", "<url>" & x & "</url>"}))
+        a.Instructions.Add(New Assessment.Instruction({"TutorAuthor NG Content", "<url>" & x & ".missing</url>"}))
         Dim h As Object = Create("RalsaVia.Forms.frmHighlight", Nothing, New AssessmentManager(a))
+        Dim Shown = Function() CType(h.Child, Form).Controls.Cast(Of Control).Where(Function(c) TypeOf c Is Label OrElse c.GetType.Name = "TP_WebPlayer")
+        ' A lesson that can't be loaded shows only its message, and the next lesson only itself.
         h.Child.ShowInstruction(a.Instructions(0))
-        Dim p As Control = CType(h.Child, Form).Controls.Cast(Of Control).Single(Function(c) c.GetType.Name = "TP_WebPlayer")
+        h.Child.ShowInstruction(a.Instructions(1))
+        Assert.StartsWith("Could not load", CType(Shown().Single, Label).Text)
+        h.Child.ShowInstruction(a.Instructions(0))
+        Dim p As Control = Shown().Single
         Assert.Equal(New Drawing.Size(300, 200), CType(Member(h.Child, "_TANGSize"), Drawing.Size))
         ' Next on the last frame moves to the assessment: the host ends the lesson.
         p.Controls.OfType(Of FlowLayoutPanel).SelectMany(Function(f) f.Controls.OfType(Of Button)).Single(Function(b) b.Text = "Next").PerformClick()

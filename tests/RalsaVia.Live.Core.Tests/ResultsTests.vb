@@ -97,9 +97,17 @@ Public Class ResultsTests
         Assert.Null(d.LastError)
         Assert.False(File.Exists(Path.Combine(Root, "sets", "Art", "one.xml")))
         Assert.Single(Loaded(Path.Combine(Root, "sets", "Math", "one.xml")).History)
-        ' An upload the server refuses is reported.
+        ' An upload the server refuses is reported, until a save succeeds. An .xml upload is refused
+        ' once its .asp, .php and .wml retries are all refused too (a folder stands in the way).
         d.SaveAs(Url & "refused.htm")
         Assert.IsType(Of Net.WebException)(d.LastError)
+        d.SaveAs(d.Filename)
+        Assert.Null(d.LastError)
+        Directory.CreateDirectory(Path.Combine(Root, "refused.xml"))
+        f = New AssessmentHistoryFile(Url & "refused.xml")
+        f.Save()
+        Assert.IsType(Of Net.WebException)(f.LastError)
+        Assert.Contains("POST /refused.wml Update", Server.Requests)
     End Sub
 
     <Fact>

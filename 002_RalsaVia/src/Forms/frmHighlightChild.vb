@@ -314,6 +314,9 @@ Partial Public Class frmHighlightChild
             _HighlightSize = br.Size
             _Owner.SetBounds(br, False)
         End If
+        ' Each call-out replaces the lesson or message of the one before it.
+        If _TANGLabel IsNot Nothing Then _TANGLabel.Dispose() : _TANGLabel = Nothing
+        If _TANGWebPlayer IsNot Nothing Then _TANGWebPlayer.Dispose() : _TANGWebPlayer = Nothing
         If data(0) = "Text" Then
             _RTFPanel.Show()
             _RTFPanel.BringToFront()
@@ -336,10 +339,6 @@ Partial Public Class frmHighlightChild
             End If
             webMessage.Show()
             webMessage.BringToFront()
-        End If
-        If showBorder Then
-            If _TANGLabel IsNot Nothing Then _TANGLabel.Dispose() : _TANGLabel = Nothing
-            If _TANGWebPlayer IsNot Nothing Then _TANGWebPlayer.Dispose() : _TANGWebPlayer = Nothing
         End If
         _HighlightOffset = i.InstructionOptions.HighlightOffset
         _HighlightOffsetSet = (i.InstructionOptions.HighlightOffset <> Nothing)
@@ -726,6 +725,7 @@ Partial Public Class frmHighlightChild
     End Sub
     Private Function TANGDownloadXML() As Boolean
         _TANGXMLComplete = False
+        _TANGXML = Nothing
         Dim t As New Thread(AddressOf _TANGDownloadXML)
         t.Start()
         While Not _TANGXMLComplete

@@ -415,6 +415,7 @@ Public Class AssessmentHistoryFile
     ''' </summary>
     Public Sub SaveAs(ByVal Filename As String)
         Dim d As XmlDocument = Nothing
+        _LastError = Nothing
         Try
             ' Only items still present in the current collections are written, so anything removed
             ' since loading is left out of its source.
@@ -663,11 +664,13 @@ Public Class AssessmentHistoryFile
                 If Filename.ToLower.EndsWith("xml") Then
                     Dim before As Exception = _LastError
                     Dim refused As Boolean = True
+                    _Retrying = True
                     For Each ext As String In {"asp", "php", "wml"}
                         _LastError = Nothing
                         Save(New Object() {Filename.Substring(0, Filename.Length - 3) & ext, xml})
                         refused = refused AndAlso _LastError IsNot Nothing
                     Next
+                    _Retrying = False
                     If Not refused Then _LastError = before
                 Else
                     _LastError = ex
@@ -675,9 +678,10 @@ Public Class AssessmentHistoryFile
             End Try
         End If
         ' This is reached on every path, including a bad argument, so the waiting loops in Save
-        ' and SaveAs always end.
-        _Saved = True
+        ' and SaveAs always end; a retry leaves it to the upload it retries, once all three are done.
+        If Not _Retrying Then _Saved = True
     End Sub
+    Private _Retrying As Boolean
 
     Public Shared Function Create() As XmlDocument
         Dim d As New XmlDocument
