@@ -755,7 +755,6 @@ Partial Public Class frmHighlightChild
     ''' Builds the player for the downloaded lesson and joins its events; False when it cannot play it.
     ''' </summary>
     Private Function TANGInitializePlayer() As Boolean
-        If _TANGWebPlayer IsNot Nothing Then _TANGWebPlayer.Dispose()
         _TANGWebPlayer = New TP_WebPlayer
         _TANGWebPlayer.Dock = DockStyle.Fill
         AddHandler _TANGWebPlayer.NavigateClicked, AddressOf TANGNavigateClicked
