@@ -138,11 +138,13 @@ public static void Main()
 
       policyLevel.RootCodeGroup.AddChild(tp_cg);
 
-      // Save the policy.
+      // Save the Machine level, the one changed.
       try{
-         // A failed save is swallowed, so the added group then lasts only in memory.
-         SecurityManager.SavePolicy();
-      }catch(Exception){
+         // A failed save is reported, and the exit code 1 tells the caller the group was not installed.
+         SecurityManager.SavePolicyLevel(policyLevel);
+      }catch(Exception ex){
+         Console.Error.WriteLine(ex.Message);
+         Environment.ExitCode = 1;
       }
    }
 

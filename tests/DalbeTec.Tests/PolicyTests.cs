@@ -36,5 +36,23 @@ namespace DalbeTec.Tests
             Assert.Contains("Name=\"ps_RalsaVia\"", saved);
             Assert.Contains("StrongNameMembershipCondition", saved);
         }
+
+        [Fact]
+        public void FailedSaveEndsWithErrorCode()
+        {
+            // No policy files: the Machine level is Mono's built-in default, which it cannot save.
+            var dir = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
+            Directory.CreateDirectory(Path.Combine(dir, "mono", "4.5"));
+            File.Copy("/etc/mono/config", Path.Combine(dir, "mono", "config"));
+            var psi = new ProcessStartInfo("mono", "\"" + Assembly.Load("DalbeTec").Location + "\"") { UseShellExecute = false, RedirectStandardError = true };
+            psi.EnvironmentVariables["MONO_CFG_DIR"] = dir;
+            psi.EnvironmentVariables["XDG_CONFIG_HOME"] = dir;
+            using (var p = Process.Start(psi))
+            {
+                p.StandardError.ReadToEnd();
+                Assert.True(p.WaitForExit(60000));
+                Assert.Equal(1, p.ExitCode);
+            }
+        }
     }
 }
