@@ -8,6 +8,9 @@ Imports System.Text
 ''' </summary>
 Module modMain
 
+    ' The content each written path held before the install (Nothing where there was no file).
+    Private originals As New Dictionary(Of String, Byte())
+
     <STAThread>
     Public Sub main(ByVal args() As String)
         ' Any unhandled exception ends the program without a message.
@@ -85,13 +88,16 @@ Module modMain
                                 ' lands in lib under a fixed name.
                                 If res.EndsWith("accessibility.properties") Then
                                     log.Append("Writing file " & res.Replace("RalsaVia.", "") & " to location " & libFolder & "...")
-                                    fileOutput = New FileStream(Path.Combine(libFolder, "accessibility.properties"), FileMode.Create)
+                                    fileOutput = New FileStream(Keep(Path.Combine(libFolder, "accessibility.properties")), FileMode.Create)
                                     Try
                                         fileOutput.Write(rawFile, 0, rawFile.Length)
                                     Catch ex As Exception
                                         log.AppendLine(" ERROR:")
                                         log.AppendLine(ex.Message)
                                         errors += 1
+                                        fileOutput.Close()
+                                        writtenFiles.Add(fileOutput.Name)
+                                        Continue For
                                     End Try
                                     fileOutput.Close()
                                     writtenFiles.Add(fileOutput.Name)
@@ -104,7 +110,7 @@ Module modMain
                                     ' stripped, so "RalsaVia.a.dll" becomes "a.dll". They are
                                     ' rewritten once per runtime, so writtenFiles may hold the
                                     ' same path several times.
-                                    fileOutput = New FileStream(Path.Combine(Environment.GetEnvironmentVariable("SystemRoot") & "\System32", res.Replace("RalsaVia.", "")), FileMode.Create)
+                                    fileOutput = New FileStream(Keep(Path.Combine(Environment.GetEnvironmentVariable("SystemRoot") & "\System32", res.Replace("RalsaVia.", ""))), FileMode.Create)
                                     log.Append("Writing file " & res.Replace("RalsaVia.", "") & " to location " & Environment.GetEnvironmentVariable("SystemRoot") & "\System32...")
                                 Else
                                     Dim extFolder = Path.Combine(libFolder, "ext")
@@ -116,7 +122,7 @@ Module modMain
                                         MessageBox.Show("The folder " & extFolder & " could not be found. Installation exiting.", "", MessageBoxButtons.OK, MessageBoxIcon.Error)
                                         Exit Sub
                                     End If
-                                    fileOutput = New FileStream(Path.Combine(extFolder, res.Replace("RalsaVia.", "")), FileMode.Create)
+                                    fileOutput = New FileStream(Keep(Path.Combine(extFolder, res.Replace("RalsaVia.", ""))), FileMode.Create)
                                 End If
                                 fileOutput.Write(rawFile, 0, rawFile.Length)
                                 fileOutput.Close()
@@ -160,15 +166,16 @@ Module modMain
                     ' Rollback is only offered interactively. In quiet mode, files already written
                     ' stay in place.
                     If promptExit = False AndAlso MessageBox.Show("Errors were encountered during the installation would you like to rollback the installation?", "Rollback", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = Windows.Forms.DialogResult.Yes Then
-                        ' The counters are reused so they count deletions. Deleting an
-                        ' already-removed duplicate path does not throw and counts as a success.
+                        ' The counters are reused so they count the files put back: a file that was
+                        ' there before gets its old content back, a new one is deleted. Putting back
+                        ' a duplicate path again does not throw and counts as a success.
                         errors = 0
                         successful = 0
                         log.AppendLine("")
                         log.AppendLine("**** Commencing Rollback " & Now.ToString & " ****")
                         For Each fil In writtenFiles
                             Try
-                                File.Delete(fil)
+                                If originals(Path.GetFullPath(fil)) Is Nothing Then File.Delete(fil) Else File.WriteAllBytes(fil, originals(Path.GetFullPath(fil)))
                                 successful += 1
                             Catch
                                 errors += 1
@@ -188,5 +195,13 @@ Module modMain
         Catch
         End Try
     End Sub
+
+    ''' <summary>
+    ''' Keeps what the path holds before its first overwrite, for the rollback, and returns the path.
+    ''' </summary>
+    Private Function Keep(ByVal fileName As String) As String
+        If Not originals.ContainsKey(Path.GetFullPath(fileName)) Then originals(Path.GetFullPath(fileName)) = If(File.Exists(fileName), File.ReadAllBytes(fileName), Nothing)
+        Return fileName
+    End Function
 
 End Module

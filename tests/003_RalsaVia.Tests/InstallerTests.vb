@@ -5,11 +5,15 @@ Imports Xunit
 Public Class InstallerTests
     Private ReadOnly Root As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
 
+    ' What Start runs: the installer, or this assembly as its host (Driver.exe), which answers its message boxes.
+    Private Host As String = "RalsaVia.exe"
+
     ' Starts a copy of the installer in Root\app (its log goes beside it) with SystemRoot at Root\windows.
     Private Function Start(ParamArray args() As String) As Process
         Directory.CreateDirectory(Path.Combine(Root, "app"))
         File.Copy(Assembly.Load("RalsaVia").Location, Path.Combine(Root, "app", "RalsaVia.exe"))
-        Dim psi As New ProcessStartInfo("mono", String.Join(" ", {Path.Combine(Root, "app", "RalsaVia.exe")}.Concat(args).Select(Function(a) """" & a & """"))) With {.UseShellExecute = False}
+        File.Copy(Assembly.GetExecutingAssembly().Location, Path.Combine(Root, "app", "Driver.exe"))
+        Dim psi As New ProcessStartInfo("mono", String.Join(" ", {Path.Combine(Root, "app", Host)}.Concat(args).Select(Function(a) """" & a & """"))) With {.UseShellExecute = False}
         psi.EnvironmentVariables("SystemRoot") = Path.Combine(Root, "windows")
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
         Return Process.Start(psi)
@@ -60,6 +64,20 @@ Public Class InstallerTests
                 If Not p.HasExited Then p.Kill()
             End Try
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub RollbackPutsBackThePropertiesFileThatWasThere()
+        Dim ext = Folder("java", "jre1", "lib", "ext")
+        File.WriteAllText(Path.Combine(Root, "java", "jre1", "lib", "accessibility.properties"), "screen_magnifier_present=true")
+        Host = "Driver.exe"
+        ' No System32 folder: both DLLs fail, and the rollback is answered Yes.
+        Using p = Start(Path.Combine(Root, "java"))
+            Assert.True(p.WaitForExit(60000))
+        End Using
+        Assert.Contains("Rollback complete, 3 files uninstalled, 0 errors.", File.ReadAllText(Log))
+        Assert.Equal("screen_magnifier_present=true", File.ReadAllText(Path.Combine(Root, "java", "jre1", "lib", "accessibility.properties")))
+        Assert.False(File.Exists(Path.Combine(ext, "jaccess.jar")))
     End Sub
 
     <Fact>
