@@ -24,6 +24,7 @@ namespace RalsaVia.JAB
         internal bool m_recordTree;
         internal void SetRecordTree([MarshalAs(UnmanagedType.U1)] bool rt)
         {
+            m_recordTree = rt;
             Common.RecordTree = rt ? 1 : 0;
         }
 
