@@ -64,6 +64,11 @@ Public Class FormsTests
             Assert.Equal(New Rectangle(50, 60, 500, 350), f.Bounds)
             Drag(f, 485, 335, 10, 10)
             Assert.Equal(New Rectangle(50, 60, 200, 150), f.Bounds)
+            ' At the minimum size the corners opposite the left and top edges stay put.
+            Drag(f, 5, 138, 100, 138)
+            Assert.Equal(New Rectangle(50, 60, 200, 150), f.Bounds)
+            Drag(f, 5, 35, 5, 100)
+            Assert.Equal(New Rectangle(50, 60, 200, 150), f.Bounds)
         End Using
     End Sub
 
@@ -87,15 +92,22 @@ Public Class FormsTests
             Assert.True(a.Visible And Not b.Visible)
             b.ShowMe = True
             Assert.Same(b, f.TopChild)
+            a.ShowMe = False
+            b.ShowMe = False
+            Assert.Null(f.TopChild)
+            f.SetBounds(New Rectangle(60, 60, 400, 300), True)
+            Assert.Equal(New Rectangle(60, 60, 400, 300), f.Bounds)
         End Using
     End Sub
 
     <Fact>
     Public Sub Job06_ThemeColoursAndButtonImages()
         Using f As New FormsOverlay
+            Dim first As Image = f.ToobarBackgroundImage
             f.BackColour1 = Color.FromArgb(5, 100, 200)
             Assert.Equal(Color.FromArgb(0, 90, 190), f.PathColour)
             Dim img As Image = f.ToobarBackgroundImage
+            Assert.NotSame(first, img)
             Assert.Same(img, f.MainToolbar.Items(0).BackGroundImage)
             Assert.Same(f.ToobarBackgroundImageMO, f.ToobarBackgroundImageMO)
             f.BackColour1 = Color.Red

@@ -86,5 +86,12 @@ Public Class TemplatesTests
         Assert.Contains(Enumerable.Range(5, 100).SelectMany(Function(x) Enumerable.Range(5, 25).Select(Function(y) preview.GetPixel(x, y))), Function(p) p.GetBrightness < 0.5)
 
         Assert.Equal({"1250.00", "14"}, {s.GetControl().Text, s.GetControl().Font.Size.ToString})
+
+        ' The events seeded for a control are ones it has.
+        For Each c As Control In New Control() {cb, New RadioButton, New ListBox, New ComboBox}
+            For Each ev As FormTemplateControlEvent In New FormTemplateControlEventCollection(c)
+                Assert.NotNull(c.GetType.GetEvent(ev.Name))
+            Next
+        Next
     End Sub
 End Class

@@ -146,11 +146,11 @@ Partial Public MustInherit Class frmBase
 
         G.SmoothingMode = Drawing2D.SmoothingMode.None
         ' The child snapshot is drawn at x=7, at the top child's offset inside the form. Without a
-        ' snapshot, that area is filled with BackColour1.
+        ' snapshot, that area is filled with BackColour1, and with no top child nothing is drawn.
         If Child IsNot Nothing Then
             Dim ChildImage As Image = Child
             If ChildImage IsNot Nothing Then G.DrawImageUnscaled(ChildImage, 7, _TopChild.Bounds.Top - Bounds.Top)
-        Else
+        ElseIf _TopChild IsNot Nothing Then
             G.FillRectangle(New SolidBrush(BackColour1), New Rectangle(7, _TopChild.Bounds.Top - Bounds.Top, _TopChild.Bounds.Width, _TopChild.Bounds.Height))
         End If
         Dim IA As New Imaging.ImageAttributes
@@ -163,7 +163,7 @@ Partial Public MustInherit Class frmBase
 
     Protected Overloads Sub iPaint(ByVal Image As Image, Optional ByVal Alpha As Integer = 255)
         ' The form's own Alpha caps the requested value. At 255 the argument is used unchanged.
-        If Me.Alpha < 255 Then Alpha = Me.Alpha
+        If Me.Alpha < Alpha Then Alpha = Me.Alpha
         If InvokeRequired Then
             Invoke(New diPaint(AddressOf iPaint), New Object() {Image, Alpha})
             Exit Sub

@@ -121,9 +121,9 @@ Partial Public MustInherit Class frmBase
                 If newr.Height < Me.MinimumSize.Height Then newr.Height = Me.MinimumSize.Height
 
                 ' correct the left and top sides if needed.
-                If _ResizeSector = HTTOPLEFT OrElse _ResizeSector = 10 Then newr.X = Me.Right - newr.Width
+                If _ResizeSector = HTTOPLEFT OrElse _ResizeSector = 10 OrElse _ResizeSector = 16 Then newr.X = Me.Right - newr.Width
                 ' For top sectors, Y is moved only if the clamp shifted the bottom edge.
-                If _ResizeSector = HTTOP OrElse _ResizeSector = HTTOPRIGHT Then
+                If _ResizeSector = HTTOP OrElse _ResizeSector = HTTOPLEFT OrElse _ResizeSector = HTTOPRIGHT Then
                     If newr.Bottom <> Me.Bottom Then
                         newr.Y = Me.Bottom - newr.Height
                     End If

@@ -335,8 +335,8 @@ Namespace Forms
     Public ReadOnly Property ToobarBackgroundImage() As Bitmap
         Get
             ' The cached image is rebuilt when it does not exist yet, or when BackColour1 has
-            ' changed since it was drawn. Comparing to Nothing compares against Color.Empty.
-            If _ToobarBackgroundImage Is Nothing OrElse (_ToobarBackgroundImageBackColour1 <> Nothing AndAlso _ToobarBackgroundImageBackColour1.ToArgb <> BackColour1.ToArgb) Then
+            ' changed since it was drawn.
+            If _ToobarBackgroundImage Is Nothing OrElse _ToobarBackgroundImageBackColour1.ToArgb <> BackColour1.ToArgb Then
                 _ToobarBackgroundImage = New System.Drawing.Bitmap(30, 30)
                 _ToobarBackgroundImageBackColour1 = BackColour1
                 Dim g As Graphics = Graphics.FromImage(_ToobarBackgroundImage)
@@ -368,6 +368,7 @@ Namespace Forms
                 g.FillPath(mybrush, p)
                 g.DrawPath(New Pen(Color.FromArgb(R1 + 25, G1 + 25, B1 + 25)), p)
                 mybrush.Dispose()
+                g.Dispose()
 
 
             End If
@@ -377,7 +378,7 @@ Namespace Forms
     End Property
     Public ReadOnly Property ToobarBackgroundImageMO() As Bitmap
         Get
-            If _ToobarBackgroundImageMO Is Nothing OrElse (_ToobarBackgroundImageMOBackColour1 <> Nothing AndAlso _ToobarBackgroundImageMOBackColour1.ToArgb <> BackColour1.ToArgb) Then
+            If _ToobarBackgroundImageMO Is Nothing OrElse _ToobarBackgroundImageMOBackColour1.ToArgb <> BackColour1.ToArgb Then
                 _ToobarBackgroundImageMO = New System.Drawing.Bitmap(30, 30)
                 _ToobarBackgroundImageMOBackColour1 = BackColour1
                 Dim g As Graphics = Graphics.FromImage(_ToobarBackgroundImageMO)

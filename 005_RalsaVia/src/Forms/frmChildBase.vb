@@ -214,6 +214,7 @@ Namespace Forms
                 RemoveHandler c.ControlAdded, New ControlEventHandler(AddressOf Control_ControlAdded)
                 RemoveHandler c.ControlRemoved, New ControlEventHandler(AddressOf Control_ControlRemoved)
                 RemoveHandler c.MouseEnter, New EventHandler(AddressOf Control_MouseEnter)
+                RemoveHandler c.MouseLeave, New EventHandler(AddressOf Control_MouseLeave)
                 For Each c1 As Control In c.Controls
                     RemoveHandlersFromControl(c1)
                 Next

@@ -56,7 +56,7 @@ Namespace Templates
                     Next
                 ElseIf c.GetType Is GetType(ListBox) OrElse c.GetType Is GetType(ComboBox) Then
                     ' ListBox and ComboBox share one event list.
-                    For Each s As String In New String() {"SelectedItemChanged"}
+                    For Each s As String In New String() {"SelectedIndexChanged"}
                         If FromName(s) Is Nothing Then
                             Dim n As New FormTemplateControlEvent
                             n.Name = s
@@ -64,7 +64,7 @@ Namespace Templates
                         End If
                     Next
                 ElseIf c.GetType Is GetType(CheckBox) OrElse c.GetType Is GetType(RadioButton) Then
-                    For Each s As String In New String() {"CheckChanged"}
+                    For Each s As String In New String() {"CheckedChanged"}
                         If FromName(s) Is Nothing Then
                             Dim n As New FormTemplateControlEvent
                             n.Name = s

@@ -368,7 +368,7 @@ Namespace Templates
             HTM.AppendLine("")
             HTM.AppendLine("")
             HTM.AppendLine("")
-            HTM.AppendLine("            document.write('<OBJECT classid=""clsid:D27CDB6E-AE6D-11cf-96B8-444553540000"" codebase=""http://download.macromedia.com/pub/shockwave/cabs/flash/swflash.cab#version=6,0,40,0"" WIDTH=""100%"" HEIGHT=""100%""><PARAM NAME=movie VALUE=""' + url + '""><PARAM NAME=quality VALUE=high><PARAM NAME=bgcolor VALUE=#FFFFFF><EMBED href=""' + url + '"" quality=high WIDTH=""100%"" HEIGHT=""100%"" ALIGN="""" TYPE=""application/x-shockwave-flash"" PLUGINSPAGE=""http://www.macromedia.com/go/getflashplayer""></EMBED></OBJECT> ');")
+            HTM.AppendLine("            document.write('<OBJECT classid=""clsid:D27CDB6E-AE6D-11cf-96B8-444553540000"" codebase=""http://download.macromedia.com/pub/shockwave/cabs/flash/swflash.cab#version=6,0,40,0"" WIDTH=""100%"" HEIGHT=""100%""><PARAM NAME=movie VALUE=""' + url + '""><PARAM NAME=quality VALUE=high><PARAM NAME=bgcolor VALUE=#FFFFFF><EMBED src=""' + url + '"" quality=high WIDTH=""100%"" HEIGHT=""100%"" ALIGN="""" TYPE=""application/x-shockwave-flash"" PLUGINSPAGE=""http://www.macromedia.com/go/getflashplayer""></EMBED></OBJECT> ');")
             HTM.AppendLine("        </script>")
             HTM.AppendLine("        <style>")
             HTM.AppendLine("             body.b{margin:0;padding:0;overflow:hidden}")

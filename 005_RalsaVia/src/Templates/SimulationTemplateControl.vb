@@ -385,7 +385,7 @@ Namespace Templates
                             Dim pI As PropertyInfo = t.GetType.GetProperty(pN, System.Reflection.BindingFlags.Public Or System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.IgnoreCase)
                             Dim v1 As Object = Nothing
 
-                            If Not d.InnerXml = "Nothing" Then
+                            If Not d.InnerXml = "Nothing" OrElse Not d.Attributes("s") Is Nothing Then
 
                                 ' Values are converted to the property's declared type, not the
                                 ' written one. Anchor Top|Left is stored as Top_x002C__x0020_Left,
