@@ -58,6 +58,12 @@ Public Class ClientTests
         Assert.InRange(m.Right, wa.Right, wa.Right + 5 + 6)
         Assert.Equal({"Show History", "Exit"}, m.Items.Select(Function(i) i.Text).ToArray())
         m.Hide()
+        ' A left click shows the hidden window above the bottom right corner.
+        Member(c, "NotifyIcon_MouseClick", c, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
+        Pump(Function() c._ToolTipForm.Alpha = 255 AndAlso c._ToolTipForm.TopChild.Visible)
+        Assert.True(c._ToolTipForm.Visible)
+        Assert.Equal(New Rectangle(wa.Right - 380, wa.Bottom - 320, 360, 300), c._ToolTipForm.Bounds)
+        c._ToolTipForm.Hide(Forms.frmBase.eAnimation.None)
     End Sub
 
     <Fact>

@@ -55,6 +55,7 @@ Public Class PlayerTests
         Dim Output = Play("play", Dir, "/a \""" & Path.Combine(Dir, "Content.tlc") & "\""", Ended)
         Assert.True(Ended)
         Assert.Contains("callout True True", Output)
+        Assert.Contains("keyword OK", Output)
         Assert.Contains("history Instruction,ActionPerformed,Instruction,AutoAdvanced,Instruction,NextButtonClicked,Completed", Output)
         Assert.Single(Directory.GetFiles(Path.Combine(Dir, "cfg"), "Backup.xml", SearchOption.AllDirectories))
     End Sub
@@ -88,15 +89,16 @@ Public Class PlayerTests
     End Sub
 
     ''' <summary>
-    ''' The test is the authoring tool: it waits for the instruction, asks for its size (SetSize),
-    ''' then stops the preview.
+    ''' The test is the authoring tool: it creates the exchange file, waits for the instruction, asks
+    ''' for its size (SetSize), then stops the preview.
     ''' </summary>
     <Fact>
     Public Sub Job4_PreviewFromAuthoringToolExchangesMessagesThroughTheSharedFile()
         Dim Dir = NewDir()
         Tlc(Dir, Text(0), Text(1))
         Dim x = Path.Combine(Dir, "exchange")
-        File.WriteAllText(x, "")
+        Client.PreviewManager.Filename = x
+        Call New Client.PreviewManager().Create()
         Dim psi As New ProcessStartInfo("mono", """" & Player & """ /pf \""" & Path.Combine(Dir, "Content.tlc") & "\"" /pmf \""" & x & "\"" /pci \""1\"" /pqe \""True\""") With {.UseShellExecute = False}
         psi.EnvironmentVariables("XDG_CONFIG_HOME") = Path.Combine(Dir, "cfg")
         Dim WaitFor = Function(Name As String) As String
@@ -133,7 +135,7 @@ Public Class PlayerTests
     ''' <summary>
     ''' A text call-out drawn from its RTF at grid position 8 (bottom right), with the toolbar's list
     ''' of the step's instructions; then one anchored to a control that is not found, which ends up
-    ''' above the toolbar; then an HTML one.
+    ''' above the toolbar; then an HTML one at grid position 0 (top left).
     ''' </summary>
     <Fact>
     Public Sub Job6_InstructionShowsAsCalloutOnTheGridOrAtItsControl()
@@ -149,7 +151,7 @@ Public Class PlayerTests
         Assert.Contains("grid {X=" & (wa.Right - 20) & ",Y=" & (wa.Bottom - 30) & "} text True", Output)
         Assert.Contains("listed 3, readable True", Output)
         Assert.Contains("above the toolbar True, centred True", Output)
-        Assert.Contains("html True", Output)
+        Assert.Contains("html True at " & wa.Location.ToString, Output)
     End Sub
 
 #Region " Driver scenarios (run in the child process) "
@@ -167,6 +169,7 @@ Public Class PlayerTests
                                   Dim m As Monitor = Child(c).Manager.Monitor
                                   CType(GetType(Monitor).GetField("EventEvent", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(m), [Delegate]).DynamicInvoke(Wi("OK"), Monitor.eFrom.Mouse)
                               End Sub)
+                AddHandler Client.KeywordSelected, Sub(w) Console.WriteLine("keyword " & w.ControlName)
                 Steps.Enqueue(Sub() Console.WriteLine("auto-advancing"))
                 Steps.Enqueue(Sub() GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Member(Child(c), "_Buttons")(1), {EventArgs.Empty}))
                 AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() Console.WriteLine("history " & String.Join(",", CType(Child(c).History, Assessment.History).Select(Function(hi) hi.Type.ToString)))
@@ -202,7 +205,7 @@ Public Class PlayerTests
                                           Console.WriteLine("above the toolbar " & (h.Bottom = tb.Top) & ", centred " & (Math.Abs(h.Left + h.Width \ 2 - tb.Left - tb.Width \ 2) <= 1))
                                           Steps.Clear()
                                           Press(c, "Next")
-                                          Console.WriteLine("html " & CType(Member(Member(h, "Child"), "webMessage"), Control).Visible)
+                                          Console.WriteLine("html " & CType(Member(Member(h, "Child"), "webMessage"), Control).Visible & " at " & h.Location.ToString)
                                           c.Exit()
                                       End If
                                   End Sub)

@@ -592,10 +592,11 @@ Public Class Client
     ''' </summary>
     Public Sub k(Optional ByVal Startup As Boolean = True)
 
-        ' _NoLoop is left True after this method. MonitorEvent ignores events until
-        ' ControlOfSameApplication resets it in its Finally.
+        ' _NoLoop is held True while the menus are built, so MonitorEvent ignores any events
+        ' raised meanwhile.
         _NoLoop = True
         InitializeMenus()
+        _NoLoop = False
         Client.cmsNotify.Font = New System.Drawing.Font("Microsoft Sans Serif", 9)
         Client.cmsNotify.Renderer = New RalsaVia.Renderers.MenuRenderer
 
@@ -925,9 +926,10 @@ Public Class Client
                 For Each S In System.Windows.Forms.Screen.AllScreens
                     If S.Bounds.Contains(_ToolTipForm.Bounds) = True Then
                         InScreen = True
-                        Exit Sub
+                        Exit For
                     End If
                 Next
+                _ToolTipForm.Show()
 
                 Exit Sub
             End If
@@ -1171,7 +1173,7 @@ Public Class Client
         End Property
         Public Shared Property FSW() As IO.FileSystemWatcher = Nothing
 
-        Private _Queue As New Queue(Of String)
+        Private _Queue As System.Collections.Queue = System.Collections.Queue.Synchronized(New System.Collections.Queue)
         Private _Dispatch As Thread = Nothing
 
         Public Event Command(ByVal sender As Object, ByVal e As PreviewManagerEventArgs)
@@ -1307,7 +1309,7 @@ Public Class Client
             Catch
             End Try
             Try
-                IO.File.Create(PreviewManager.Filename)
+                IO.File.Create(PreviewManager.Filename).Close()
             Catch
             End Try
 

@@ -251,7 +251,7 @@ Partial Public Class frmHighlightChild
                         ba = ReOrder(aL(Monitor))
                     End If
                 End If
-                Dim np As New Point
+                Dim np As Point = lp
                 Select Case Position
                     Case 0 : np = New Point(ba.X, ba.Top)
                     Case 1 : np = New Point(ba.X, ba.Top + (CInt(ba.Height / 2) - CInt(br.Height / 2)))
@@ -263,7 +263,7 @@ Partial Public Class frmHighlightChild
                     Case 7 : np = New Point(ba.Right - br.Width - 20, ba.Top + (CInt(ba.Height / 2) - CInt(br.Height / 2)))
                     Case 8 : np = New Point(ba.Right - br.Width - 20, ba.Bottom - br.Height - 30)
                 End Select
-                If np <> Nothing Then
+                If np <> lp Then
                     br.Location = np
                 End If
             End If
@@ -801,7 +801,7 @@ Partial Public Class frmHighlightChild
         End If
 
         Dim nVirtKey As Integer
-        Dim aKeyState(254) As Byte
+        Dim aKeyState(255) As Byte
         Dim retval As Integer
         Dim nKbLayout As Integer
         Dim lp_Chr As Short

@@ -28,7 +28,10 @@ Namespace My
 
         Public Sub AppDomain_UnhandledException(ByVal sender As Object, ByVal e As UnhandledExceptionEventArgs)
             Try
-                RalsaVia.Forms.frmTooltip.frmAssessmentChild.SaveBackup()
+                Try
+                    RalsaVia.Forms.frmTooltip.frmAssessmentChild.SaveBackup()
+                Catch
+                End Try
 
                 Dim fileName As String = Path.Combine(Path.GetDirectoryName(Windows.Forms.Application.ExecutablePath), "GHOD.log")
 
@@ -70,7 +73,10 @@ Namespace My
 
         Public Sub Application_ThreadException(ByVal sender As Object, ByVal e As ThreadExceptionEventArgs)
             Try
-                RalsaVia.Forms.frmTooltip.frmAssessmentChild.SaveBackup()
+                Try
+                    RalsaVia.Forms.frmTooltip.frmAssessmentChild.SaveBackup()
+                Catch
+                End Try
 
                 Dim fileName As String = Path.Combine(Path.GetDirectoryName(Windows.Forms.Application.ExecutablePath), "GHOD.log")
 
