@@ -177,6 +177,8 @@ Namespace Classes
 
             Dim Fillbrush As New Drawing2D.LinearGradientBrush(Me.ClientRectangle, Color.White, Color.White, Drawing2D.LinearGradientMode.Vertical)
             Dim cb As New Drawing2D.ColorBlend
+            ' Each path getter builds a new path, so each is built once here and disposed below.
+            Dim Outline As Drawing2D.GraphicsPath = OutlinePath, Shadow1 As Drawing2D.GraphicsPath = ShadowPath1, Shadow2 As Drawing2D.GraphicsPath = ShadowPath2
 
             ' Order matters: Checked overrides hover, so a checked button keeps the flat pressed
             ' fill under the mouse.
@@ -194,27 +196,28 @@ Namespace Classes
             cb.Positions = {CSng(0), CSng(0.5), CSng(0.5), CSng(1)}
 
             Fillbrush.InterpolationColors = cb
-            e.Graphics.FillPath(Fillbrush, OutlinePath)
+            e.Graphics.FillPath(Fillbrush, Outline)
 
             ' Down and Checked get no border or shadow, so the pressed look stays flat.
             If MouseState <> eMouseState.Down AndAlso Not Checked Then
                 If MouseState = eMouseState.Hover AndAlso Not Checked Then
-                    e.Graphics.DrawPath(New Pen(Color.FromArgb(25, Lighten(BackColor, 150)), 2), ShadowPath2)
-                    e.Graphics.DrawPath(New Pen(Color.FromArgb(75, Lighten(BackColor, 150)), 2), ShadowPath1)
-                    e.Graphics.DrawPath(New Pen(Color.FromArgb(255, Lighten(BackColor, 150))), OutlinePath)
+                    e.Graphics.DrawPath(New Pen(Color.FromArgb(25, Lighten(BackColor, 150)), 2), Shadow2)
+                    e.Graphics.DrawPath(New Pen(Color.FromArgb(75, Lighten(BackColor, 150)), 2), Shadow1)
+                    e.Graphics.DrawPath(New Pen(Color.FromArgb(255, Lighten(BackColor, 150))), Outline)
                 ElseIf Me.Enabled Then
-                    e.Graphics.DrawPath(New Pen(Color.FromArgb(200, Darken(BackColor, 75))), OutlinePath)
-                    e.Graphics.DrawPath(New Pen(Color.FromArgb(100, Darken(BackColor, 75))), ShadowPath1)
-                    e.Graphics.DrawPath(New Pen(Color.FromArgb(5, Darken(BackColor, 50))), ShadowPath2)
+                    e.Graphics.DrawPath(New Pen(Color.FromArgb(200, Darken(BackColor, 75))), Outline)
+                    e.Graphics.DrawPath(New Pen(Color.FromArgb(100, Darken(BackColor, 75))), Shadow1)
+                    e.Graphics.DrawPath(New Pen(Color.FromArgb(5, Darken(BackColor, 50))), Shadow2)
                 Else
-                    e.Graphics.DrawPath(New Pen(Color.FromArgb(100, Darken(BackColor, 75))), OutlinePath)
-                    e.Graphics.DrawPath(New Pen(Color.FromArgb(100, Darken(BackColor, 75))), ShadowPath1)
-                    e.Graphics.DrawPath(New Pen(Color.FromArgb(5, Darken(BackColor, 50))), ShadowPath2)
+                    e.Graphics.DrawPath(New Pen(Color.FromArgb(100, Darken(BackColor, 75))), Outline)
+                    e.Graphics.DrawPath(New Pen(Color.FromArgb(100, Darken(BackColor, 75))), Shadow1)
+                    e.Graphics.DrawPath(New Pen(Color.FromArgb(5, Darken(BackColor, 50))), Shadow2)
                 End If
 
             End If
 
             Fillbrush.Dispose()
+            Outline.Dispose() : Shadow1.Dispose() : Shadow2.Dispose()
 
             If Not PaintHandler Is Nothing Then
                 ' Runs after the button has drawn, so the handler paints on top.

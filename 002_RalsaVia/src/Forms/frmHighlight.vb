@@ -398,7 +398,9 @@ Namespace Forms
         ''' Always paints without a child image. The content comes from the separate child window.
         ''' </summary>
         Public Overloads Sub Refresh()
-            [Shared].iPaint(GetBitmap(Nothing), Handle.ToInt32, Location, 255)
+            Using b As Bitmap = GetBitmap(Nothing)
+                [Shared].iPaint(b, Handle.ToInt32, Location, 255)
+            End Using
         End Sub
 
 
@@ -431,6 +433,7 @@ Namespace Forms
             PBrush.InterpolationColors = ColorBlend
 
             G.FillRectangle(PBrush, New Rectangle(0, 0, Width, Height))
+            PBrush.Dispose() : P.Dispose()
 
             P = New GraphicsPath()
 
@@ -479,7 +482,9 @@ Namespace Forms
             LinearBrush.InterpolationColors = ColorBlend
             ' The 2 px edge is drawn before the fill, so the fill covers its inner half and only a
             ' soft outer line remains.
-            G.DrawPath(New Pen(Color.FromArgb(50, 0, 0, 0), 2), P)
+            Using Edge As New Pen(Color.FromArgb(50, 0, 0, 0), 2)
+                G.DrawPath(Edge, P)
+            End Using
             G.FillPath(LinearBrush, P)
 
             Dim GP As New GraphicsPath()
@@ -523,15 +528,18 @@ Namespace Forms
             Dim C3 As Color = Color.FromArgb(R, Gr, B)
 
             ' The gloss fades from opaque to alpha 100 over the top half of the bitmap.
+            LinearBrush.Dispose()
             LinearBrush = New LinearGradientBrush(New Rectangle(0, 0, RetVal.Width, CInt(RetVal.Height / 2)), C3, Color.FromArgb(100, C3), LinearGradientMode.Vertical)
 
             ' Replaces the brush so the gradient follows the gloss when it has been shifted down
             ' 10 px.
-            If CalloutPosition < 3 Then LinearBrush = New LinearGradientBrush(New Rectangle(0, 10, RetVal.Width, CInt(RetVal.Height / 2) + 10), C3, Color.FromArgb(100, C3), LinearGradientMode.Vertical)
+            If CalloutPosition < 3 Then LinearBrush.Dispose() : LinearBrush = New LinearGradientBrush(New Rectangle(0, 10, RetVal.Width, CInt(RetVal.Height / 2) + 10), C3, Color.FromArgb(100, C3), LinearGradientMode.Vertical)
 
             G.FillPath(LinearBrush, GP)
             ' The thin outline is drawn last, so it stays crisp over both the fill and the gloss.
-            G.DrawPath(New Pen(Color.FromArgb(50, 0, 0, 0), 1), P)
+            Using Outline As New Pen(Color.FromArgb(50, 0, 0, 0), 1)
+                G.DrawPath(Outline, P)
+            End Using
 
             Dim ChildImage As Image = Child
 
@@ -542,6 +550,7 @@ Namespace Forms
             End If
 
             G.Dispose()
+            P.Dispose() : GP.Dispose() : LinearBrush.Dispose()
 
             Return RetVal
         End Function

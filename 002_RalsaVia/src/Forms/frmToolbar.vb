@@ -251,7 +251,9 @@ Public Class frmToolbar
         End If
     End Sub
     Public Overloads Sub Refresh()
-        Call RalsaVia.Classes.[Shared].iPaint(Me.GetBitmap, Me.Handle.ToInt32, Location, 255)
+        Using bmp As Bitmap = Me.GetBitmap
+            Call RalsaVia.Classes.[Shared].iPaint(bmp, Me.Handle.ToInt32, Location, 255)
+        End Using
     End Sub
     ''' <summary>
     ''' Child is only made visible on the first show. Every call re-lays out both windows and
@@ -306,6 +308,7 @@ Public Class frmToolbar
         cbl.Positions = {0, 0.2, 0.4, 1.0}
         br.InterpolationColors = cbl
         gfx.FillRectangle(br, New Rectangle(0, 0, Me.Width, Me.Height))
+        br.Dispose() : p.Dispose()
 
         p = New GraphicsPath
         ' The body sits 5 px in from the top and left and 6 px in from the right and bottom,
@@ -329,11 +332,16 @@ Public Class frmToolbar
         bgr.InterpolationColors = cbl
         ' The 2 px outline is drawn before the fill, so the fill covers its inner half and leaves
         ' a 1 px soft edge outside the body.
-        gfx.DrawPath(New Pen(Color.FromArgb(50, Darken(Me.BackColor, 10)), 2), p)
+        Using Edge As New Pen(Color.FromArgb(50, Darken(Me.BackColor, 10)), 2)
+            gfx.DrawPath(Edge, p)
+        End Using
         gfx.FillPath(bgr, p)
 
+        bgr.Dispose()
         bgr = New LinearGradientBrush(New Rectangle(0, 0, bmp.Width, bmp.Height / 2), Me.BackColor, Color.FromArgb(120, BackColor), LinearGradientMode.Vertical)
-        gfx.DrawPath(New Pen(Darken(Me.BackColor, 40), 1), p)
+        Using Outline As New Pen(Darken(Me.BackColor, 40), 1)
+            gfx.DrawPath(Outline, p)
+        End Using
 
         Dim fullTopTabPath As GraphicsPath = New GraphicsPath
         fullTopTabPath.AddArc(New Rectangle(5, 5, Me.CornerSize, Me.CornerSize), 180, 90)
@@ -363,11 +371,12 @@ Public Class frmToolbar
             ' bar.
             If AutoNaivgateLabel <> "" Then
                 Dim percent As Integer
+                Dim LabelFont As New Font("Segoe UI", 8, FontStyle.Bold)
                 ' The percentage is the elapsed share, (Max - In) / Max * 100. With Max 10 and In
                 ' 4 it is 60.
                 percent = (AutoNaivgateMax - AutoNaivgateIn) / AutoNaivgateMax * 100
                 str = percent.ToString + AutoNaivgateLabel
-                bkwidth = CInt(gfx.MeasureString(str, New Font("Segoe UI", 8, FontStyle.Bold), SizeF.Empty, StringFormat.GenericDefault, str.Length, 1).Width) + 4
+                bkwidth = CInt(gfx.MeasureString(str, LabelFont, SizeF.Empty, StringFormat.GenericDefault, str.Length, 1).Width) + 4
                 fmt = New StringFormat()
                 fmt.LineAlignment = StringAlignment.Center
                 fmt.Alignment = StringAlignment.Far
@@ -381,8 +390,11 @@ Public Class frmToolbar
                 End If
                 ' The text is drawn first in dark at a 1 px offset, then in light on top, to give
                 ' it a drop shadow.
-                gfx.DrawString(str, New Font("Segoe UI", 8, FontStyle.Bold), New SolidBrush(Color.FromArgb(200, 0, 2, 4)), New Rectangle(rectTop.X + 1, rectTop.Y + 1, rectTop.Width, rectTop.Height), fmt)
-                gfx.DrawString(str, New Font("Segoe UI", 8, FontStyle.Bold), New SolidBrush(Color.FromArgb(245, 250, 255)), rectTop, fmt)
+                Using Shadow As New SolidBrush(Color.FromArgb(200, 0, 2, 4)), Light As New SolidBrush(Color.FromArgb(245, 250, 255))
+                    gfx.DrawString(str, LabelFont, Shadow, New Rectangle(rectTop.X + 1, rectTop.Y + 1, rectTop.Width, rectTop.Height), fmt)
+                    gfx.DrawString(str, LabelFont, Light, rectTop, fmt)
+                End Using
+                LabelFont.Dispose() : fmt.Dispose()
                 If Me.Height > 65 Then
                     rectTop.Y = rectTop.Y - 1
                 End If
@@ -391,6 +403,7 @@ Public Class frmToolbar
                 ' plus 4 px to end before it.
                 rectTop.Width = rectTop.Width - bkwidth
             End If
+            bgr.Dispose()
             bgr = New LinearGradientBrush(rectTop, Color.FromArgb(40, 40, 40), Color.FromArgb(100, 100, 100), LinearGradientMode.Vertical)
             cbl = New ColorBlend()
             cbl.Colors = {Color.FromArgb(75, 75, 75), Color.FromArgb(65, 65, 65), Color.FromArgb(55, 55, 55), Color.FromArgb(20, 20, 20)}
@@ -412,22 +425,28 @@ Public Class frmToolbar
             If rectBkTop.Width > 0 Then
                 ' The brush is sized to the whole track, so the gradient bands line up whatever
                 ' the fill width is.
+                bgr.Dispose()
                 bgr = New LinearGradientBrush(rectTop, Color.FromArgb(40, 40, 40), Color.FromArgb(100, 100, 100), LinearGradientMode.Vertical)
                 cbl = New ColorBlend()
                 cbl.Colors = {Color.FromArgb(150, 200, 255), Color.FromArgb(125, 190, 255), Color.FromArgb(105, 180, 255), Color.FromArgb(95, 170, 255)}
                 cbl.Positions = {0, 0.5, 0.5, 1.0}
                 bgr.InterpolationColors = cbl
                 gfx.FillRectangle(bgr, rectBkTop)
-                gfx.DrawRectangle(New Pen(Color.FromArgb(150, 200, 255)), rectBkTop)
+                Using Fill As New Pen(Color.FromArgb(150, 200, 255))
+                    gfx.DrawRectangle(Fill, rectBkTop)
+                End Using
             End If
             ' The outer black line and two fainter lines inside it give the track a sunken edge.
-            gfx.DrawRectangle(New Pen((Color.FromArgb(0, 0, 0))), rectTop)
-            rectTop.Inflate(-1, -1)
-            gfx.DrawRectangle(New Pen(Color.FromArgb(50, 0, 0, 0)), rectTop)
-            rectTop.Inflate(-1, -1)
-            gfx.DrawRectangle(New Pen(Color.FromArgb(10, 0, 0, 0)), rectTop)
+            Using Black As New Pen((Color.FromArgb(0, 0, 0))), Faint As New Pen(Color.FromArgb(50, 0, 0, 0)), Fainter As New Pen(Color.FromArgb(10, 0, 0, 0))
+                gfx.DrawRectangle(Black, rectTop)
+                rectTop.Inflate(-1, -1)
+                gfx.DrawRectangle(Faint, rectTop)
+                rectTop.Inflate(-1, -1)
+                gfx.DrawRectangle(Fainter, rectTop)
+            End Using
         End If
         gfx.Dispose()
+        p.Dispose() : bgr.Dispose() : fullTopTabPath.Dispose() : BorderPen.Dispose()
         Return bmp
     End Function
     ''' <summary>

@@ -120,7 +120,9 @@ Public Class frmToolbarGallery
     Public Overloads Sub Refresh()
         ' Use iPaint render engine which includes support for alphablending.
 
-        RalsaVia.Classes.[Shared].iPaint(GetBitmap, Me.Handle.ToInt32, Me.Location, 255)
+        Using bmp As Bitmap = GetBitmap()
+            RalsaVia.Classes.[Shared].iPaint(bmp, Me.Handle.ToInt32, Me.Location, 255)
+        End Using
     End Sub
 
 
@@ -150,7 +152,9 @@ Public Class frmToolbarGallery
         ' out.
         If Not Me.Visible Then
             ' Prepare screen
-            RalsaVia.Classes.[Shared].iPaint(GetBitmap, Me.Handle.ToInt32, Me.Location, 0)
+            Using bmp As Bitmap = GetBitmap()
+                RalsaVia.Classes.[Shared].iPaint(bmp, Me.Handle.ToInt32, Me.Location, 0)
+            End Using
             MyBase.Show()
 
 
@@ -168,7 +172,9 @@ Public Class frmToolbarGallery
             f = 255
             i = 200
             Do While i <= f
-                RalsaVia.Classes.[Shared].iPaint(GetBitmap, Me.Handle.ToInt32, Me.Location, i)
+                Using bmp As Bitmap = GetBitmap()
+                    RalsaVia.Classes.[Shared].iPaint(bmp, Me.Handle.ToInt32, Me.Location, i)
+                End Using
                 _Child.Opacity = CSng(0.00392156862745098 * (i - 50))
 
                 i += 35
@@ -176,7 +182,9 @@ Public Class frmToolbarGallery
 
             ' Re-render at full opacity
 
-            RalsaVia.Classes.[Shared].iPaint(GetBitmap, Me.Handle.ToInt32, Me.Location, 255)
+            Using bmp As Bitmap = GetBitmap()
+                RalsaVia.Classes.[Shared].iPaint(bmp, Me.Handle.ToInt32, Me.Location, 255)
+            End Using
             _Child.Opacity = 1
 
 
@@ -236,7 +244,7 @@ Public Class frmToolbarGallery
 
         shadow.InterpolationColors = b1
         w.FillRectangle(shadow, New Rectangle(0, 0, Me.Width, Me.Height))
-
+        shadow.Dispose() : path.Dispose()
 
         path = New Drawing2D.GraphicsPath
 
@@ -278,14 +286,19 @@ Public Class frmToolbarGallery
         lgBack.InterpolationColors = b1
         ' The 2 px outline is drawn before the fill, so only its outer pixel remains visible as a
         ' soft edge.
-        w.DrawPath(New Pen(Color.FromArgb(50, 0, 0, 0), 2), path)
+        Using edge As New Pen(Color.FromArgb(50, 0, 0, 0), 2)
+            w.DrawPath(edge, path)
+        End Using
         w.FillPath(lgBack, path)
 
         w.TextRenderingHint = System.Drawing.Text.TextRenderingHint.AntiAlias
 
+        lgBack.Dispose()
         lgBack = New Drawing2D.LinearGradientBrush(New Rectangle(0, 0, bmp.Width, CInt(bmp.Height / 2)), Color.FromArgb(50, 52, 54), Color.FromArgb(120, 50, 52, 54), Drawing2D.LinearGradientMode.Vertical)
 
-        w.DrawPath(New Pen(Color.FromArgb(40, 40, 40), 1), path)
+        Using outline As New Pen(Color.FromArgb(40, 40, 40), 1)
+            w.DrawPath(outline, path)
+        End Using
 
         Dim sf As New StringFormat
         sf.Alignment = StringAlignment.Center
@@ -293,8 +306,10 @@ Public Class frmToolbarGallery
 
         ' The text is drawn twice in the same centred rectangle. The second, light grey pass is
         ' drawn over the white one.
-        w.DrawString(Me.Text, Me.Font, New SolidBrush(Color.FromArgb(255, 255, 255)), New Rectangle(posTextTop - 14, Me.Height - 36, (Me.Width - posTextTop), 32), sf)
-        w.DrawString(Me.Text, Me.Font, New SolidBrush(Color.FromArgb(230, 230, 230)), New Rectangle(posTextTop - 14, Me.Height - 36, (Me.Width - posTextTop), 32), sf)
+        Using white As New SolidBrush(Color.FromArgb(255, 255, 255)), grey As New SolidBrush(Color.FromArgb(230, 230, 230))
+            w.DrawString(Me.Text, Me.Font, white, New Rectangle(posTextTop - 14, Me.Height - 36, (Me.Width - posTextTop), 32), sf)
+            w.DrawString(Me.Text, Me.Font, grey, New Rectangle(posTextTop - 14, Me.Height - 36, (Me.Width - posTextTop), 32), sf)
+        End Using
 
         ' If the child form is not fully opaque,
         ' then make a white hole for it that will shine
@@ -305,10 +320,13 @@ Public Class frmToolbarGallery
             ' child.
             Dim r As Rectangle = Me.RectangleToClient(Child.Bounds)
             r.Inflate(-1, -1)
-            w.FillRectangle(New SolidBrush(Color.White), r)
+            Using hole As New SolidBrush(Color.White)
+                w.FillRectangle(hole, r)
+            End Using
         End If
 
         w.Dispose()
+        path.Dispose() : lgBack.Dispose() : sf.Dispose()
         Return bmp
     End Function
 
@@ -333,7 +351,9 @@ Public Class frmToolbarGallery
         Get
             Dim o As CreateParams = MyBase.CreateParams
             ' The layered style lets the frame be drawn with the alpha values passed to iPaint.
-            o.ExStyle = o.ExStyle Or WS_EX_LAYERED Or WS_EX_TOPMOST
+            ' WS_EX_NOACTIVATE keeps a press on the frame (to drag it) from taking activation
+            ' from the child, whose Deactivate would hide the gallery.
+            o.ExStyle = o.ExStyle Or WS_EX_LAYERED Or WS_EX_TOPMOST Or WS_EX_NOACTIVATE
             ' A zero parent keeps the form a top-level window.
             o.Parent = IntPtr.Zero
             Return o

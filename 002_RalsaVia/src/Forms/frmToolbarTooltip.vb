@@ -167,7 +167,9 @@ Public Class frmToolbarTooltip
     Public Overloads Sub Refresh()
         ' This hides Control.Refresh. It rebuilds the whole bubble bitmap and hands it to iPaint
         ' with the current location and Alpha.
-        RalsaVia.Classes.Shared.iPaint(CType(GetBitmap(), Image), Handle.ToInt32, Location, Alpha)
+        Using b As Bitmap = GetBitmap()
+            RalsaVia.Classes.Shared.iPaint(CType(b, Image), Handle.ToInt32, Location, Alpha)
+        End Using
     End Sub
 
     Private Delegate Sub dParameterless()
@@ -253,6 +255,7 @@ Public Class frmToolbarTooltip
         End With
         path1.InterpolationColors = cb1
         g.FillRectangle(path1, New Rectangle(0, 0, Me.Width, Me.Height))
+        path1.Dispose() : p.Dispose()
         p = New System.Drawing.Drawing2D.GraphicsPath
         With p
             ' The bubble body is inset 3 px inside the shadow, with 4 px corner arcs.
@@ -271,7 +274,9 @@ Public Class frmToolbarTooltip
             .Positions = New Single() {0.0F, 0.5F, 0.5F, 1.0F}
         End With
         path2.InterpolationColors = cb1
-        g.DrawPath(New Pen(Drawing.Color.FromArgb(150, 0, 0, 0), 1), p)
+        Using edge As New Pen(Drawing.Color.FromArgb(150, 0, 0, 0), 1)
+            g.DrawPath(edge, p)
+        End Using
         g.FillPath(path2, p)
         Dim p2 As New System.Drawing.Drawing2D.GraphicsPath
         With p2
@@ -281,10 +286,13 @@ Public Class frmToolbarTooltip
             .AddArc(New Rectangle(5, CInt(b.Height / 2) - 21, 40, 20), 90, 90)
             .CloseFigure()
         End With
+        path2.Dispose()
         path2 = New System.Drawing.Drawing2D.LinearGradientBrush(New Rectangle(0, 0, b.Width, b.Height / 2), Drawing.Color.FromArgb(50, 52, 54), Drawing.Color.FromArgb(120, 50, 52, 54), System.Drawing.Drawing2D.LinearGradientMode.Vertical)
 
         g.TextRenderingHint = Drawing.Text.TextRenderingHint.ClearTypeGridFit
-        g.DrawPath(New Pen(Drawing.Color.FromArgb(0, 2, 4), 1), p)
+        Using outline As New Pen(Drawing.Color.FromArgb(0, 2, 4), 1)
+            g.DrawPath(outline, p)
+        End Using
         Dim sf As New StringFormat
         sf.LineAlignment = StringAlignment.Center
         sf.Alignment = StringAlignment.Center
@@ -292,8 +300,11 @@ Public Class frmToolbarTooltip
         ' This moves the centred text one pixel down inside the client area.
         r2.Y += 1
 
-        g.DrawString(Text, Font, New SolidBrush(Drawing.Color.FromArgb(230, 230, 230)), r2, sf)
+        Using tb As New SolidBrush(Drawing.Color.FromArgb(230, 230, 230))
+            g.DrawString(Text, Font, tb, r2, sf)
+        End Using
         g.Dispose()
+        p.Dispose() : p2.Dispose() : path2.Dispose() : sf.Dispose()
 
         Return b
     End Function

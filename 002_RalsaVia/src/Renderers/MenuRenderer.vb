@@ -416,7 +416,9 @@ Public Class MenuRenderer
             If isChecked OrElse e.Item.Pressed Then
                 ' New Bitmap(image, width, height) scales the resource to 2 pixels by the item
                 ' height. The texture brush repeats that strip across the width.
-                b = New TextureBrush(New Bitmap(My.Resources.wzdDown, 2, e.Item.Height))
+                Using Down As Image = My.Resources.wzdDown, Strip As New Bitmap(Down, 2, e.Item.Height)
+                    b = New TextureBrush(Strip)
+                End Using
             Else
                 b = New LinearGradientBrush(New Rectangle(0, 0, e.Item.Width, e.Item.Height), _
                                                             Color.FromArgb(235, 245, 255), _
@@ -437,6 +439,7 @@ Public Class MenuRenderer
                     e.Graphics.FillPath(b, r2)
                 Else
                     e.Graphics.FillPath(b, r2)
+                    b.Dispose()
                     b = New LinearGradientBrush(New Rectangle(0, 0, e.Item.Width, e.Item.Height), _
                                                                 Color.FromArgb(240, 245, 255), _
                                                                 Color.FromArgb(230, 245, 255), _
@@ -463,6 +466,7 @@ Public Class MenuRenderer
             ' InvalidCastException is thrown. This line divides the button part from the drop-down
             ' part, two pixels left of ButtonBounds.Right and inset one pixel at top and bottom.
             e.Graphics.DrawLine(New Pen(Color.FromArgb(228, 248, 255)), DirectCast(e.Item, ToolStripSplitButton).ButtonBounds.Right - 2, DirectCast(e.Item, ToolStripSplitButton).ButtonBounds.Top + 1, DirectCast(e.Item, ToolStripSplitButton).ButtonBounds.Right - 2, DirectCast(e.Item, ToolStripSplitButton).ButtonBounds.Bottom - 1)
+            b.Dispose()
         End If
 
         'Draw the arrow.
@@ -487,6 +491,7 @@ Public Class MenuRenderer
         ' 2, rounded by CInt to even: a 22-pixel item gives 9, and a 23-pixel item gives 9.5,
         ' which rounds to 10.
         e.Graphics.DrawImage(arrow, New Point(DirectCast(e.Item, ToolStripSplitButton).ContentRectangle.Right - 9, CInt((DirectCast(e.Item, ToolStripSplitButton).Height / 2) - (arrow.Height / 2))))
+        arrow.Dispose()
         ' Base is called last, so anything it draws lands on top of this painting.
         MyBase.OnRenderSplitButtonBackground(e)
     End Sub
