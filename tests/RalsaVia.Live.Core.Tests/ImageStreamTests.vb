@@ -32,4 +32,27 @@ Public Class ImageStreamTests
         Assert.Equal(Color.Red.ToArgb, f2.Bitmap.GetPixel(20, 20).ToArgb)
         File.Delete(p)
     End Sub
+
+    <Fact>
+    Public Sub FramesFromSeveralThreadsAreAllWritten()
+        For round = 1 To 10
+            Dim p As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString & ".tls")
+            Dim s As New ImageStream(p)
+            Assert.True(s.Open(eImageStreamOpenType.Encoding))
+            Dim go As New Threading.Barrier(12)
+            Dim threads = Enumerable.Range(0, 12).Select(Function(t) New Threading.Thread(
+                Sub()
+                    go.SignalAndWait()
+                    For i = 0 To 49
+                        s.EncodeFrame(New ImageStreamFrame(New Bitmap(8, 8, Imaging.PixelFormat.Format32bppArgb), i, t * 1000 + i, New Rectangle(0, 0, 8, 8), Point.Empty))
+                    Next
+                End Sub)).ToList
+            threads.ForEach(Sub(t) t.Start())
+            threads.ForEach(Sub(t) t.Join())
+            Assert.Equal(eImageStreamStatus.OpenForEncoding, s.Status)
+            Assert.Equal(600L, s.Header.TotalFrames)
+            Assert.True(s.Close())
+            File.Delete(p)
+        Next
+    End Sub
 End Class

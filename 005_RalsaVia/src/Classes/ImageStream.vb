@@ -91,15 +91,18 @@ Public Class ImageStream
     Public Function EncodeFrame(ByVal f As ImageStreamFrame) As Boolean
         ' The Static flag belongs to this instance. A call that arrives while another encode is
         ' running is queued and reports True before it has been written. The caller cannot see a
-        ' later failure of that frame except through Status and LastError.
+        ' later failure of that frame except through Status and LastError. The flag and the queue
+        ' are only read and changed under the queue's lock, so two threads never encode at once.
         Static m_EncodeInUse As Boolean = False
-        If m_EncodeInUse Then
-            _EncodeFrame.Enqueue(f)
-            Return True
-        End If
+        SyncLock _EncodeFrame
+            If m_EncodeInUse Then
+                _EncodeFrame.Enqueue(f)
+                Return True
+            End If
+            m_EncodeInUse = True
+        End SyncLock
         Try
             Dim file As FileStream
-            m_EncodeInUse = True
             If Me.Status <> eImageStreamStatus.OpenForEncoding Then
                 _ErrorType = eImageStreamErrorType.File
                 Throw New Exception("ImageStream not open for encoding!")
@@ -140,10 +143,13 @@ Public Class ImageStream
             _LastError = ex
             _Status = eImageStreamStatus.Error
         Finally
-            m_EncodeInUse = False
             ' Only one queued frame is taken here. Each nested call drains the next one in its own
-            ' Finally block, so the queue empties through recursion.
-            If _EncodeFrame.Count > 0 Then EncodeFrame(_EncodeFrame.Dequeue)
+            ' Finally block, so the queue empties through recursion. The lock is held meanwhile, so
+            ' a frame that another thread hands over waits until the queued frames are written.
+            SyncLock _EncodeFrame
+                m_EncodeInUse = False
+                If _EncodeFrame.Count > 0 Then EncodeFrame(_EncodeFrame.Dequeue)
+            End SyncLock
         End Try
         Return False
     End Function
@@ -225,10 +231,12 @@ Public Class ImageStream
             If _Status = eImageStreamStatus.OpenForEncoding Then
                 ' The header is appended once, when encoding is closed. Until then the file holds
                 ' frames only and cannot be opened for decoding.
-                WriteHeader()
+                Dim written As Boolean = WriteHeader()
                 If Me.LastEncodedFrame IsNot Nothing Then Me.LastEncodedFrame.Dispose()
                 _LastEncodedFrame = Nothing
                 _LastEncodedIFrame = -1
+                ' A failed header write keeps the error status that WriteHeader set.
+                If Not written Then Return False
             End If
             _Status = eImageStreamStatus.None
             Return True
@@ -560,6 +568,7 @@ Public Class ImageStreamFrame
             ' The decoded image is copied into a new Bitmap because a GDI+ Bitmap loaded from a
             ' stream needs that stream to stay open. The copy lets the stream be disposed here.
             Dim newimg As New Bitmap(img, img.Width, img.Height)
+            img.Dispose()
             Str.Dispose()
             Return newimg
         Catch ex As Exception
