@@ -97,6 +97,9 @@ Partial Public Class Monitor
               Else
                 id2 = SendMessage(h, TVM_GETNEXTITEM, 6, id2)
               End If
+            Else
+              ' An item that cannot be read is passed over, as in the list and tab lookups.
+              id2 = SendMessage(h, TVM_GETNEXTITEM, 6, id2)
             End If
           End While
         End If
@@ -129,6 +132,8 @@ Partial Public Class Monitor
             Else
               id3 = SendMessage(h, TVM_GETNEXTITEM, 6, id3)
             End If
+          Else
+            id3 = SendMessage(h, TVM_GETNEXTITEM, 6, id3)
           End If
         End While
       End If

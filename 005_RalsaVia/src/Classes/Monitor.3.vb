@@ -101,7 +101,7 @@ Partial Public Class Monitor
             EnumChildWindows(h, AddressOf GetRectFromWIFindJavaEnumCallback6, 0)
         End If
 
-        Return _RectChildWindowInfoFindJava <> False
+        Return _RectChildWindowJava = 0
     End Function
 
     Private Function GetRectFromWIFindJavaEnumCallback6(ByVal h As Integer, ByVal lparam As Integer) As Boolean
