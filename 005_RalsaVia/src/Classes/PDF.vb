@@ -112,7 +112,7 @@ Namespace Classes
 					reg = New Regex("Outlines (?'i'[0-9]+) 0 R")
 					m = reg.Match(Text)
 					If m.Success Then
-						reg = New Regex(m.Groups("i").Value & " 0 obj.{0,2}<<.*?First (?'f'.+?) 0 R.*?Last (?'l'.+?) 0 R.*?>>", RegexOptions.Singleline)
+						reg = New Regex("(?<![0-9])" & m.Groups("i").Value & " 0 obj.{0,2}<<.*?First (?'f'.+?) 0 R.*?Last (?'l'.+?) 0 R.*?>>", RegexOptions.Singleline)
 						m = reg.Match(Text)
 						If m.Success Then
 							Data = Text.Substring(m.Index).Replace(vbNullChar, "") ' Text containing outline items
@@ -126,10 +126,15 @@ Namespace Classes
 				Range.Clear()
 				Range.Add(Start)
 				Range.Add(Finish)
+				' The numbers between First and Last hold nested items too. Only items with the
+				' same /Parent as the first one are top-level; each nested item is listed by its parent.
+				Dim top As String = Nothing
+				Dim parent As New Regex("/Parent ?[0-9]+ 0 R")
 				For i = Range(0) To Range(1)
 					Try
 						Dim item As New OutlineItem(i, Me, Me)
-						If item.Title.Trim <> "" Then
+						If top Is Nothing AndAlso item.ItemData <> "" Then top = parent.Match(item.ItemData).Value
+						If item.Title.Trim <> "" AndAlso parent.Match(item.ItemData).Value = top Then
 							Items.Add(item)
 						End If
 					Catch
@@ -314,12 +319,12 @@ Namespace Classes
 				Const d1 As String = "Dest(?: )?(?:\(|\[)(?'d'[^\)\]]+?)(?:\)|(?:\/[^\r\n]*?\]))[^\r\n]*?"
 
 				Dim m As Match
-				Dim r As Regex = New Regex("" & _Id.ToString & " 0 obj.{0,2}<<[^\r\n]*?(?:" & d1 & ")?Title(?: )?\((?'t'.+?)(?<!\\)\)(?:" & d1 & ")?[^\r\n]*?>>.{0,2}endobj", RegexOptions.Singleline)
+				Dim r As Regex = New Regex("(?<![0-9])" & _Id.ToString & " 0 obj.{0,2}<<[^\r\n]*?(?:" & d1 & ")?Title(?: )?\((?'t'.+?)(?<!\\)\)(?:" & d1 & ")?[^\r\n]*?>>.{0,2}endobj", RegexOptions.Singleline)
 
 				m = r.Match(Data)
 				If Not m.Success Then
 					Const d2 As String = "(?:(?:Dest(?: )?(?:\(|\[)(?'d'[^\)\]]+?)(?:\)|(?:\/[^>]*\])))|(?:A(?'d'[^>]+)))[^>]*?"
-					r = New Regex("" & _Id.ToString & " 0 obj.{0,2}<<[^>]*?(?:" & d2 & ")?Title(?: )?\((?'t'.+?)(?<!\\)\).{0,3}[^>]*?(?:" & d2 & ")?>>", RegexOptions.Singleline)
+					r = New Regex("(?<![0-9])" & _Id.ToString & " 0 obj.{0,2}<<[^>]*?(?:" & d2 & ")?Title(?: )?\((?'t'.+?)(?<!\\)\).{0,3}[^>]*?(?:" & d2 & ")?>>", RegexOptions.Singleline)
 					m = r.Match(Data)
 				End If
 
@@ -341,7 +346,7 @@ Namespace Classes
 							r = New Regex("R\([^\)]*?" & Regex.Escape(_Destination.Replace("r", "obj")) & "[^\)]*?\)(?'d'[0-9]+) 0", RegexOptions.IgnoreCase)
 							m = r.Match(Data)
 							If m.Success Then
-								r = New Regex("" & m.Groups("d").Value.Trim & " 0 obj.{0,2}<<[^\[]*?\[(?'p'[^/]+?)/", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+								r = New Regex("(?<![0-9])" & m.Groups("d").Value.Trim & " 0 obj.{0,2}<<[^\[]*?\[(?'p'[^/]+?)/", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
 								m = r.Match(Data)
 								If m.Success Then
 									If Outline.Pages.IndexOf(m.Groups("p").Value.ToLower.Replace("r", "obj")) <> -1 Then
@@ -351,7 +356,7 @@ Namespace Classes
 									End If
 								End If
 							Else
-								r = New Regex("" & Regex.Escape(_Destination.Replace("r", "obj")) & ".{0,2}<<[^>]*?/D\[(?'p'[^/]+)/", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+								r = New Regex("(?<![0-9])" & Regex.Escape(_Destination.Replace("r", "obj")) & ".{0,2}<<[^>]*?/D\[(?'p'[^/]+)/", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
 								m = r.Match(Data)
 								If m.Success Then
 									If Outline.Pages.IndexOf(m.Groups("p").Value.ToLower.Replace("r", "obj").Trim) <> -1 Then
@@ -382,7 +387,8 @@ Namespace Classes
 							For i = Range(0) To Range(1)
 								Try
 									If Not Siblings.Contains(i) Then
-										If Owner.Range(0) > i OrElse Owner.Range(1) < i Then
+										' A number inside the owner's range is taken only when its /Parent is this item.
+										If Owner.Range(0) > i OrElse Owner.Range(1) < i OrElse Regex.IsMatch(Data, "(?<![0-9])" & i & " 0 obj(?:(?!endobj).)*?/Parent ?" & _Id & " 0 R", RegexOptions.Singleline) Then
 											Dim item As New OutlineItem(i, Me, Me.Outline)
 											If item.Title.Trim <> "" Then
 												Items.Add(item)
