@@ -312,7 +312,7 @@ Public Class Client
         Get
             ' Cached 30x30 round toolbar button background. It is rebuilt only when there is no
             ' image yet or when the tooltip form's BackColour1 has changed since the last build.
-            If _ToobarBackgroundImage Is Nothing OrElse (_ToobarBackgroundImageBackColour1 <> Nothing AndAlso _ToobarBackgroundImageBackColour1.ToArgb <> _ToolTipForm.BackColour1.ToArgb) Then
+            If _ToobarBackgroundImage Is Nothing OrElse _ToobarBackgroundImageBackColour1.ToArgb <> _ToolTipForm.BackColour1.ToArgb Then
                 _ToobarBackgroundImage = New System.Drawing.Bitmap(30, 30)
                 _ToobarBackgroundImageBackColour1 = _ToolTipForm.BackColour1
                 Dim Gfx As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(_ToobarBackgroundImage)
@@ -351,7 +351,7 @@ Public Class Client
     Private _ToobarBackgroundImageMOBackColour1 As New System.Drawing.Color
     Public ReadOnly Property ToobarBackgroundImageMO() As System.Drawing.Bitmap
         Get
-            If _ToobarBackgroundImageMO Is Nothing OrElse (_ToobarBackgroundImageMOBackColour1 <> Nothing AndAlso _ToobarBackgroundImageMOBackColour1.ToArgb <> _ToolTipForm.BackColour1.ToArgb) Then
+            If _ToobarBackgroundImageMO Is Nothing OrElse _ToobarBackgroundImageMOBackColour1.ToArgb <> _ToolTipForm.BackColour1.ToArgb Then
                 _ToobarBackgroundImageMO = New System.Drawing.Bitmap(30, 30)
                 _ToobarBackgroundImageMOBackColour1 = _ToolTipForm.BackColour1
                 Dim Gfx As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(_ToobarBackgroundImageMO)
