@@ -43,6 +43,9 @@ Public Class ContentTests
                 Assert.Equal("Press a", b.Instructions(0).Data(0))
                 Assert.Same(b.Steps(0), b.Steps(0).Actions(0).Owner)
                 Assert.True(b.Steps(0).Actions(0) = s.Actions(0))
+                Dim added As New Action
+                b.Steps(0).Actions.Add(added)
+                Assert.Same(b.Steps(0), added.Owner)
             Next
         Finally
             server.Stop()
@@ -149,6 +152,8 @@ Public Class ContentTests
         h.Add(New HistoryItem(HistoryItem.eHistoryType.Instruction, 1))
         h.Add(New HistoryItem(New Action, 1))
         h.Add(New HistoryItem(New Action, 2))
+        Dim item As New HistoryItem(HistoryItem.eHistoryType.Instruction, 1)
+        Assert.Equal("café £5", item.Decompress(item.Compress("café £5")))
         Dim back As Assessment.History = Assessment.History.FromXML(h.ToXML)
         Assert.Equal(h.Assessment, back.Assessment)
         Assert.Single(back.ForStep(1))

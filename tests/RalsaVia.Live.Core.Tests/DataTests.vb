@@ -14,6 +14,11 @@ Public Class DataTests
         Dim f As String = Path.GetTempFileName
         t.Save(f)
         Assert.Equal("Ann", XMLSerializer(Of TANGCommClass).Load(f).learner_name)
+        ' A type the project does not write there is not read, from a file or from text.
+        Dim other As New XMLSerializer(Of Object)(New Version(1, 2))
+        other.Save(f)
+        Assert.Null(XMLSerializer(Of Object).Load(f))
+        Assert.Throws(Of Runtime.Serialization.SerializationException)(Function() XMLSerializer(Of Object).FromXML(other.ToXML))
         File.Delete(f)
 
         Dim ti As TrackingInformation = XMLSerializer(Of TrackingInformation).FromXML(New XMLSerializer(Of TrackingInformation)(New TrackingInformation("C1", "S1")).ToXML)
@@ -40,6 +45,9 @@ Public Class DataTests
         Assert.Equal("Intro", HTML.GetTitle("<html><TITLE>Intro</TITLE></html>"))
         Assert.Equal("a.tang", HTML.GetElement("<title>x</title><url>a.tang</url>", "url"))
         Assert.Equal("'c:\d'", HTML.GetJavascriptVariable("url", "var url='c:\\d';"))
+        Assert.Equal("'b'", HTML.GetJavascriptVariable("url", "var imgurl='a'; var url='b';"))
+        Assert.Equal(24, HTML.GetJavascriptVariableIndex("url", "var imgurl='a'; var url='b';"))
+        Assert.Equal("2", HTML.GetJavascriptVariable("$n", "var $n=2;"))
     End Sub
 
     <Fact>

@@ -62,6 +62,10 @@ Public Class ResultsTests
             Assert.Equal(a.ID, r.Assessments.Single.ID)
             Assert.Equal(h.ID, r.History.Single.ID)
         Next
+        ' Metadata is removed by its ID, whichever instance names it.
+        Dim byID = Loaded(Path.Combine(Root, "r.xml"))
+        byID.Assessments.Remove(New AssessmentMetadata(a.ID, 0))
+        Assert.Empty(byID.Assessments)
         MakeSets()
         Dim d As New AssessmentHistoryFile(Url & "sets.asp")
         AddHandler d.ChooseHistory, Sub(sender As Object, ByRef choices As Dictionary(Of String, List(Of String))) choices.Remove("Art")
@@ -92,8 +96,11 @@ Public Class ResultsTests
         ' A loaded lesson cannot be stamped again without the key, so these sets hold history only.
         Dim sets = MakeSets(False)
         Dim d = Loaded(Url & "sets.asp")
+        ' Saved to a local file, every set's items go into that one file; Save returns after the last upload.
+        d.SaveAs(Path.Combine(Root, "all.xml"))
+        Assert.Equal(2, Loaded(Path.Combine(Root, "all.xml")).History.Count)
         d.History.Remove(d.History.Single(Function(h) h.ID = sets(1).ID))
-        d.SaveAs(d.Filename)
+        d.Save()
         Assert.Null(d.LastError)
         Assert.False(File.Exists(Path.Combine(Root, "sets", "Art", "one.xml")))
         Assert.Single(Loaded(Path.Combine(Root, "sets", "Math", "one.xml")).History)

@@ -86,5 +86,12 @@ Public Class TemplatesTests
         Assert.Contains(Enumerable.Range(5, 100).SelectMany(Function(x) Enumerable.Range(5, 25).Select(Function(y) preview.GetPixel(x, y))), Function(p) p.GetBrightness < 0.5)
 
         Assert.Equal({"1250.00", "14"}, {s.GetControl().Text, s.GetControl().Font.Size.ToString})
+
+        ' An event's data is read back when it is a value the project writes there, and not otherwise.
+        Dim ev As New FormTemplateControl With {.Name = "go"}
+        ev.Events.Add(New FormTemplateControlEvent("Click", 0) With {.Data = "next"})
+        Assert.Equal("next", FormTemplateControl.FromXML(ev.ToXML).Events.Single.Data)
+        ev.Events(0).Data = New Version(1, 2)
+        Assert.Empty(FormTemplateControl.FromXML(ev.ToXML).Events)
     End Sub
 End Class

@@ -394,7 +394,8 @@ Public Class AssessmentHistoryFile
         Dim t As New Thread(ts)
         t.Start(Me.Filename)
         Cursor.Current = Cursors.WaitCursor
-        Do Until _Saved
+        ' SaveAs waits on _Saved for each of its uploads, so this waits for the save thread itself.
+        Do While t.IsAlive
             Application.DoEvents()
         Loop
         Cursor.Current = Cursors.Default
@@ -410,8 +411,8 @@ Public Class AssessmentHistoryFile
         End Try
     End Sub
     ''' <summary>
-    ''' There are two modes. After a directory load, each source is written back separately;
-    ''' otherwise everything goes into one document.
+    ''' There are two modes. After a directory load, each source is uploaded back separately;
+    ''' otherwise, or to a local file, everything goes into one document.
     ''' </summary>
     Public Sub SaveAs(ByVal Filename As String)
         Dim d As XmlDocument = Nothing
@@ -419,7 +420,7 @@ Public Class AssessmentHistoryFile
         Try
             ' Only items still present in the current collections are written, so anything removed
             ' since loading is left out of its source.
-            If Not _LoadedFrom Is Nothing AndAlso _LoadedFrom.Count > 0 Then
+            If Not _LoadedFrom Is Nothing AndAlso _LoadedFrom.Count > 0 AndAlso Filename.ToLower().StartsWith("http") Then
                 For Each key As String In _LoadedFrom.Keys
                     d = Create()
                     Dim n As XmlNode = d.DocumentElement.SelectSingleNode("Assessments")

@@ -70,10 +70,8 @@ Public Class AssessmentHistoryManager
 
             If _Assessments Is Nothing Then
 
+                ' Setting the WithEvents field attaches its Handles methods.
                 _Assessments = New AssessmentCollection
-
-                AddHandler _Assessments.BeforeAssessmentAdded, AddressOf AssessmentBeforeAssessmentAdded
-                AddHandler _Assessments.BeforeAssessmentRemoved, AddressOf AssessmentBeforeAssessmentRemoved
 
             End If
 

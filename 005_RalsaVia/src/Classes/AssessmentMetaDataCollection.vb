@@ -67,7 +67,12 @@ Public Class AssessmentMetaDataCollection
 
         If Not Cancel Then
 
-            MyBase.Remove(a)
+            ' The stored item with the same ID is taken out, and no longer relays its requests here.
+            Dim i As Integer = If(a Is Nothing, -1, IndexOf(a))
+            If i >= 0 Then
+                RemoveHandler Item(i).GetAssessment, AddressOf AssessmentMetaData_GetAssessment
+                MyBase.RemoveAt(i)
+            End If
 
             RaiseEvent AssessmentMetdataRemoved()
 

@@ -49,7 +49,7 @@ Public Class HTML
     End Function
 
     Public Shared Function GetJavascriptVariable(ByVal Variable As String, ByVal html As String) As String
-        Dim re As New Regex(Variable & "=.*?;", RegexOptions.IgnoreCase)
+        Dim re As New Regex("(?<![\w$])" & Regex.Escape(Variable) & "=.*?;", RegexOptions.IgnoreCase)
         Dim m As Match = re.Match(html)
         If m.Success = True Then
             ' Strips "Variable=" and the trailing ";" and leaves any quotes in place. For
@@ -62,7 +62,7 @@ Public Class HTML
     End Function
 
     Public Shared Function GetJavascriptVariableIndex(ByVal Variable As String, ByVal html As String) As Integer
-        Dim re As New Regex(Variable & "=.*?;", RegexOptions.IgnoreCase)
+        Dim re As New Regex("(?<![\w$])" & Regex.Escape(Variable) & "=.*?;", RegexOptions.IgnoreCase)
         Dim m As Match = re.Match(html)
         If m.Success = True Then
             Return m.Index + (Variable & "=").Length

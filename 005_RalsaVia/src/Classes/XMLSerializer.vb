@@ -165,8 +165,31 @@ Namespace Classes
 	Public Class XMLSerializerBinder
 		Inherits SerializationBinder
 
+		' Only the types these files hold are read: the project's own, enums, and the framework's
+		' values, pictures and collections that its classes keep.
+		Private Shared ReadOnly _Allowed() As String = {"System.Object", "System.String", "System.DateTime", "System.TimeSpan", "System.Guid", "System.Decimal", _
+			"System.Collections.Generic.List`1", "System.Collections.Generic.Dictionary`2", "System.Collections.Generic.KeyValuePair`2", _
+			"System.Collections.Generic.GenericEqualityComparer`1", "System.Collections.Generic.ObjectEqualityComparer`1", "System.Collections.Generic.EnumEqualityComparer`1", _
+			"System.Drawing.Image", "System.Drawing.Bitmap", "System.Drawing.Font", "System.Drawing.Color", "System.Drawing.Point", "System.Drawing.PointF", "System.Drawing.Size", "System.Drawing.SizeF", _
+			"System.Drawing.Rectangle", "System.Drawing.RectangleF", "System.Windows.Forms.Padding", "System.Windows.Forms.Cursor"}
+
 		Public Overrides Function BindToType(ByVal assemblyName As String, ByVal typeName As String) As Type
-			Return ParseType(typeName & ", " & assemblyName)
+			' An event handler is read back by the project's own reader of it (XMLSerializerDelegate).
+			Select Case typeName
+				Case "System.DelegateSerializationHolder" : Return GetType(XMLSerializerDelegate)
+				Case "System.DelegateSerializationHolder+DelegateEntry" : Return GetType(XMLSerializerDelegate.Entry)
+				Case "System.Reflection.MemberInfoSerializationHolder" : Return GetType(XMLSerializerDelegate.Method)
+			End Select
+			Dim ret As Type = ParseType(typeName & ", " & assemblyName)
+			If ret Is Nothing OrElse Not Allowed(ret) Then Throw New SerializationException("The type " & typeName & " is not one these files hold.")
+			Return ret
+		End Function
+
+		Private Shared Function Allowed(ByVal t As Type) As Boolean
+			If t.IsArray Then Return Allowed(t.GetElementType)
+			If t.IsGenericType AndAlso Not t.GetGenericArguments.All(AddressOf Allowed) Then Return False
+			If t.IsGenericType Then t = t.GetGenericTypeDefinition
+			Return t.IsPrimitive OrElse t.IsEnum OrElse t.Assembly Is GetType(XMLSerializerBinder).Assembly OrElse Array.IndexOf(_Allowed, t.FullName) >= 0
 		End Function
 
 		Private Function ParseType(ByVal t As String) As Type
@@ -200,6 +223,58 @@ Namespace Classes
 			Return ret
 		End Function
 
+	End Class
+
+	''' <summary>
+	''' Reads back an event handler that the project's classes hold, only where its handler type and
+	''' its target are the project's own; the method is found by name on the target.
+	''' </summary>
+	<Serializable()> _
+	Friend Class XMLSerializerDelegate
+		Implements ISerializable, IObjectReference
+
+		' The same members as the framework writes for each handler of the list.
+		<Serializable()> _
+		Friend Class Entry
+			Friend type, assembly As String
+			Friend target As Object
+			Friend targetTypeAssembly, targetTypeName, methodName As String
+			Friend delegateEntry As Entry
+		End Class
+
+		' The handler's method as the framework writes it beside each entry; not read.
+		<Serializable()> _
+		Friend Class Method
+			Implements ISerializable
+			Private Sub New(ByVal info As SerializationInfo, ByVal context As StreamingContext)
+			End Sub
+			Public Sub GetObjectData(ByVal info As SerializationInfo, ByVal context As StreamingContext) Implements ISerializable.GetObjectData
+			End Sub
+		End Class
+
+		Private _Info As SerializationInfo
+
+		Private Sub New(ByVal info As SerializationInfo, ByVal context As StreamingContext)
+			_Info = info
+		End Sub
+
+		Public Function GetRealObject(ByVal context As StreamingContext) As Object Implements IObjectReference.GetRealObject
+			Dim ret As [Delegate] = Nothing
+			Dim e As Entry = _Info.GetValue("Delegate", GetType(Entry))
+			Do Until e Is Nothing
+				' The entry names the target; the target itself is kept beside it under that name.
+				Dim target As Object = If(e.target Is Nothing, Nothing, _Info.GetValue(e.target.ToString, GetType(Object)))
+				Dim t As Type = GetType(XMLSerializerDelegate).Assembly.GetType(e.type)
+				Dim tt As Type = If(target Is Nothing, GetType(XMLSerializerDelegate).Assembly.GetType(e.targetTypeName), target.GetType)
+				If t Is Nothing OrElse tt Is Nothing OrElse tt.Assembly IsNot t.Assembly Then Throw New SerializationException("The handler " & e.targetTypeName & "." & e.methodName & " is not one these files hold.")
+				ret = [Delegate].Combine(ret, If(target Is Nothing, [Delegate].CreateDelegate(t, tt, e.methodName), [Delegate].CreateDelegate(t, target, e.methodName)))
+				e = e.delegateEntry
+			Loop
+			Return ret
+		End Function
+
+		Public Sub GetObjectData(ByVal info As SerializationInfo, ByVal context As StreamingContext) Implements ISerializable.GetObjectData
+		End Sub
 	End Class
 
 End Namespace

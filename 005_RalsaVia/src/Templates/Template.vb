@@ -447,6 +447,7 @@ Namespace Templates
                     M.Write(D, 0, D.Length)
                     M.Seek(0, SeekOrigin.Begin)
                     Dim BF As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
+                    BF.Binder = New XMLSerializerBinder
                     uFTC._Events = BF.Deserialize(M)
                 Catch
                 End Try
