@@ -89,9 +89,15 @@ Public Class TemplatesTests
 
         ' The events seeded for a control are ones it has.
         For Each c As Control In New Control() {cb, New RadioButton, New ListBox, New ComboBox}
-            For Each ev As FormTemplateControlEvent In New FormTemplateControlEventCollection(c)
-                Assert.NotNull(c.GetType.GetEvent(ev.Name))
+            For Each seeded As FormTemplateControlEvent In New FormTemplateControlEventCollection(c)
+                Assert.NotNull(c.GetType.GetEvent(seeded.Name))
             Next
         Next
+        ' An event's data is read back when it is a value the project writes there, and not otherwise.
+        Dim ev As New FormTemplateControl With {.Name = "go"}
+        ev.Events.Add(New FormTemplateControlEvent("Click", 0) With {.Data = "next"})
+        Assert.Equal("next", FormTemplateControl.FromXML(ev.ToXML).Events.Single.Data)
+        ev.Events(0).Data = New Version(1, 2)
+        Assert.Empty(FormTemplateControl.FromXML(ev.ToXML).Events)
     End Sub
 End Class
