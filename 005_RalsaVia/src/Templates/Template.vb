@@ -287,6 +287,7 @@ Namespace Templates
                 End If
                 If Not xD.DocumentElement Is Nothing Then
                     Dim t As Type = Type.GetType(XmlConvert.DecodeName(xD.DocumentElement.Attributes("q").Value))
+                    If t Is Nothing OrElse Not GetType(Control).IsAssignableFrom(t) Then Return c
                     c = t.GetConstructor(System.Type.EmptyTypes).Invoke(Nothing) ' Call constructor explicitly 
                     For Each xN As XmlNode In xD.DocumentElement.ChildNodes
                         Try
@@ -314,7 +315,7 @@ Namespace Templates
                             Else
                                 Dim pi As PropertyInfo = c.GetType.GetProperty(s, BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.IgnoreCase)
                                 Dim Value As Object = Nothing
-                                If xN.InnerXml <> "Nothing" Then
+                                If xN.InnerXml <> "Nothing" OrElse Not xN.Attributes("s") Is Nothing Then
                                     If SimpleSerialization.Contains(pi.PropertyType.FullName) OrElse _
                                         pi.PropertyType.IsSubclassOf(GetType([Enum])) OrElse _
                                         Not xN.Attributes("s") Is Nothing Then
