@@ -95,12 +95,11 @@ Module modMain
                                         log.AppendLine(" ERROR:")
                                         log.AppendLine(ex.Message)
                                         errors += 1
+                                        Continue For
+                                    Finally
                                         fileOutput.Close()
                                         writtenFiles.Add(fileOutput.Name)
-                                        Continue For
                                     End Try
-                                    fileOutput.Close()
-                                    writtenFiles.Add(fileOutput.Name)
                                     log.AppendLine(" SUCCESS")
                                     successful += 1
                                     Continue For
@@ -175,7 +174,8 @@ Module modMain
                         log.AppendLine("**** Commencing Rollback " & Now.ToString & " ****")
                         For Each fil In writtenFiles
                             Try
-                                If originals(Path.GetFullPath(fil)) Is Nothing Then File.Delete(fil) Else File.WriteAllBytes(fil, originals(Path.GetFullPath(fil)))
+                                Dim original As Byte() = originals(Path.GetFullPath(fil))
+                                If original Is Nothing Then File.Delete(fil) Else File.WriteAllBytes(fil, original)
                                 successful += 1
                             Catch
                                 errors += 1
@@ -200,7 +200,8 @@ Module modMain
     ''' Keeps what the path holds before its first overwrite, for the rollback, and returns the path.
     ''' </summary>
     Private Function Keep(ByVal fileName As String) As String
-        If Not originals.ContainsKey(Path.GetFullPath(fileName)) Then originals(Path.GetFullPath(fileName)) = If(File.Exists(fileName), File.ReadAllBytes(fileName), Nothing)
+        Dim fullName As String = Path.GetFullPath(fileName)
+        If Not originals.ContainsKey(fullName) Then originals(fullName) = If(File.Exists(fileName), File.ReadAllBytes(fileName), Nothing)
         Return fileName
     End Function
 
