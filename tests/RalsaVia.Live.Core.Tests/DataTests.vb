@@ -30,29 +30,27 @@ Public Class DataTests
 
     <Fact>
     Public Sub PdfOutlineAndHtmlHelpers()
-        Dim pdf As New PDF
-        pdf.LoadText(String.Join(vbCrLf, {"%PDF-1.4",
+        ' The catalog and its two pages; each document adds its outline.
+        Dim pages As String() = {"%PDF-1.4",
             "1 0 obj", "<< /Type /Catalog /Pages 2 0 R /Outlines 5 0 R >>", "endobj",
             "2 0 obj", "<< /Type /Pages /Kids [3 0 R 4 0 R] /Count 2 >>", "endobj",
             "3 0 obj", "<< /Type /Page /Parent 2 0 R >>", "endobj",
-            "4 0 obj", "<< /Type /Page /Parent 2 0 R >>", "endobj",
+            "4 0 obj", "<< /Type /Page /Parent 2 0 R >>", "endobj"}
+        Dim pdf As New PDF
+        pdf.LoadText(String.Join(vbCrLf, pages.Concat({
             "5 0 obj", "<< /Type /Outlines /First 6 0 R /Last 7 0 R /Count 2 >>", "endobj",
             "6 0 obj", "<< /Dest [3 0 R /Fit] /Title (Intro) /Next 7 0 R >>", "endobj",
-            "7 0 obj", "<< /Dest [4 0 R /Fit] /Title (Details) /Prev 6 0 R >>", "endobj", ""}))
+            "7 0 obj", "<< /Dest [4 0 R /Fit] /Title (Details) /Prev 6 0 R >>", "endobj", ""})))
         Assert.Equal({"Intro", "Details"}, pdf.DocumentOutline.Items.Select(Function(i) i.Title))
         Assert.Equal({"0", "1"}, pdf.DocumentOutline.Items.Select(Function(i) i.Destination))
         ' Nested items numbered between the top-level ones, and the document information (16) before item 6.
-        pdf.LoadText(String.Join(vbCrLf, {"%PDF-1.4",
-            "1 0 obj", "<< /Type /Catalog /Pages 2 0 R /Outlines 5 0 R >>", "endobj",
-            "2 0 obj", "<< /Type /Pages /Kids [3 0 R 4 0 R] /Count 2 >>", "endobj",
-            "3 0 obj", "<< /Type /Page /Parent 2 0 R >>", "endobj",
-            "4 0 obj", "<< /Type /Page /Parent 2 0 R >>", "endobj",
+        pdf.LoadText(String.Join(vbCrLf, pages.Concat({
             "5 0 obj", "<< /Type /Outlines /First 6 0 R /Last 9 0 R /Count 2 >>", "endobj",
             "16 0 obj", "<< /Title (Handbook) /Author (Ann) >>", "endobj",
             "6 0 obj", "<< /Dest [3 0 R /Fit] /Title (Intro) /Parent 5 0 R /First 7 0 R /Last 8 0 R /Next 9 0 R >>", "endobj",
             "7 0 obj", "<< /Dest [3 0 R /Fit] /Title (Scope) /Parent 6 0 R /Next 8 0 R >>", "endobj",
             "8 0 obj", "<< /Dest [4 0 R /Fit] /Title (Terms) /Parent 6 0 R /Prev 7 0 R >>", "endobj",
-            "9 0 obj", "<< /Dest [4 0 R /Fit] /Title (Details) /Parent 5 0 R /Prev 6 0 R >>", "endobj", ""}))
+            "9 0 obj", "<< /Dest [4 0 R /Fit] /Title (Details) /Parent 5 0 R /Prev 6 0 R >>", "endobj", ""})))
         Assert.Equal({"Intro", "Details"}, pdf.DocumentOutline.Items.Select(Function(i) i.Title))
         Assert.Equal({"Scope", "Terms"}, pdf.DocumentOutline.Items(0).Items.Select(Function(i) i.Title))
         Assert.Equal({"0", "1"}, pdf.DocumentOutline.Items(0).Items.Select(Function(i) i.Destination))
