@@ -17,19 +17,19 @@ Module Main
                     If wcDownloader.Proxy IsNot Nothing Then
                         wcDownloader.Proxy.Credentials = CredentialCache.DefaultCredentials
                     End If
-                    Dim TryBackupSite As Boolean = False
+                    Dim UpdateSiteAnswered As Boolean = False
                     Try
                         Throw New Exception
                     Catch ex As Exception
                         Try
                             IO.File.WriteAllBytes(WebUpdaterPath, wcDownloader.DownloadData(My.Settings.UpdateSite & "TP_WebUpdater.exe"))
-                            TryBackupSite = True
+                            UpdateSiteAnswered = True
                         Catch ex2 As Exception
                             Throw ex2
                         End Try
                     End Try
                     Try
-                        If TryBackupSite Then
+                        If UpdateSiteAnswered Then
                             IO.File.WriteAllBytes(UpdateWebUpdater, wcDownloader.DownloadData(My.Settings.UpdateSite & "TP_UpdateWebUpdater.exe"))
                         Else
                             IO.File.WriteAllBytes(UpdateWebUpdater, wcDownloader.DownloadData(My.Settings.BackupUpdateSite & "TP_UpdateWebUpdater.exe"))
