@@ -18,16 +18,8 @@ Module Main
                         wcDownloader.Proxy.Credentials = CredentialCache.DefaultCredentials
                     End If
                     Dim UpdateSiteAnswered As Boolean = False
-                    Try
-                        Throw New Exception
-                    Catch ex As Exception
-                        Try
-                            IO.File.WriteAllBytes(WebUpdaterPath, wcDownloader.DownloadData(My.Settings.UpdateSite & "TP_WebUpdater.exe"))
-                            UpdateSiteAnswered = True
-                        Catch ex2 As Exception
-                            Throw ex2
-                        End Try
-                    End Try
+                    IO.File.WriteAllBytes(WebUpdaterPath, wcDownloader.DownloadData(My.Settings.UpdateSite & "TP_WebUpdater.exe"))
+                    UpdateSiteAnswered = True
                     Try
                         If UpdateSiteAnswered Then
                             IO.File.WriteAllBytes(UpdateWebUpdater, wcDownloader.DownloadData(My.Settings.UpdateSite & "TP_UpdateWebUpdater.exe"))
