@@ -1,5 +1,4 @@
 Imports System.Net
-Imports System.Security.Principal
 Module Main
     <STAThread()> _
     Sub Main()
