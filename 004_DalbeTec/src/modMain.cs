@@ -1,7 +1,5 @@
 namespace DalbeTec {
 using System;
-using Microsoft.VisualBasic;
-using Constants = Microsoft.VisualBasic.Constants;
 using System.Collections;
 using System.Security;
 using System.Security.Policy;
@@ -14,7 +12,6 @@ using System.Net;
 //     of the security policy hierarchy.
 // ***************************************************************
 
-[Microsoft.VisualBasic.CompilerServices.StandardModule]
 internal sealed class modMain
 {
 
