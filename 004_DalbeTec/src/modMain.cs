@@ -29,11 +29,11 @@ public static void Main()
    while(enumerator.MoveNext())
    {
       try{
-         PolicyLevel temp = (PolicyLevel) enumerator.Current;
+         PolicyLevel level = (PolicyLevel) enumerator.Current;
          // The match is ordinal, so the label must be exactly "Machine", including its case.
-         if(string.CompareOrdinal(temp.Label, "Machine") == 0)
+         if(string.CompareOrdinal(level.Label, "Machine") == 0)
          {
-            policyLevel = temp;
+            policyLevel = level;
             break;
          }
       }catch(Exception){
