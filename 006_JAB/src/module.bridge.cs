@@ -48,7 +48,7 @@ internal unsafe partial class Module1
     internal static HINSTANCE__* hJAB;
 
     [SuppressUnmanagedCodeSecurityAttribute, DllImport("kernel32.dll", SetLastError=true, CharSet=CharSet.Unicode)]
-    public static extern unsafe HINSTANCE__* LoadLibraryW(string p0);
+    public static extern unsafe HINSTANCE__* LoadLibraryW(string lpLibFileName);
 
     [UnmanagedFunctionPointer(CallingConvention.Cdecl)]
     internal delegate void dMouseFP(System.Int32 vmID, System.IntPtr e, System.IntPtr source);

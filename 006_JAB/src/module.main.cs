@@ -8,11 +8,11 @@ using System.Security;
 internal unsafe partial class Module1 : System.Object
 {
     [MethodImplAttribute(MethodImplOptions.Unmanaged), SuppressUnmanagedCodeSecurityAttribute, DllImport("kernel32.dll", SetLastError=true, CallingConvention=CallingConvention.StdCall)]
-    public static extern unsafe System.Int32 FreeLibrary(HINSTANCE__* p0);
+    public static extern unsafe System.Int32 FreeLibrary(HINSTANCE__* hLibModule);
 
-    public static unsafe void* NewArray(System.UInt32 p0)
+    public static unsafe void* NewArray(System.UInt32 size)
     {
-        return Marshal.AllocHGlobal((System.IntPtr)(System.Int64)p0).ToPointer();
+        return Marshal.AllocHGlobal((System.IntPtr)(System.Int64)size).ToPointer();
     }
 
     internal unsafe static AccessibleContextInfo** Resize(AccessibleContextInfo** o, System.Int32 Size)
