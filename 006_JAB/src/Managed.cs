@@ -1,8 +1,6 @@
 #region Using
 
 using System;
-using System.Drawing.Imaging;
-using System.Windows.Forms;
 using System.Runtime.InteropServices;
 
 #endregion
