@@ -5,7 +5,7 @@ using System.Security;
 
 [assembly: InternalsVisibleTo("RalsaVia.JAB.Tests")]
 
-internal unsafe partial class Module1 : System.Object
+internal unsafe partial class Module1
 {
     [MethodImplAttribute(MethodImplOptions.Unmanaged), SuppressUnmanagedCodeSecurityAttribute, DllImport("kernel32.dll", SetLastError=true, CallingConvention=CallingConvention.StdCall)]
     public static extern unsafe System.Int32 FreeLibrary(HINSTANCE__* hLibModule);
