@@ -15,7 +15,7 @@ internal unsafe partial class Module1
         return Marshal.AllocHGlobal((System.IntPtr)(System.Int64)size).ToPointer();
     }
 
-    internal unsafe static AccessibleContextInfo** Resize(AccessibleContextInfo** o, System.Int32 Size)
+    internal unsafe static AccessibleContextInfo** Resize(AccessibleContextInfo** old, System.Int32 Size)
     {
         System.Int32 byteCount;
         // Int32.MaxValue / sizeof(void*) is the largest count whose byte size still fits in an Int32;
@@ -34,7 +34,7 @@ internal unsafe partial class Module1
         System.Int32 copyCount = Size - 1;
         for (System.Int32 i = 0; i < copyCount; i++)
         {
-            resized[i] = o[i];
+            resized[i] = old[i];
         }
         return resized;
     }
