@@ -5,17 +5,17 @@ using System.Security;
 
 [assembly: InternalsVisibleTo("RalsaVia.JAB.Tests")]
 
-internal unsafe partial class Module1 : System.Object
+internal unsafe partial class Module1
 {
     [MethodImplAttribute(MethodImplOptions.Unmanaged), SuppressUnmanagedCodeSecurityAttribute, DllImport("kernel32.dll", SetLastError=true, CallingConvention=CallingConvention.StdCall)]
-    public static extern unsafe System.Int32 FreeLibrary(HINSTANCE__* p0);
+    public static extern unsafe System.Int32 FreeLibrary(HINSTANCE__* hLibModule);
 
-    public static unsafe void* NewArray(System.UInt32 p0)
+    public static unsafe void* NewArray(System.UInt32 size)
     {
-        return Marshal.AllocHGlobal((System.IntPtr)(System.Int64)p0).ToPointer();
+        return Marshal.AllocHGlobal((System.IntPtr)(System.Int64)size).ToPointer();
     }
 
-    internal unsafe static AccessibleContextInfo** Resize(AccessibleContextInfo** o, System.Int32 Size)
+    internal unsafe static AccessibleContextInfo** Resize(AccessibleContextInfo** old, System.Int32 Size)
     {
         System.Int32 byteCount;
         // Int32.MaxValue / sizeof(void*) is the largest count whose byte size still fits in an Int32;
@@ -34,7 +34,7 @@ internal unsafe partial class Module1 : System.Object
         System.Int32 copyCount = Size - 1;
         for (System.Int32 i = 0; i < copyCount; i++)
         {
-            resized[i] = o[i];
+            resized[i] = old[i];
         }
         return resized;
     }
