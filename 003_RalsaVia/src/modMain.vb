@@ -16,7 +16,7 @@ Module modMain
         ' Any unhandled exception ends the program without a message.
         Try
             Application.EnableVisualStyles()
-            Dim promptExit As Boolean = False
+            Dim quietMode As Boolean = False
             Dim javaFolder As String = "C:\Program Files\Java"
             Dim loggingConcluded As Boolean = False
             If args.Length > 0 Then
@@ -25,7 +25,7 @@ Module modMain
                     ' an existing folder replaces the Java folder, and the last such argument
                     ' wins. Arguments naming folders that don't exist are ignored.
                     If arg.ToLower = "\q" Then
-                        promptExit = True
+                        quietMode = True
                     Else
                         Try
                             If Directory.Exists(arg) Then
@@ -39,7 +39,7 @@ Module modMain
             ' In quiet mode there is no folder dialog. If the folder is missing, nothing is
             ' installed and no log is written, because everything below is inside the
             ' Directory.Exists check.
-            If Not Directory.Exists(javaFolder) AndAlso promptExit = False Then
+            If Not Directory.Exists(javaFolder) AndAlso quietMode = False Then
                 Dim fbd As New FolderBrowserDialog
                 fbd.Description = "Please locate the 'Java' installation folder. (Usually located in 'Program Files\Java')"
                 If fbd.ShowDialog = Windows.Forms.DialogResult.OK Then
@@ -117,7 +117,7 @@ Module modMain
                                     ' In quiet mode a missing ext folder does not stop the
                                     ' install. The FileStream constructor throws instead, and that
                                     ' counts as an error.
-                                    If Not Directory.Exists(extFolder) AndAlso promptExit = False Then
+                                    If Not Directory.Exists(extFolder) AndAlso quietMode = False Then
                                         MessageBox.Show("The folder " & extFolder & " could not be found. Installation exiting.", "", MessageBoxButtons.OK, MessageBoxIcon.Error)
                                         Exit Sub
                                     End If
@@ -138,7 +138,7 @@ Module modMain
                     Else
                         ' In quiet mode a runtime without a lib folder is skipped and not counted
                         ' as an error.
-                        If promptExit = False Then
+                        If quietMode = False Then
                             MessageBox.Show("The folder " & libFolder & " could not be found. Installation exiting.", "", MessageBoxButtons.OK, MessageBoxIcon.Error)
                             Exit Sub
                         End If
@@ -152,7 +152,7 @@ Module modMain
                     File.WriteAllText(Path.Combine(Path.GetDirectoryName(Application.ExecutablePath), "JAB_Installation_Log.txt"), log.ToString())
                 Catch
                 End Try
-                If promptExit = False Then
+                If quietMode = False Then
                     If MessageBox.Show(successful.ToString & " files installed. " & errors.ToString & " errors." & vbCrLf & " Would you like to view the installtion log?", "View Log", MessageBoxButtons.YesNo, MessageBoxIcon.Information) = Windows.Forms.DialogResult.Yes Then
                         Try
                             Process.Start(Path.Combine(Path.GetDirectoryName(Application.ExecutablePath), "JAB_Installation_Log.txt"))
@@ -164,7 +164,7 @@ Module modMain
                 If errors > 0 Then
                     ' Rollback is only offered interactively. In quiet mode, files already written
                     ' stay in place.
-                    If promptExit = False AndAlso MessageBox.Show("Errors were encountered during the installation would you like to rollback the installation?", "Rollback", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = Windows.Forms.DialogResult.Yes Then
+                    If quietMode = False AndAlso MessageBox.Show("Errors were encountered during the installation would you like to rollback the installation?", "Rollback", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = Windows.Forms.DialogResult.Yes Then
                         ' The counters are reused so they count the files put back: a file that was
                         ' there before gets its old content back, a new one is deleted. Putting back
                         ' a duplicate path again does not throw and counts as a success.
