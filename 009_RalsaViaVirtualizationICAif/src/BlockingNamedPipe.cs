@@ -31,16 +31,16 @@ namespace RalsaVia.Virtualization.ICAif
 			RalsaVia.Virtualization.ICAif.umBlockingNamedPipe* pumBlockingNamedPipe = null;
 			// The raw block is freed here only if construction throws. On success it is owned
 			// through umThis.
-			RalsaVia.Virtualization.ICAif.umBlockingNamedPipe* pMemory = (RalsaVia.Virtualization.ICAif.umBlockingNamedPipe*)RalsaVia.Virtualization.ICAif.Module1.@new(1136u);
+			RalsaVia.Virtualization.ICAif.umBlockingNamedPipe* pMemory = (RalsaVia.Virtualization.ICAif.umBlockingNamedPipe*)RalsaVia.Virtualization.ICAif.Unmanaged.@new(1136u);
 			try
 			{
 				if (pMemory != null) {
-					pumBlockingNamedPipe = (RalsaVia.Virtualization.ICAif.umBlockingNamedPipe*)RalsaVia.Virtualization.ICAif.Module1.hm(pMemory);
+					pumBlockingNamedPipe = (RalsaVia.Virtualization.ICAif.umBlockingNamedPipe*)RalsaVia.Virtualization.ICAif.Unmanaged.ConstructBlockingNamedPipe(pMemory);
 				}
 			}
 			catch
 			{
-				RalsaVia.Virtualization.ICAif.Module1.delete((void*)pMemory);
+				RalsaVia.Virtualization.ICAif.Unmanaged.delete((void*)pMemory);
 				throw;
 			}
 			// umThis is assigned before any check, so it is null whenever status 40966 is
@@ -60,7 +60,7 @@ namespace RalsaVia.Virtualization.ICAif
 					// The native call gets 1 for Server and 0 for everything else, including
 					// Client.
 					int num2 = (TypeOfEndpoint == NamedPipeServiceType.Server ? 1 : 0);
-					this.m_dwStatus = RalsaVia.Virtualization.ICAif.Module1.hq((RalsaVia.Virtualization.ICAif.umBlockingNamedPipe*)this.umThis, ptr, num2, uPipeSize, 1000000u, 0);
+					this.m_dwStatus = RalsaVia.Virtualization.ICAif.Unmanaged.OpenBlockingNamedPipe((RalsaVia.Virtualization.ICAif.umBlockingNamedPipe*)this.umThis, ptr, num2, uPipeSize, 1000000u, 0);
 					Marshal.FreeHGlobal((IntPtr)((void*)ptr));
 				}
 				else
@@ -84,7 +84,7 @@ namespace RalsaVia.Virtualization.ICAif
 
 		private void Destroy()
 		{
-			this.jc();
+			this.DestroyUnmanaged();
 		}
 
 		public string Name()

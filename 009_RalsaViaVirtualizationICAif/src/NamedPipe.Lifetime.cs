@@ -15,7 +15,7 @@ namespace RalsaVia.Virtualization.ICAif
 			return this.m_dwStatus;
 		}
 
-		private void je()
+		private void DestroyUnmanaged()
 		{
 			this.Release();
 		}

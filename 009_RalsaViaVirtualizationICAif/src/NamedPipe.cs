@@ -27,18 +27,18 @@ namespace RalsaVia.Virtualization.ICAif
 			RalsaVia.Virtualization.ICAif.umNamedPipe* pumNamedPipe = null;
 			// If allocation returns null, construction is skipped and status 40966 is recorded
 			// below.
-			RalsaVia.Virtualization.ICAif.umNamedPipe* pMemory = (RalsaVia.Virtualization.ICAif.umNamedPipe*)RalsaVia.Virtualization.ICAif.Module1.@new(1180u);
+			RalsaVia.Virtualization.ICAif.umNamedPipe* pMemory = (RalsaVia.Virtualization.ICAif.umNamedPipe*)RalsaVia.Virtualization.ICAif.Unmanaged.@new(1180u);
 			try
 			{
 				if (pMemory != null) {
-					pumNamedPipe = (RalsaVia.Virtualization.ICAif.umNamedPipe*)RalsaVia.Virtualization.ICAif.Module1.ig(pMemory);
+					pumNamedPipe = (RalsaVia.Virtualization.ICAif.umNamedPipe*)RalsaVia.Virtualization.ICAif.Unmanaged.ConstructNamedPipe(pMemory);
 				}
 			}
 			catch
 			{
 				// This frees the block only when construction throws. Otherwise umThis takes
 				// ownership.
-				RalsaVia.Virtualization.ICAif.Module1.delete((void*)pMemory);
+				RalsaVia.Virtualization.ICAif.Unmanaged.delete((void*)pMemory);
 				throw;
 			}
 			this.umThis = ((RalsaVia.Virtualization.ICAif.umPacketBuilder*)pumNamedPipe);
@@ -55,7 +55,7 @@ namespace RalsaVia.Virtualization.ICAif
 				if (ptr != null) {
 					// Any type other than Server, Client included, sends 0.
 					int num2 = (TypeOfEndpoint == NamedPipeServiceType.Server ? 1 : 0);
-					this.m_dwStatus = RalsaVia.Virtualization.ICAif.Module1.ii((RalsaVia.Virtualization.ICAif.umNamedPipe*)this.umThis, ptr, num2, uPipeSize, 1000000u, 0);
+					this.m_dwStatus = RalsaVia.Virtualization.ICAif.Unmanaged.OpenNamedPipe((RalsaVia.Virtualization.ICAif.umNamedPipe*)this.umThis, ptr, num2, uPipeSize, 1000000u, 0);
 					Marshal.FreeHGlobal((IntPtr)((void*)ptr));
 				}
 				else
@@ -77,7 +77,7 @@ namespace RalsaVia.Virtualization.ICAif
 
 		private void Destroy()
 		{
-			this.je();
+			this.DestroyUnmanaged();
 		}
 
 		public string Name()

@@ -13,7 +13,7 @@ namespace RalsaVia.Virtualization.ICAif
 
 		protected unsafe DataAvailableType getDataAvailable()
 		{
-			TransportChannel c = Module1.Channel(this.umThis);
+			TransportChannel c = Unmanaged.Channel(this.umThis);
 			if (c == null) return DataAvailableType.RemoteShutdown;
 			DataAvailableType t = c.Available();
 			if (t == DataAvailableType.RemoteShutdown) this.OnShutdown(c.ShutdownSource);
@@ -26,7 +26,7 @@ namespace RalsaVia.Virtualization.ICAif
 		/// </summary>
 		public unsafe int Read(byte[] buffer, int offset, int count, int timeout)
 		{
-			TransportChannel c = Module1.Channel(this.umThis);
+			TransportChannel c = Unmanaged.Channel(this.umThis);
 			if (c == null) return 0;
 			int n = c.Read(buffer, offset, count, timeout);
 			if (n == 0) this.getDataAvailable();
@@ -35,19 +35,19 @@ namespace RalsaVia.Virtualization.ICAif
 
 		public unsafe void Write(byte[] buffer, int offset, int count)
 		{
-			TransportChannel c = Module1.Channel(this.umThis);
+			TransportChannel c = Unmanaged.Channel(this.umThis);
 			if (c == null) throw new IOException("The transport is not open");
 			c.Write(buffer, offset, count, Timeout);
 		}
 
 		/// <summary>
-		/// Closes and frees the native object; the shared part of jc, je and VirtualChannel's
-		/// Destroy.
+		/// Closes and frees the native object; the shared part of both pipes' DestroyUnmanaged and
+		/// VirtualChannel's Destroy.
 		/// </summary>
 		protected unsafe void Release()
 		{
-			TransportChannel c = Module1.Channel(this.umThis);
-			Module1.Destroy(this.umThis);
+			TransportChannel c = Unmanaged.Channel(this.umThis);
+			Unmanaged.Destroy(this.umThis);
 			this.umThis = null;
 			if (c != null) this.OnShutdown(c.ShutdownSource);
 		}

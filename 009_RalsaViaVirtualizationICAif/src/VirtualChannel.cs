@@ -18,16 +18,16 @@ namespace RalsaVia.Virtualization.ICAif
 		private unsafe void VCInit(int SessionID, ref string Name)
 		{
 			RalsaVia.Virtualization.ICAif.umVirtualChannel* pumVirtualChannel = null;
-			RalsaVia.Virtualization.ICAif.umVirtualChannel* pMemory = (RalsaVia.Virtualization.ICAif.umVirtualChannel*)RalsaVia.Virtualization.ICAif.Module1.@new(624u);
+			RalsaVia.Virtualization.ICAif.umVirtualChannel* pMemory = (RalsaVia.Virtualization.ICAif.umVirtualChannel*)RalsaVia.Virtualization.ICAif.Unmanaged.@new(624u);
 			try
 			{
 				if (pMemory != null) {
-					pumVirtualChannel = (RalsaVia.Virtualization.ICAif.umVirtualChannel*)RalsaVia.Virtualization.ICAif.Module1.iw(pMemory);
+					pumVirtualChannel = (RalsaVia.Virtualization.ICAif.umVirtualChannel*)RalsaVia.Virtualization.ICAif.Unmanaged.ConstructVirtualChannel(pMemory);
 				}
 			}
 			catch
 			{
-				RalsaVia.Virtualization.ICAif.Module1.delete((void*)pMemory);
+				RalsaVia.Virtualization.ICAif.Unmanaged.delete((void*)pMemory);
 				throw;
 			}
 			this.umThis = ((RalsaVia.Virtualization.ICAif.umPacketBuilder*)pumVirtualChannel);
@@ -45,7 +45,7 @@ namespace RalsaVia.Virtualization.ICAif
 				if (ptr != null) {
 					// SessionID is cast to unsigned for the native call, so -1 arrives as
 					// 4294967295.
-					this.m_dwStatus = RalsaVia.Virtualization.ICAif.Module1.ja((RalsaVia.Virtualization.ICAif.umVirtualChannel*)this.umThis, ptr, (uint)SessionID);
+					this.m_dwStatus = RalsaVia.Virtualization.ICAif.Unmanaged.OpenVirtualChannel((RalsaVia.Virtualization.ICAif.umVirtualChannel*)this.umThis, ptr, (uint)SessionID);
 					Marshal.FreeHGlobal((IntPtr)((void*)ptr));
 				}
 				else

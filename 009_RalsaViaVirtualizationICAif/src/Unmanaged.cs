@@ -223,7 +223,7 @@ namespace RalsaVia.Virtualization.ICAif
 	/// The unmanaged halves of the transports, on System.IO.Pipes and WFAPI. Statuses are Win32
 	/// error numbers, 0 meaning success.
 	/// </summary>
-	internal static unsafe class Module1
+	internal static unsafe class Unmanaged
 	{
 		private const uint ERROR_FILE_NOT_FOUND = 2u;
 		private const uint ERROR_SEM_TIMEOUT = 121u;
@@ -242,25 +242,25 @@ namespace RalsaVia.Virtualization.ICAif
 			if (p != null) Marshal.FreeHGlobal((IntPtr)p);
 		}
 
-		public static umNamedPipe* ig(umNamedPipe* p)
+		public static umNamedPipe* ConstructNamedPipe(umNamedPipe* p)
 		{
 			*p = new umNamedPipe();
 			return p;
 		}
 
-		public static umBlockingNamedPipe* hm(umBlockingNamedPipe* p)
+		public static umBlockingNamedPipe* ConstructBlockingNamedPipe(umBlockingNamedPipe* p)
 		{
 			*p = new umBlockingNamedPipe();
 			return p;
 		}
 
-		public static umVirtualChannel* iw(umVirtualChannel* p)
+		public static umVirtualChannel* ConstructVirtualChannel(umVirtualChannel* p)
 		{
 			*p = new umVirtualChannel();
 			return p;
 		}
 
-		public static uint ii(umNamedPipe* p, char* name, int server, uint pipeSize, uint timeout, int flags)
+		public static uint OpenNamedPipe(umNamedPipe* p, char* name, int server, uint pipeSize, uint timeout, int flags)
 		{
 			p->bServer = server;
 			p->uPipeSize = pipeSize;
@@ -268,7 +268,7 @@ namespace RalsaVia.Virtualization.ICAif
 			return Open(&p->Base, new string(name), server != 0, pipeSize, timeout, false);
 		}
 
-		public static uint hq(umBlockingNamedPipe* p, char* name, int server, uint pipeSize, uint timeout, int flags)
+		public static uint OpenBlockingNamedPipe(umBlockingNamedPipe* p, char* name, int server, uint pipeSize, uint timeout, int flags)
 		{
 			p->bServer = server;
 			p->uPipeSize = pipeSize;
@@ -276,7 +276,7 @@ namespace RalsaVia.Virtualization.ICAif
 			return Open(&p->Base, new string(name), server != 0, pipeSize, timeout, true);
 		}
 
-		public static uint ja(umVirtualChannel* p, sbyte* name, uint sessionID)
+		public static uint OpenVirtualChannel(umVirtualChannel* p, sbyte* name, uint sessionID)
 		{
 			p->dwSessionID = sessionID;
 			IntPtr h;
