@@ -28,24 +28,24 @@ namespace RalsaVia.Virtualization.ICAif
 		/// </summary>
 		private unsafe void NPInit(ref string Name, NamedPipeServiceType TypeOfEndpoint, uint uPipeSize)
 		{
-			RalsaVia.Virtualization.ICAif.umBlockingNamedPipe* pumBlockingNamedPipe = null;
+			umBlockingNamedPipe* pumBlockingNamedPipe = null;
 			// The raw block is freed here only if construction throws. On success it is owned
 			// through umThis.
-			RalsaVia.Virtualization.ICAif.umBlockingNamedPipe* pMemory = (RalsaVia.Virtualization.ICAif.umBlockingNamedPipe*)RalsaVia.Virtualization.ICAif.Unmanaged.@new(1136u);
+			umBlockingNamedPipe* pMemory = (umBlockingNamedPipe*)Unmanaged.@new(1136u);
 			try
 			{
 				if (pMemory != null) {
-					pumBlockingNamedPipe = (RalsaVia.Virtualization.ICAif.umBlockingNamedPipe*)RalsaVia.Virtualization.ICAif.Unmanaged.ConstructBlockingNamedPipe(pMemory);
+					pumBlockingNamedPipe = (umBlockingNamedPipe*)Unmanaged.ConstructBlockingNamedPipe(pMemory);
 				}
 			}
 			catch
 			{
-				RalsaVia.Virtualization.ICAif.Unmanaged.delete((void*)pMemory);
+				Unmanaged.delete((void*)pMemory);
 				throw;
 			}
 			// umThis is assigned before any check, so it is null whenever status 40966 is
 			// recorded.
-			this.umThis = ((RalsaVia.Virtualization.ICAif.umPacketBuilder*)pumBlockingNamedPipe);
+			this.umThis = ((umPacketBuilder*)pumBlockingNamedPipe);
 			if (pumBlockingNamedPipe != null) {
 				Name = Name.Trim();
 				uint num = (uint)Name.Length;
@@ -60,7 +60,7 @@ namespace RalsaVia.Virtualization.ICAif
 					// The native call gets 1 for Server and 0 for everything else, including
 					// Client.
 					int num2 = (TypeOfEndpoint == NamedPipeServiceType.Server ? 1 : 0);
-					this.m_dwStatus = RalsaVia.Virtualization.ICAif.Unmanaged.OpenBlockingNamedPipe((RalsaVia.Virtualization.ICAif.umBlockingNamedPipe*)this.umThis, ptr, num2, uPipeSize, 1000000u, 0);
+					this.m_dwStatus = Unmanaged.OpenBlockingNamedPipe((umBlockingNamedPipe*)this.umThis, ptr, num2, uPipeSize, 1000000u, 0);
 					Marshal.FreeHGlobal((IntPtr)((void*)ptr));
 				}
 				else

@@ -24,24 +24,24 @@ namespace RalsaVia.Virtualization.ICAif
 		/// </summary>
 		private unsafe void NPInit(ref string Name, NamedPipeServiceType TypeOfEndpoint, uint uPipeSize)
 		{
-			RalsaVia.Virtualization.ICAif.umNamedPipe* pumNamedPipe = null;
+			umNamedPipe* pumNamedPipe = null;
 			// If allocation returns null, construction is skipped and status 40966 is recorded
 			// below.
-			RalsaVia.Virtualization.ICAif.umNamedPipe* pMemory = (RalsaVia.Virtualization.ICAif.umNamedPipe*)RalsaVia.Virtualization.ICAif.Unmanaged.@new(1180u);
+			umNamedPipe* pMemory = (umNamedPipe*)Unmanaged.@new(1180u);
 			try
 			{
 				if (pMemory != null) {
-					pumNamedPipe = (RalsaVia.Virtualization.ICAif.umNamedPipe*)RalsaVia.Virtualization.ICAif.Unmanaged.ConstructNamedPipe(pMemory);
+					pumNamedPipe = (umNamedPipe*)Unmanaged.ConstructNamedPipe(pMemory);
 				}
 			}
 			catch
 			{
 				// This frees the block only when construction throws. Otherwise umThis takes
 				// ownership.
-				RalsaVia.Virtualization.ICAif.Unmanaged.delete((void*)pMemory);
+				Unmanaged.delete((void*)pMemory);
 				throw;
 			}
-			this.umThis = ((RalsaVia.Virtualization.ICAif.umPacketBuilder*)pumNamedPipe);
+			this.umThis = ((umPacketBuilder*)pumNamedPipe);
 			if (pumNamedPipe != null) {
 				Name = Name.Trim();
 				uint num = (uint)Name.Length;
@@ -55,7 +55,7 @@ namespace RalsaVia.Virtualization.ICAif
 				if (ptr != null) {
 					// Any type other than Server, Client included, sends 0.
 					int num2 = (TypeOfEndpoint == NamedPipeServiceType.Server ? 1 : 0);
-					this.m_dwStatus = RalsaVia.Virtualization.ICAif.Unmanaged.OpenNamedPipe((RalsaVia.Virtualization.ICAif.umNamedPipe*)this.umThis, ptr, num2, uPipeSize, 1000000u, 0);
+					this.m_dwStatus = Unmanaged.OpenNamedPipe((umNamedPipe*)this.umThis, ptr, num2, uPipeSize, 1000000u, 0);
 					Marshal.FreeHGlobal((IntPtr)((void*)ptr));
 				}
 				else

@@ -17,20 +17,20 @@ namespace RalsaVia.Virtualization.ICAif
 		/// </summary>
 		private unsafe void VCInit(int SessionID, ref string Name)
 		{
-			RalsaVia.Virtualization.ICAif.umVirtualChannel* pumVirtualChannel = null;
-			RalsaVia.Virtualization.ICAif.umVirtualChannel* pMemory = (RalsaVia.Virtualization.ICAif.umVirtualChannel*)RalsaVia.Virtualization.ICAif.Unmanaged.@new(624u);
+			umVirtualChannel* pumVirtualChannel = null;
+			umVirtualChannel* pMemory = (umVirtualChannel*)Unmanaged.@new(624u);
 			try
 			{
 				if (pMemory != null) {
-					pumVirtualChannel = (RalsaVia.Virtualization.ICAif.umVirtualChannel*)RalsaVia.Virtualization.ICAif.Unmanaged.ConstructVirtualChannel(pMemory);
+					pumVirtualChannel = (umVirtualChannel*)Unmanaged.ConstructVirtualChannel(pMemory);
 				}
 			}
 			catch
 			{
-				RalsaVia.Virtualization.ICAif.Unmanaged.delete((void*)pMemory);
+				Unmanaged.delete((void*)pMemory);
 				throw;
 			}
-			this.umThis = ((RalsaVia.Virtualization.ICAif.umPacketBuilder*)pumVirtualChannel);
+			this.umThis = ((umPacketBuilder*)pumVirtualChannel);
 			if (pumVirtualChannel != null) {
 				this.m_SessionID = SessionID;
 				Name = Name.Trim();
@@ -45,7 +45,7 @@ namespace RalsaVia.Virtualization.ICAif
 				if (ptr != null) {
 					// SessionID is cast to unsigned for the native call, so -1 arrives as
 					// 4294967295.
-					this.m_dwStatus = RalsaVia.Virtualization.ICAif.Unmanaged.OpenVirtualChannel((RalsaVia.Virtualization.ICAif.umVirtualChannel*)this.umThis, ptr, (uint)SessionID);
+					this.m_dwStatus = Unmanaged.OpenVirtualChannel((umVirtualChannel*)this.umThis, ptr, (uint)SessionID);
 					Marshal.FreeHGlobal((IntPtr)((void*)ptr));
 				}
 				else
