@@ -9,9 +9,9 @@ namespace RalsaVia.Virtualization.ICAif
 	/// </summary>
 	public enum PipeAvailableType : int
 	{
-		PipeError = (int)(0x3u),
-		PipeTimeout = (int)(0x2u),
-		PipeAvailable = (int)(0x1u)
+		PipeError = 0x3,
+		PipeTimeout = 0x2,
+		PipeAvailable = 0x1
 	}
 
 	public partial class BlockingNamedPipe : Transport, IDisposable
@@ -35,12 +35,12 @@ namespace RalsaVia.Virtualization.ICAif
 			try
 			{
 				if (pMemory != null) {
-					pumBlockingNamedPipe = (umBlockingNamedPipe*)Unmanaged.ConstructBlockingNamedPipe(pMemory);
+					pumBlockingNamedPipe = Unmanaged.ConstructBlockingNamedPipe(pMemory);
 				}
 			}
 			catch
 			{
-				Unmanaged.delete((void*)pMemory);
+				Unmanaged.delete(pMemory);
 				throw;
 			}
 			// umThis is assigned before any check, so it is null whenever status 40966 is
@@ -112,7 +112,7 @@ namespace RalsaVia.Virtualization.ICAif
 		public void Dispose()
 		{
 			this.Dispose(true);
-			System.GC.SuppressFinalize((Object)this);
+			GC.SuppressFinalize(this);
 		}
 	}
 }

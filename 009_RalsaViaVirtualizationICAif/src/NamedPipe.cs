@@ -5,9 +5,9 @@ namespace RalsaVia.Virtualization.ICAif
 {
 	public enum DataAvailableType : int
 	{
-		DataAvailable = (int)(0x1u),
-		DataNotAvailable = (int)(0x2u),
-		RemoteShutdown = (int)(0x3u)
+		DataAvailable = 0x1,
+		DataNotAvailable = 0x2,
+		RemoteShutdown = 0x3
 	}
 
 	public partial class NamedPipe : Transport, IDisposable
@@ -31,14 +31,14 @@ namespace RalsaVia.Virtualization.ICAif
 			try
 			{
 				if (pMemory != null) {
-					pumNamedPipe = (umNamedPipe*)Unmanaged.ConstructNamedPipe(pMemory);
+					pumNamedPipe = Unmanaged.ConstructNamedPipe(pMemory);
 				}
 			}
 			catch
 			{
 				// This frees the block only when construction throws. Otherwise umThis takes
 				// ownership.
-				Unmanaged.delete((void*)pMemory);
+				Unmanaged.delete(pMemory);
 				throw;
 			}
 			this.umThis = ((umPacketBuilder*)pumNamedPipe);
@@ -105,7 +105,7 @@ namespace RalsaVia.Virtualization.ICAif
 		public void Dispose()
 		{
 			this.Dispose(true);
-			System.GC.SuppressFinalize((Object)this);
+			GC.SuppressFinalize(this);
 		}
 	}
 }

@@ -5,7 +5,7 @@ namespace RalsaVia.Virtualization.ICAif
 	/// </summary>
 	public enum NamedPipeServiceType : int
 	{
-		Client = (int)(0x1u),
-		Server = (int)(0x2u)
+		Client = 0x1,
+		Server = 0x2
 	}
 }

@@ -22,12 +22,12 @@ namespace RalsaVia.Virtualization.ICAif
 			try
 			{
 				if (pMemory != null) {
-					pumVirtualChannel = (umVirtualChannel*)Unmanaged.ConstructVirtualChannel(pMemory);
+					pumVirtualChannel = Unmanaged.ConstructVirtualChannel(pMemory);
 				}
 			}
 			catch
 			{
-				Unmanaged.delete((void*)pMemory);
+				Unmanaged.delete(pMemory);
 				throw;
 			}
 			this.umThis = ((umPacketBuilder*)pumVirtualChannel);
@@ -100,7 +100,7 @@ namespace RalsaVia.Virtualization.ICAif
 		public void Dispose()
 		{
 			this.Dispose(true);
-			System.GC.SuppressFinalize((Object)this);
+			GC.SuppressFinalize(this);
 		}
 	}
 }
