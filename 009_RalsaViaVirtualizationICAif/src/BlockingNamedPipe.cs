@@ -48,19 +48,19 @@ namespace RalsaVia.Virtualization.ICAif
 			this.umThis = ((umPacketBuilder*)pumBlockingNamedPipe);
 			if (pumBlockingNamedPipe != null) {
 				Name = Name.Trim();
-				uint num = (uint)Name.Length;
+				uint length = (uint)Name.Length;
 				// Example: "  abc  " is stored as "abc". A 300-character name keeps its first 260.
-				if (num > 260u) {
-					num = 260u;
+				if (length > 260u) {
+					length = 260u;
 				}
-				string text = Name.Substring(0, (int)num);
-				this.m_NamedPipeName = text;
-				char* ptr = (char*)(void*)Marshal.StringToHGlobalUni(text);
+				string pipeName = Name.Substring(0, (int)length);
+				this.m_NamedPipeName = pipeName;
+				char* ptr = (char*)(void*)Marshal.StringToHGlobalUni(pipeName);
 				if (ptr != null) {
 					// The native call gets 1 for Server and 0 for everything else, including
 					// Client.
-					int num2 = (TypeOfEndpoint == NamedPipeServiceType.Server ? 1 : 0);
-					this.m_dwStatus = Unmanaged.OpenBlockingNamedPipe((umBlockingNamedPipe*)this.umThis, ptr, num2, uPipeSize, 1000000u, 0);
+					int server = (TypeOfEndpoint == NamedPipeServiceType.Server ? 1 : 0);
+					this.m_dwStatus = Unmanaged.OpenBlockingNamedPipe((umBlockingNamedPipe*)this.umThis, ptr, server, uPipeSize, 1000000u, 0);
 					Marshal.FreeHGlobal((IntPtr)((void*)ptr));
 				}
 				else

@@ -44,18 +44,18 @@ namespace RalsaVia.Virtualization.ICAif
 			this.umThis = ((umPacketBuilder*)pumNamedPipe);
 			if (pumNamedPipe != null) {
 				Name = Name.Trim();
-				uint num = (uint)Name.Length;
-				if (num > 260u) {
-					num = 260u;
+				uint length = (uint)Name.Length;
+				if (length > 260u) {
+					length = 260u;
 				}
-				string text = Name.Substring(0, (int)num);
-				this.m_NamedPipeName = text;
+				string pipeName = Name.Substring(0, (int)length);
+				this.m_NamedPipeName = pipeName;
 				// The UTF-16 copy lives only for the native call and is freed straight after it.
-				char* ptr = (char*)(void*)Marshal.StringToHGlobalUni(text);
+				char* ptr = (char*)(void*)Marshal.StringToHGlobalUni(pipeName);
 				if (ptr != null) {
 					// Any type other than Server, Client included, sends 0.
-					int num2 = (TypeOfEndpoint == NamedPipeServiceType.Server ? 1 : 0);
-					this.m_dwStatus = Unmanaged.OpenNamedPipe((umNamedPipe*)this.umThis, ptr, num2, uPipeSize, 1000000u, 0);
+					int server = (TypeOfEndpoint == NamedPipeServiceType.Server ? 1 : 0);
+					this.m_dwStatus = Unmanaged.OpenNamedPipe((umNamedPipe*)this.umThis, ptr, server, uPipeSize, 1000000u, 0);
 					Marshal.FreeHGlobal((IntPtr)((void*)ptr));
 				}
 				else

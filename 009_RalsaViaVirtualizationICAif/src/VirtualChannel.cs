@@ -34,14 +34,14 @@ namespace RalsaVia.Virtualization.ICAif
 			if (pumVirtualChannel != null) {
 				this.m_SessionID = SessionID;
 				Name = Name.Trim();
-				uint num = (uint)Name.Length;
-				if (num > 8u) {
-					num = 8u;
+				uint length = (uint)Name.Length;
+				if (length > 8u) {
+					length = 8u;
 				}
-				string text = Name.Substring(0, (int)num);
-				this.m_VirtualChannelName = text;
+				string channelName = Name.Substring(0, (int)length);
+				this.m_VirtualChannelName = channelName;
 				// Channel names are marshalled as ANSI, while both pipe wrappers use UTF-16.
-				sbyte* ptr = (sbyte*)(void*)Marshal.StringToHGlobalAnsi(text);
+				sbyte* ptr = (sbyte*)(void*)Marshal.StringToHGlobalAnsi(channelName);
 				if (ptr != null) {
 					// SessionID is cast to unsigned for the native call, so -1 arrives as
 					// 4294967295.
