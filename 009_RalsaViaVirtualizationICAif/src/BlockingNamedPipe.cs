@@ -60,7 +60,7 @@ namespace RalsaVia.Virtualization.ICAif
 					// The native call gets 1 for Server and 0 for everything else, including
 					// Client.
 					int server = (TypeOfEndpoint == NamedPipeServiceType.Server ? 1 : 0);
-					this.m_dwStatus = Unmanaged.OpenBlockingNamedPipe((umBlockingNamedPipe*)this.umThis, ptr, server, uPipeSize, 1000000u, 0);
+					this.m_dwStatus = Unmanaged.OpenBlockingNamedPipe((umBlockingNamedPipe*)this.umThis, ptr, server, uPipeSize, Timeout, 0);
 					Marshal.FreeHGlobal((IntPtr)((void*)ptr));
 				}
 				else

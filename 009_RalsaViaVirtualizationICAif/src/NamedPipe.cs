@@ -55,7 +55,7 @@ namespace RalsaVia.Virtualization.ICAif
 				if (ptr != null) {
 					// Any type other than Server, Client included, sends 0.
 					int server = (TypeOfEndpoint == NamedPipeServiceType.Server ? 1 : 0);
-					this.m_dwStatus = Unmanaged.OpenNamedPipe((umNamedPipe*)this.umThis, ptr, server, uPipeSize, 1000000u, 0);
+					this.m_dwStatus = Unmanaged.OpenNamedPipe((umNamedPipe*)this.umThis, ptr, server, uPipeSize, Timeout, 0);
 					Marshal.FreeHGlobal((IntPtr)((void*)ptr));
 				}
 				else
