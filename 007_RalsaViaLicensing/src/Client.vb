@@ -1053,7 +1053,7 @@ Public Class Client
 				e.Graphics.DrawString("Global Help On Demand Licence", New Font(Classes.FontPicker.FontName, 16), New SolidBrush(Color.FromArgb(30, 30, 30)), 100, 25)
 			End Sub
 
-			Private Sub frmActivate_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
+			Private Sub frmClientLicenseInfo_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
 				e.Graphics.TextRenderingHint = Drawing.Text.TextRenderingHint.AntiAlias
 
 				e.Graphics.DrawLine(New Pen(Color.FromArgb(230, 230, 230)), 0, wzdOK.Top - 10, Me.Width, wzdOK.Top - 10)
