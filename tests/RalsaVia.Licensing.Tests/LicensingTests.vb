@@ -7,7 +7,7 @@ Imports RalsaVia.Licensing
 Imports Xunit
 
 ' The licence key and IV are hidden in the program and do not load here: every licence file read or
-' write stops there, and that refusal is what those jobs give. The licence server is the stand-in in
+' write stops there, and that refusal is what these tests see. The licence server is the stand-in in
 ' stubs/LicenceServer, which always refuses.
 Public Class LicensingTests
     Private Shared ReadOnly Refusing As LicenceServer.Server
@@ -42,7 +42,7 @@ Public Class LicensingTests
     End Function
 
     <Fact>
-    Public Sub Job1_IsActivatedIsFalseAndSaysWhy()
+    Public Sub IsActivatedIsFalseAndSaysWhy()
         Assert.False(Client.IsActivated)
         Assert.Equal("The Licence key '' appears to be invalid", Client.ErrorInfo.Message)
 
@@ -52,7 +52,7 @@ Public Class LicensingTests
     End Sub
 
     <Fact>
-    Public Sub Job2_LicenceWindowShowsNotLicensed()
+    Public Sub LicenceWindowShowsNotLicensed()
         Client.ShowLicenseInfo()
         Dim f = Application.OpenForms.OfType(Of Client.Forms.frmClientLicenseInfo)().Single()
         Try
@@ -70,7 +70,7 @@ Public Class LicensingTests
     End Sub
 
     <Fact>
-    Public Sub Job3_ActivateIsRefusedAndInstallsNothing()
+    Public Sub ActivateIsRefusedAndInstallsNothing()
         Dim file = Path.Combine(NewFolder(), "GlobalHelpLicense")
         Dim c As New Client.ClientLicense() With {.LicenseKey = "KEY-3", .Filename = file}
         c.Activate()
@@ -82,7 +82,7 @@ Public Class LicensingTests
     End Sub
 
     <Fact>
-    Public Sub Job4_ManagerImportAndMovesAreRefused()
+    Public Sub ManagerImportAndMovesAreRefused()
         Dim m As New Client.ClientLicenseManager() With {.LicenseKey = "KEY-4"}
         Assert.Equal("Error#0", m.ImportLicensesFromWeb())
         Assert.True(Asked("RemoveClientLicenses"))
@@ -101,7 +101,7 @@ Public Class LicensingTests
     End Sub
 
     <Fact>
-    Public Sub Job5_ActivationSiteRefuses()
+    Public Sub ActivationSiteRefuses()
         ' The site as the build lays it out: pages and web.config, the assemblies in bin/.
         Dim here = Path.GetDirectoryName(GetType(Client).Assembly.Location)
         Dim root = NewFolder()
