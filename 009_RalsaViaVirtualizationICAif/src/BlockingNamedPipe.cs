@@ -9,9 +9,9 @@ namespace RalsaVia.Virtualization.ICAif
 	/// </summary>
 	public enum PipeAvailableType : int
 	{
-		PipeError = (int)(0x3u),
-		PipeTimeout = (int)(0x2u),
-		PipeAvailable = (int)(0x1u)
+		PipeError = 0x3,
+		PipeTimeout = 0x2,
+		PipeAvailable = 0x1
 	}
 
 	public partial class BlockingNamedPipe : Transport, IDisposable
@@ -28,39 +28,39 @@ namespace RalsaVia.Virtualization.ICAif
 		/// </summary>
 		private unsafe void NPInit(ref string Name, NamedPipeServiceType TypeOfEndpoint, uint uPipeSize)
 		{
-			RalsaVia.Virtualization.ICAif.umBlockingNamedPipe* pumBlockingNamedPipe = null;
+			umBlockingNamedPipe* pumBlockingNamedPipe = null;
 			// The raw block is freed here only if construction throws. On success it is owned
 			// through umThis.
-			RalsaVia.Virtualization.ICAif.umBlockingNamedPipe* pMemory = (RalsaVia.Virtualization.ICAif.umBlockingNamedPipe*)RalsaVia.Virtualization.ICAif.Module1.@new(1136u);
+			umBlockingNamedPipe* pMemory = (umBlockingNamedPipe*)Unmanaged.@new(1136u);
 			try
 			{
 				if (pMemory != null) {
-					pumBlockingNamedPipe = (RalsaVia.Virtualization.ICAif.umBlockingNamedPipe*)RalsaVia.Virtualization.ICAif.Module1.hm(pMemory);
+					pumBlockingNamedPipe = Unmanaged.ConstructBlockingNamedPipe(pMemory);
 				}
 			}
 			catch
 			{
-				RalsaVia.Virtualization.ICAif.Module1.delete((void*)pMemory);
+				Unmanaged.delete(pMemory);
 				throw;
 			}
 			// umThis is assigned before any check, so it is null whenever status 40966 is
 			// recorded.
-			this.umThis = ((RalsaVia.Virtualization.ICAif.umPacketBuilder*)pumBlockingNamedPipe);
+			this.umThis = ((umPacketBuilder*)pumBlockingNamedPipe);
 			if (pumBlockingNamedPipe != null) {
 				Name = Name.Trim();
-				uint num = (uint)Name.Length;
+				uint length = (uint)Name.Length;
 				// Example: "  abc  " is stored as "abc". A 300-character name keeps its first 260.
-				if (num > 260u) {
-					num = 260u;
+				if (length > 260u) {
+					length = 260u;
 				}
-				string text = Name.Substring(0, (int)num);
-				this.m_NamedPipeName = text;
-				char* ptr = (char*)(void*)Marshal.StringToHGlobalUni(text);
+				string pipeName = Name.Substring(0, (int)length);
+				this.m_NamedPipeName = pipeName;
+				char* ptr = (char*)(void*)Marshal.StringToHGlobalUni(pipeName);
 				if (ptr != null) {
 					// The native call gets 1 for Server and 0 for everything else, including
 					// Client.
-					int num2 = (TypeOfEndpoint == NamedPipeServiceType.Server ? 1 : 0);
-					this.m_dwStatus = RalsaVia.Virtualization.ICAif.Module1.hq((RalsaVia.Virtualization.ICAif.umBlockingNamedPipe*)this.umThis, ptr, num2, uPipeSize, 1000000u, 0);
+					int server = (TypeOfEndpoint == NamedPipeServiceType.Server ? 1 : 0);
+					this.m_dwStatus = Unmanaged.OpenBlockingNamedPipe((umBlockingNamedPipe*)this.umThis, ptr, server, uPipeSize, Timeout, 0);
 					Marshal.FreeHGlobal((IntPtr)((void*)ptr));
 				}
 				else
@@ -84,7 +84,7 @@ namespace RalsaVia.Virtualization.ICAif
 
 		private void Destroy()
 		{
-			this.jc();
+			this.DestroyUnmanaged();
 		}
 
 		public string Name()
@@ -112,7 +112,7 @@ namespace RalsaVia.Virtualization.ICAif
 		public void Dispose()
 		{
 			this.Dispose(true);
-			System.GC.SuppressFinalize((Object)this);
+			GC.SuppressFinalize(this);
 		}
 	}
 }

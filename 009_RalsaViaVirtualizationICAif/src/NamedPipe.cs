@@ -5,9 +5,9 @@ namespace RalsaVia.Virtualization.ICAif
 {
 	public enum DataAvailableType : int
 	{
-		DataAvailable = (int)(0x1u),
-		DataNotAvailable = (int)(0x2u),
-		RemoteShutdown = (int)(0x3u)
+		DataAvailable = 0x1,
+		DataNotAvailable = 0x2,
+		RemoteShutdown = 0x3
 	}
 
 	public partial class NamedPipe : Transport, IDisposable
@@ -24,38 +24,38 @@ namespace RalsaVia.Virtualization.ICAif
 		/// </summary>
 		private unsafe void NPInit(ref string Name, NamedPipeServiceType TypeOfEndpoint, uint uPipeSize)
 		{
-			RalsaVia.Virtualization.ICAif.umNamedPipe* pumNamedPipe = null;
+			umNamedPipe* pumNamedPipe = null;
 			// If allocation returns null, construction is skipped and status 40966 is recorded
 			// below.
-			RalsaVia.Virtualization.ICAif.umNamedPipe* pMemory = (RalsaVia.Virtualization.ICAif.umNamedPipe*)RalsaVia.Virtualization.ICAif.Module1.@new(1180u);
+			umNamedPipe* pMemory = (umNamedPipe*)Unmanaged.@new(1180u);
 			try
 			{
 				if (pMemory != null) {
-					pumNamedPipe = (RalsaVia.Virtualization.ICAif.umNamedPipe*)RalsaVia.Virtualization.ICAif.Module1.ig(pMemory);
+					pumNamedPipe = Unmanaged.ConstructNamedPipe(pMemory);
 				}
 			}
 			catch
 			{
 				// This frees the block only when construction throws. Otherwise umThis takes
 				// ownership.
-				RalsaVia.Virtualization.ICAif.Module1.delete((void*)pMemory);
+				Unmanaged.delete(pMemory);
 				throw;
 			}
-			this.umThis = ((RalsaVia.Virtualization.ICAif.umPacketBuilder*)pumNamedPipe);
+			this.umThis = ((umPacketBuilder*)pumNamedPipe);
 			if (pumNamedPipe != null) {
 				Name = Name.Trim();
-				uint num = (uint)Name.Length;
-				if (num > 260u) {
-					num = 260u;
+				uint length = (uint)Name.Length;
+				if (length > 260u) {
+					length = 260u;
 				}
-				string text = Name.Substring(0, (int)num);
-				this.m_NamedPipeName = text;
+				string pipeName = Name.Substring(0, (int)length);
+				this.m_NamedPipeName = pipeName;
 				// The UTF-16 copy lives only for the native call and is freed straight after it.
-				char* ptr = (char*)(void*)Marshal.StringToHGlobalUni(text);
+				char* ptr = (char*)(void*)Marshal.StringToHGlobalUni(pipeName);
 				if (ptr != null) {
 					// Any type other than Server, Client included, sends 0.
-					int num2 = (TypeOfEndpoint == NamedPipeServiceType.Server ? 1 : 0);
-					this.m_dwStatus = RalsaVia.Virtualization.ICAif.Module1.ii((RalsaVia.Virtualization.ICAif.umNamedPipe*)this.umThis, ptr, num2, uPipeSize, 1000000u, 0);
+					int server = (TypeOfEndpoint == NamedPipeServiceType.Server ? 1 : 0);
+					this.m_dwStatus = Unmanaged.OpenNamedPipe((umNamedPipe*)this.umThis, ptr, server, uPipeSize, Timeout, 0);
 					Marshal.FreeHGlobal((IntPtr)((void*)ptr));
 				}
 				else
@@ -77,7 +77,7 @@ namespace RalsaVia.Virtualization.ICAif
 
 		private void Destroy()
 		{
-			this.je();
+			this.DestroyUnmanaged();
 		}
 
 		public string Name()
@@ -105,7 +105,7 @@ namespace RalsaVia.Virtualization.ICAif
 		public void Dispose()
 		{
 			this.Dispose(true);
-			System.GC.SuppressFinalize((Object)this);
+			GC.SuppressFinalize(this);
 		}
 	}
 }

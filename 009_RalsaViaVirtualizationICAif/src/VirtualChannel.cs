@@ -17,35 +17,35 @@ namespace RalsaVia.Virtualization.ICAif
 		/// </summary>
 		private unsafe void VCInit(int SessionID, ref string Name)
 		{
-			RalsaVia.Virtualization.ICAif.umVirtualChannel* pumVirtualChannel = null;
-			RalsaVia.Virtualization.ICAif.umVirtualChannel* pMemory = (RalsaVia.Virtualization.ICAif.umVirtualChannel*)RalsaVia.Virtualization.ICAif.Module1.@new(624u);
+			umVirtualChannel* pumVirtualChannel = null;
+			umVirtualChannel* pMemory = (umVirtualChannel*)Unmanaged.@new(624u);
 			try
 			{
 				if (pMemory != null) {
-					pumVirtualChannel = (RalsaVia.Virtualization.ICAif.umVirtualChannel*)RalsaVia.Virtualization.ICAif.Module1.iw(pMemory);
+					pumVirtualChannel = Unmanaged.ConstructVirtualChannel(pMemory);
 				}
 			}
 			catch
 			{
-				RalsaVia.Virtualization.ICAif.Module1.delete((void*)pMemory);
+				Unmanaged.delete(pMemory);
 				throw;
 			}
-			this.umThis = ((RalsaVia.Virtualization.ICAif.umPacketBuilder*)pumVirtualChannel);
+			this.umThis = ((umPacketBuilder*)pumVirtualChannel);
 			if (pumVirtualChannel != null) {
 				this.m_SessionID = SessionID;
 				Name = Name.Trim();
-				uint num = (uint)Name.Length;
-				if (num > 8u) {
-					num = 8u;
+				uint length = (uint)Name.Length;
+				if (length > 8u) {
+					length = 8u;
 				}
-				string text = Name.Substring(0, (int)num);
-				this.m_VirtualChannelName = text;
+				string channelName = Name.Substring(0, (int)length);
+				this.m_VirtualChannelName = channelName;
 				// Channel names are marshalled as ANSI, while both pipe wrappers use UTF-16.
-				sbyte* ptr = (sbyte*)(void*)Marshal.StringToHGlobalAnsi(text);
+				sbyte* ptr = (sbyte*)(void*)Marshal.StringToHGlobalAnsi(channelName);
 				if (ptr != null) {
 					// SessionID is cast to unsigned for the native call, so -1 arrives as
 					// 4294967295.
-					this.m_dwStatus = RalsaVia.Virtualization.ICAif.Module1.ja((RalsaVia.Virtualization.ICAif.umVirtualChannel*)this.umThis, ptr, (uint)SessionID);
+					this.m_dwStatus = Unmanaged.OpenVirtualChannel((umVirtualChannel*)this.umThis, ptr, (uint)SessionID);
 					Marshal.FreeHGlobal((IntPtr)((void*)ptr));
 				}
 				else
@@ -100,7 +100,7 @@ namespace RalsaVia.Virtualization.ICAif
 		public void Dispose()
 		{
 			this.Dispose(true);
-			System.GC.SuppressFinalize((Object)this);
+			GC.SuppressFinalize(this);
 		}
 	}
 }
