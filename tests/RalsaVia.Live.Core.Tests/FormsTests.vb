@@ -1,14 +1,14 @@
 Imports RalsaVia.Forms
 
 ''' <summary>
-''' 005 part 3 (issue 7): the overlay frmBase, its toolbars and drop menu, and the area selector;
-''' one test per job. Forms share one display, so these run one at a time.
+''' The overlay frmBase, its toolbars and drop menu, and the area selector.
+''' Forms share one display, so these run one at a time.
 ''' </summary>
 <Collection("Forms")>
 Public Class FormsTests
 
     <Fact>
-    Public Sub Job01_BuildsChildrenToolbarsAndMenu()
+    Public Sub BuildsChildrenToolbarsAndMenu()
         Using f As New FormsOverlay
             Assert.Equal(2, f.Children.Count)
             Assert.Same(f.Children(0), f.TopChild)
@@ -20,7 +20,7 @@ Public Class FormsTests
     End Sub
 
     <Fact>
-    Public Sub Job02_ShowLaysOutChildAndToolbarsAndTitle()
+    Public Sub ShowLaysOutChildAndToolbarsAndTitle()
         Using f As New FormsOverlay
             f.ShowAndWait()
             Assert.Equal(New Rectangle(40, 40, 400, 300), f.Bounds)
@@ -37,7 +37,7 @@ Public Class FormsTests
     End Sub
 
     <Fact>
-    Public Sub Job03_CloseButtonHidesAndCloseDisposesChildren()
+    Public Sub CloseButtonHidesAndCloseDisposesChildren()
         Using f As New FormsOverlay
             f.ShowAndWait()
             Dim a As Form = f.TopChild
@@ -52,7 +52,7 @@ Public Class FormsTests
     End Sub
 
     <Fact>
-    Public Sub Job04_MouseResizesByEdgeAndMovesByCaption()
+    Public Sub MouseResizesByEdgeAndMovesByCaption()
         Using f As New FormsOverlay
             f.MinimumSize = New Size(200, 150)
             f.ShowAndWait()
@@ -80,7 +80,7 @@ Public Class FormsTests
     End Sub
 
     <Fact>
-    Public Sub Job05_SwitcherAndShowMeChangeTopChild()
+    Public Sub SwitcherAndShowMeChangeTopChild()
         Using f As New FormsOverlay
             f.ShowAndWait()
             Dim a As frmBase.frmChildBase = f.Children(0), b As frmBase.frmChildBase = f.Children(1)
@@ -101,7 +101,7 @@ Public Class FormsTests
     End Sub
 
     <Fact>
-    Public Sub Job06_ThemeColoursAndButtonImages()
+    Public Sub ThemeColoursAndButtonImages()
         Using f As New FormsOverlay
             Dim first As Image = f.ToobarBackgroundImage
             f.BackColour1 = Color.FromArgb(5, 100, 200)
@@ -116,7 +116,7 @@ Public Class FormsTests
     End Sub
 
     <Fact>
-    Public Sub Job07_DropMenuOpensPicksCloseAndCloses()
+    Public Sub DropMenuOpensPicksCloseAndCloses()
         Using f As New FormsOverlay
             f.ShowAndWait()
             Dim shown As Integer = 0, closed As Integer = 0
@@ -139,7 +139,7 @@ Public Class FormsTests
     End Sub
 
     <Fact>
-    Public Sub Job08_HostMovesMainToolbar()
+    Public Sub HostMovesMainToolbar()
         Using f As New FormsOverlay
             _Main = f.MainToolbar
             AddHandler f.Toolbars.OnGetBounds, AddressOf Host_OnGetBounds
@@ -150,7 +150,7 @@ Public Class FormsTests
     End Sub
 
     <Fact>
-    Public Sub Job09_AllowActivateAndUnRegisterDocking()
+    Public Sub AllowActivateAndUnRegisterDocking()
         Using f As New FormsOverlay
             f.AllowActivate = True
             f.TopChild.AllowActivate = True
@@ -162,7 +162,7 @@ Public Class FormsTests
     End Sub
 
     <Fact>
-    Public Sub Job10_AreaCaptureDragsHandleAndBody()
+    Public Sub AreaCaptureDragsHandleAndBody()
         Using a As New frmAreaCapture
             a.Bounds = New Rectangle(100, 100, 200, 150)
             AddHandler a.Shown, Sub()

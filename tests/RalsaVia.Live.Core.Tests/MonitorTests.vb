@@ -3,7 +3,7 @@ Imports System.Runtime.Remoting.Proxies
 Imports RalsaVia.Classes
 
 ''' <summary>
-''' 005 part 2 (issue 6): Monitor and EventWorker, one test per job. The Windows stand-in has no
+''' Monitor and EventWorker. The Windows stand-in has no
 ''' windows, so each lookup runs to the code's own fallback; the screen capture uses a form on
 ''' the display, and the SCORM calls an accessible tree built here.
 ''' </summary>
@@ -53,7 +53,7 @@ Public Class MonitorTests
     End Class
 
     <Fact>
-    Public Sub Job1_WindowInformationFromPointFallsBackToThePoint()
+    Public Sub WindowInformationFromPointFallsBackToThePoint()
         Using m As New Monitor
             Dim wi = m.WindowInformationFromPoint(New Point(30, 40), True)
             Assert.Equal(New Rectangle(30, 40, 0, 0), wi.AdjustedBounds)
@@ -66,7 +66,7 @@ Public Class MonitorTests
     End Sub
 
     <Fact>
-    Public Sub Job2_CapturesTheScreenAroundEvents()
+    Public Sub CapturesTheScreenAroundEvents()
         Using m As New Monitor, f As New Form With {.StartPosition = FormStartPosition.Manual, .Bounds = New Rectangle(60, 70, 120, 90), .FormBorderStyle = FormBorderStyle.None, .BackColor = Color.Red}
             f.Show()
             For i = 1 To 20
@@ -90,7 +90,7 @@ Public Class MonitorTests
     End Sub
 
     <Fact>
-    Public Sub Job3_GetRectFromWIFindsNothingWithoutWindows()
+    Public Sub GetRectFromWIFindsNothingWithoutWindows()
         Using m As New Monitor
             Dim wi As New WindowInformation With {.ProccessName = Process.GetCurrentProcess.ProcessName & ".exe", .ControlName = "OK", .Role = AccessibleRole.PushButton}
             Dim h As Integer = 0, citrix As Boolean = True
@@ -108,7 +108,7 @@ Public Class MonitorTests
     End Sub
 
     <Fact>
-    Public Sub Job4_WindowAndProcessUtilities()
+    Public Sub WindowAndProcessUtilities()
         Using m As New Monitor, f As New Form
             f.Show()
             Dim h = CInt(f.Handle)
@@ -129,7 +129,7 @@ Public Class MonitorTests
     End Sub
 
     <Fact>
-    Public Sub Job5_SCORMWritesScriptAndReadsTheAnswer()
+    Public Sub SCORMWritesScriptAndReadsTheAnswer()
         Dim cmd As New FakeAccessible("RalsaVia_Live_Content_Command", "1")
         Dim page = New FakeAccessible("page", "http://127.0.0.1/lesson.htm", New FakeAccessible("c", ""), New FakeAccessible("frame", "", cmd)).GetTransparentProxy
         Assert.Equal("1", Monitor.GetIAccChildValueFromName(page, "RalsaVia_Live_Content_Command"))
@@ -144,7 +144,7 @@ Public Class MonitorTests
     End Sub
 
     <Fact>
-    Public Sub Job6_EventWorkerRepeatsEventsAndTerminates()
+    Public Sub EventWorkerRepeatsEventsAndTerminates()
         Dim w As New EventWorker
         w.StartWorkerThread()
         Dim other As New CountingEvent(6), e As New CountingEvent(3)
