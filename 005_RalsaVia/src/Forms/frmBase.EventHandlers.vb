@@ -44,15 +44,13 @@ Partial Public MustInherit Class frmBase
                     End If
                     SecRect = New Rectangle(Me.Border.Left, Me.Border.Top + 10, 10, Me.Height - Me.Border.Top - Me.Border.Bottom - 10)
                     If SecRect.Contains(p) Then
-                        ' The values 10 and 16 have no named constant. The drag Select Case below
-                        ' uses the same literals, so both places must change together.
-                        _MOSector = 10 ' HTLEFT
+                        _MOSector = HTLEFT
                         Me.Cursor = Cursors.SizeWE
                         Exit Sub
                     End If
                     SecRect = New Rectangle(Me.Border.Left, Me.Height - Me.Border.Bottom, 10, 10)
                     If SecRect.Contains(p) Then
-                        _MOSector = 16 ' HTBOTTOMLEFT
+                        _MOSector = HTBOTTOMLEFT
                         Me.Cursor = Cursors.SizeNESW
                         Exit Sub
                     End If
@@ -83,7 +81,7 @@ Partial Public MustInherit Class frmBase
                     End If
                     ' Any point outside every band counts as caption, so dragging from the
                     ' interior moves the window.
-                    _MOSector = 2 ' HTCAPTION
+                    _MOSector = HTCAPTION
                     Me.Cursor = Cursors.Default
                     Exit Sub
                 End If
@@ -97,9 +95,9 @@ Partial Public MustInherit Class frmBase
                         newr = New Rectangle(Me.Left, p.Y - _MDPoiint.Y, Me.Width, Me.Bottom - (p.Y - _MDPoiint.Y))
                     Case HTTOPLEFT  'HTTOPLEFT code
                         newr = New Rectangle(p.X - _MDPoiint.X, p.Y - _MDPoiint.Y, Me.Right - (p.X - _MDPoiint.X), Me.Bottom - (p.Y - _MDPoiint.Y))
-                    Case 10 ' HTLEFT
+                    Case HTLEFT
                         newr = New Rectangle(p.X - _MDPoiint.X, Me.Top, Me.Right - (p.X - _MDPoiint.X), Me.Height)
-                    Case 16 ' HTBOTTOMLEFT
+                    Case HTBOTTOMLEFT
                         newr = New Rectangle(p.X - _MDPoiint.X, Me.Top, Me.Right - (p.X - _MDPoiint.X), p.Y - Me.Top + _MDPoiint.Y)
                     Case HTBOTTOM ' 15
                         ' Bottom and right edges use client coordinates plus the offset. For
@@ -111,7 +109,7 @@ Partial Public MustInherit Class frmBase
                         newr = New Rectangle(Me.Left, p.Y - _MDPoiint.Y, e.X + _MDPoiint.X, Me.Bottom - (p.Y - _MDPoiint.Y))
                     Case HTRIGHT ' 11
                         newr = New Rectangle(Me.Left, Me.Top, e.X + _MDPoiint.X, Me.Height)
-                    Case 2 ' HTCAPTION
+                    Case HTCAPTION
                         newr = New Rectangle(p.X - _MDPoiint.X, p.Y - _MDPoiint.Y, Me.Width, Me.Height)
                     Case Else
                         newr = New Rectangle()
@@ -121,7 +119,7 @@ Partial Public MustInherit Class frmBase
                 If newr.Height < Me.MinimumSize.Height Then newr.Height = Me.MinimumSize.Height
 
                 ' correct the left and top sides if needed.
-                If _ResizeSector = HTTOPLEFT OrElse _ResizeSector = 10 OrElse _ResizeSector = 16 Then newr.X = Me.Right - newr.Width
+                If _ResizeSector = HTTOPLEFT OrElse _ResizeSector = HTLEFT OrElse _ResizeSector = HTBOTTOMLEFT Then newr.X = Me.Right - newr.Width
                 ' For top sectors, Y is moved only if the clamp shifted the bottom edge.
                 If _ResizeSector = HTTOP OrElse _ResizeSector = HTTOPLEFT OrElse _ResizeSector = HTTOPRIGHT Then
                     If newr.Bottom <> Me.Bottom Then
@@ -175,7 +173,7 @@ Partial Public MustInherit Class frmBase
     ''' </summary>
     Private Sub frmBase_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseUp
         If _ResizeSector <> -1 Then
-            If _ResizeSector = 2 Then 'HTCAPTION
+            If _ResizeSector = HTCAPTION Then
                 OnAfterMove() 'HTCAPTION
             Else
                 OnAfterResize()
