@@ -92,25 +92,25 @@ Partial Public MustInherit Class frmBase
                 p = Me.PointToScreen(e.Location)
                 Select Case _ResizeSector
                     Case HTTOP ' HTTOP code
-                        newr = New Rectangle(Me.Left, p.Y - _MDPoiint.Y, Me.Width, Me.Bottom - (p.Y - _MDPoiint.Y))
+                        newr = New Rectangle(Me.Left, p.Y - _MDPoint.Y, Me.Width, Me.Bottom - (p.Y - _MDPoint.Y))
                     Case HTTOPLEFT  'HTTOPLEFT code
-                        newr = New Rectangle(p.X - _MDPoiint.X, p.Y - _MDPoiint.Y, Me.Right - (p.X - _MDPoiint.X), Me.Bottom - (p.Y - _MDPoiint.Y))
+                        newr = New Rectangle(p.X - _MDPoint.X, p.Y - _MDPoint.Y, Me.Right - (p.X - _MDPoint.X), Me.Bottom - (p.Y - _MDPoint.Y))
                     Case HTLEFT
-                        newr = New Rectangle(p.X - _MDPoiint.X, Me.Top, Me.Right - (p.X - _MDPoiint.X), Me.Height)
+                        newr = New Rectangle(p.X - _MDPoint.X, Me.Top, Me.Right - (p.X - _MDPoint.X), Me.Height)
                     Case HTBOTTOMLEFT
-                        newr = New Rectangle(p.X - _MDPoiint.X, Me.Top, Me.Right - (p.X - _MDPoiint.X), p.Y - Me.Top + _MDPoiint.Y)
+                        newr = New Rectangle(p.X - _MDPoint.X, Me.Top, Me.Right - (p.X - _MDPoint.X), p.Y - Me.Top + _MDPoint.Y)
                     Case HTBOTTOM ' 15
                         ' Bottom and right edges use client coordinates plus the offset. For
                         ' example, e.Y=300 with offset 5 gives Height 305.
-                        newr = New Rectangle(Me.Left, Me.Top, Me.Width, e.Y + _MDPoiint.Y)
+                        newr = New Rectangle(Me.Left, Me.Top, Me.Width, e.Y + _MDPoint.Y)
                     Case HTBOTTOMRIGHT ' 17
-                        newr = New Rectangle(Me.Left, Me.Top, e.X + _MDPoiint.X, e.Y + _MDPoiint.Y)
+                        newr = New Rectangle(Me.Left, Me.Top, e.X + _MDPoint.X, e.Y + _MDPoint.Y)
                     Case HTTOPRIGHT ' 14
-                        newr = New Rectangle(Me.Left, p.Y - _MDPoiint.Y, e.X + _MDPoiint.X, Me.Bottom - (p.Y - _MDPoiint.Y))
+                        newr = New Rectangle(Me.Left, p.Y - _MDPoint.Y, e.X + _MDPoint.X, Me.Bottom - (p.Y - _MDPoint.Y))
                     Case HTRIGHT ' 11
-                        newr = New Rectangle(Me.Left, Me.Top, e.X + _MDPoiint.X, Me.Height)
+                        newr = New Rectangle(Me.Left, Me.Top, e.X + _MDPoint.X, Me.Height)
                     Case HTCAPTION
-                        newr = New Rectangle(p.X - _MDPoiint.X, p.Y - _MDPoiint.Y, Me.Width, Me.Height)
+                        newr = New Rectangle(p.X - _MDPoint.X, p.Y - _MDPoint.Y, Me.Width, Me.Height)
                     Case Else
                         newr = New Rectangle()
                 End Select
@@ -163,9 +163,9 @@ Partial Public MustInherit Class frmBase
     Private Sub frmBase_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
         If _NoMouseEvents OrElse e.Button <> MouseButtons.Left Then Return
         _ResizeSector = _MOSector
-        _MDPoiint = e.Location
-        If _MOSector = HTRIGHT OrElse _MOSector = HTTOPRIGHT OrElse _MOSector = HTBOTTOMRIGHT Then _MDPoiint.X = Width - e.X
-        If _MOSector = HTBOTTOM OrElse _MOSector = HTBOTTOMLEFT OrElse _MOSector = HTBOTTOMRIGHT Then _MDPoiint.Y = Height - e.Y
+        _MDPoint = e.Location
+        If _MOSector = HTRIGHT OrElse _MOSector = HTTOPRIGHT OrElse _MOSector = HTBOTTOMRIGHT Then _MDPoint.X = Width - e.X
+        If _MOSector = HTBOTTOM OrElse _MOSector = HTBOTTOMLEFT OrElse _MOSector = HTBOTTOMRIGHT Then _MDPoint.Y = Height - e.Y
     End Sub
 
     ''' <summary>

@@ -24,7 +24,7 @@ Namespace Forms
         Private _MoveState As eMouseState
     Private _MOSector As Integer
         Private _ResizeSector As Integer
-    Private _MDPoiint As Point
+    Private _MDPoint As Point
     Private _InWindowDocking As Boolean
 
 
