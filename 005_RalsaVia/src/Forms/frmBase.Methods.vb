@@ -33,18 +33,18 @@ Partial Public MustInherit Class frmBase
         ' This is a capacity hint: one slot per toolbar and child, plus the form itself and the
         ' menu.
         Dim h As Integer = BeginDeferWindowPos(Toolbars.Count + Children.Count + 2)
-        h = DeferWindowPos(h, Handle.ToInt32, 0, Rect.X, Rect.Y, Rect.Width, Rect.Height, &H214)
+        h = DeferWindowPos(h, Handle.ToInt32, 0, Rect.X, Rect.Y, Rect.Width, Rect.Height, SWP_NOOWNERZORDER Or SWP_NOACTIVATE Or SWP_NOZORDER)
         For Each c As frmChildBase In Children
             ' Children fill the rectangle inset by Padding. For example, a 400x300 rect with
             ' Padding 7 on every side gives a child at X+7, Y+7, sized 386x286.
-            h = DeferWindowPos(h, c.Handle.ToInt32, 0, Rect.X + Padding.Left, Rect.Y + Padding.Top, Rect.Width - Padding.Left - Padding.Right, Rect.Height - Padding.Top - Padding.Bottom, &H214)
+            h = DeferWindowPos(h, c.Handle.ToInt32, 0, Rect.X + Padding.Left, Rect.Y + Padding.Top, Rect.Width - Padding.Left - Padding.Right, Rect.Height - Padding.Top - Padding.Bottom, SWP_NOOWNERZORDER Or SWP_NOACTIVATE Or SWP_NOZORDER)
         Next
         Dim r As Rectangle
         For Each tb As Toolbar In Toolbars
             r = Toolbars.GetBounds(tb, Rect)
-            h = DeferWindowPos(h, tb.Handle, 0, r.X, r.Y, r.Width, r.Height, &H214)
+            h = DeferWindowPos(h, tb.Handle, 0, r.X, r.Y, r.Width, r.Height, SWP_NOOWNERZORDER Or SWP_NOACTIVATE Or SWP_NOZORDER)
         Next
-        h = DeferWindowPos(h, Menu.Handle.ToInt32, 0, Rect.X, Rect.Y, Menu.Bounds.Width, Menu.Bounds.Height, &H214)
+        h = DeferWindowPos(h, Menu.Handle.ToInt32, 0, Rect.X, Rect.Y, Menu.Bounds.Width, Menu.Bounds.Height, SWP_NOOWNERZORDER Or SWP_NOACTIVATE Or SWP_NOZORDER)
         ' All queued moves are applied in one step, so the frame, children, toolbars and menu do
         ' not drift apart while dragging. Where nothing takes the queued moves (the win32
         ' stand-in), each window is moved on its own to the same place.

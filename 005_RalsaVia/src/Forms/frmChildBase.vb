@@ -83,9 +83,9 @@ Namespace Forms
                 ' CreateParams can be read off the UI thread, so the call is marshalled to it.
                 If Me.InvokeRequired Then Return CType(Me.Invoke(New dGetCreateParams(AddressOf GetCreateParams)), CreateParams)
                 Dim ctrlParams As CreateParams = MyBase.CreateParams
-                ' &H8 is WS_EX_TOPMOST. WS_EX_NOACTIVATE keeps a click from activating the panel.
-                ' A zero Parent makes it a top-level window.
-                ctrlParams.ExStyle = ctrlParams.ExStyle Or &H8
+                ' WS_EX_NOACTIVATE keeps a click from activating the panel. A zero Parent makes it
+                ' a top-level window.
+                ctrlParams.ExStyle = ctrlParams.ExStyle Or WS_EX_TOPMOST
                 ctrlParams.ExStyle = ctrlParams.ExStyle Or WS_EX_NOACTIVATE
                 ctrlParams.Parent = IntPtr.Zero
                 Return ctrlParams
