@@ -109,18 +109,18 @@ Partial Public MustInherit Class frmBase
         G.DrawImageUnscaled(My.Resources.ds_tr, New Point(Width - 16, 33))
         Dim TB As New TextureBrush(My.Resources.ds_r)
         ' The brush is shifted so the texture tiles line up with the strip's left edge.
-        TB.TranslateTransform(Width - HTTOPRIGHT, 0)
+        TB.TranslateTransform(Width - 14, 0)
         ' The right strip runs from below the top-right corner piece down to 19 px above the
         ' bottom, where ds_br is drawn.
-        G.FillRectangle(TB, New Rectangle(Width - HTTOPRIGHT, My.Resources.ds_tr.Height + 33, HTTOPRIGHT, Height - (My.Resources.ds_tr.Height + 33 + 19)))
+        G.FillRectangle(TB, New Rectangle(Width - 14, My.Resources.ds_tr.Height + 33, 14, Height - (My.Resources.ds_tr.Height + 33 + 19)))
         TB.Dispose()
 
         Dim Image As Bitmap = My.Resources.ds_r
         ' Rotating the vertical strip turns it into a tile for the bottom edge.
         Image.RotateFlip(RotateFlipType.Rotate90FlipNone)
         TB = New TextureBrush(Image)
-        TB.TranslateTransform(0, Height - HTTOPRIGHT)
-        G.FillRectangle(TB, New Rectangle(20, Height - HTTOPRIGHT, Width - 39, HTTOPRIGHT))
+        TB.TranslateTransform(0, Height - 14)
+        G.FillRectangle(TB, New Rectangle(20, Height - 14, Width - 39, 14))
         TB.Dispose()
         Image.Dispose()
 
