@@ -418,7 +418,7 @@ Partial Public Class Monitor
             ' a.Bounds.X 300, recorded X 150 and parent X 100, the result's X becomes 350. Setting
             ' v to 0 makes the loop below return this rectangle as the match.
             If w Is w2.Child Then
-                If w.Role = 12 Then
+                If w.Role = AccessibleRole.MenuItem Then
                     If v = 1 OrElse (w2.Parent IsNot Nothing AndAlso a.Bounds.Size = w2.Parent.Bounds.Size) Then
                         If a.Bounds.Size <> Nothing AndAlso w.ProccessName <> Nothing AndAlso w.ProccessName.ToLower = "pdfplus.exe" Then
                             v = False
@@ -435,8 +435,8 @@ Partial Public Class Monitor
 
             If Log IsNot Nothing AndAlso Log.On Then Log.Add(DebugStr & "  **** GetRectFromObject: v=" & v.ToString & vbCrLf, 1)
 
-            Dim ff1 As Boolean = (TypeOf a.Role Is String AndAlso a.Role.ToString.ToLower.StartsWith("browser") AndAlso w2.Role = 9)
-            Dim ffpm As Boolean = (w.ProccessName <> Nothing AndAlso w.ProccessName.ToLower = "chrome.exe" AndAlso a.Name <> Nothing AndAlso a.Name.ToString.ToLower.StartsWith("web contents") AndAlso w2.Role = 9)
+            Dim ff1 As Boolean = (TypeOf a.Role Is String AndAlso a.Role.ToString.ToLower.StartsWith("browser") AndAlso w2.Role = AccessibleRole.Window)
+            Dim ffpm As Boolean = (w.ProccessName <> Nothing AndAlso w.ProccessName.ToLower = "chrome.exe" AndAlso a.Name <> Nothing AndAlso a.Name.ToString.ToLower.StartsWith("web contents") AndAlso w2.Role = AccessibleRole.Window)
             Dim ffm As Boolean = (w.ProccessName <> Nothing AndAlso w.ProccessName.ToLower = "chrome.exe" AndAlso p IsNot Nothing AndAlso p.accName(0) <> Nothing AndAlso p.accName(0).ToLower.ToLower.StartsWith("web contents") AndAlso w2.Parent IsNot Nothing AndAlso w2.Parent.Parent IsNot Nothing)
             '*************
             'Easily fixes the situation in Firefox (version 3.0x - haven't check to what point this problem is persistant) where the properties listed on the outer most pane are actually 1 heiarchy level too low
@@ -485,9 +485,9 @@ Partial Public Class Monitor
                         w3 = w2.Child
                         If w2 Is w Then w3 = Nothing
 
-                        If (w.ProccessName.ToLower = "firefox.exe" AndAlso w2.Role = 9 AndAlso TypeOf a.Role Is Integer AndAlso (a.Role = 16 OrElse a.Role = 38)) OrElse w3 Is Nothing Then
+                        If (w.ProccessName.ToLower = "firefox.exe" AndAlso w2.Role = AccessibleRole.Window AndAlso TypeOf a.Role Is Integer AndAlso (a.Role = AccessibleRole.Pane OrElse a.Role = AccessibleRole.PropertyPage)) OrElse w3 Is Nothing Then
                             w3 = w2
-                        ElseIf w2.Role = 9 Then
+                        ElseIf w2.Role = AccessibleRole.Window Then
                             Dim ach As Object = GetAForWI2(objChildren, w, w2)
                             ' Chrome, and the role pairs listed by DontAutoCheckForRole, never
                             ' jump straight to the matching child of a pane.
@@ -498,12 +498,12 @@ Partial Public Class Monitor
                                     Return retval
                                 End Try
                             End If
-                        ElseIf w2.Role = 12 AndAlso p Is Nothing AndAlso w3.Child IsNot Nothing AndAlso w3.Child.Role = 10 Then
+                        ElseIf w2.Role = AccessibleRole.MenuItem AndAlso p Is Nothing AndAlso w3.Child IsNot Nothing AndAlso w3.Child.Role = AccessibleRole.Client Then
                             w3 = w3.Child
                         End If
 
-                        If p IsNot Nothing AndAlso w2.Role = 42 AndAlso TypeOf a.Role Is Integer AndAlso a.Role = 30 Then
-                        ElseIf w3 Is Nothing OrElse (v = -1 AndAlso (w2.Role = 33 OrElse w2.Role = 43)) Then
+                        If p IsNot Nothing AndAlso w2.Role = AccessibleRole.Text AndAlso TypeOf a.Role Is Integer AndAlso a.Role = AccessibleRole.Link Then
+                        ElseIf w3 Is Nothing OrElse (v = -1 AndAlso (w2.Role = AccessibleRole.List OrElse w2.Role = AccessibleRole.PushButton)) Then
                             w3 = w2
                         End If
 
@@ -563,7 +563,7 @@ Partial Public Class Monitor
                             End If
                         End If
 
-                        If (v = 1 AndAlso w2.Role <> 18) OrElse w2.Role = 33 Then
+                        If (v = 1 AndAlso w2.Role <> AccessibleRole.Dialog) OrElse w2.Role = AccessibleRole.List Then
 
                             If Log IsNot Nothing AndAlso Log.On Then Log.Add(DebugStr & "  **** GetRectFromObject: v = 1 and w2 != 18 or w2 != 33", 1)
 
@@ -589,7 +589,7 @@ Partial Public Class Monitor
                                 End If
                             End If
                             '************
-                        ElseIf (p Is Nothing) OrElse (w2.Role = 18) Then
+                        ElseIf (p Is Nothing) OrElse (w2.Role = AccessibleRole.Dialog) Then
 
                             If Log IsNot Nothing AndAlso Log.On Then Log.Add(DebugStr & "  **** GetRectFromObject: p Is Nothing or w2 = 18", 1)
 
@@ -614,7 +614,7 @@ Partial Public Class Monitor
                             End If
                             '*************
 
-                        ElseIf w2.Role = 38 Then
+                        ElseIf w2.Role = AccessibleRole.PropertyPage Then
                             If Log IsNot Nothing AndAlso Log.On Then Log.Add(DebugStr & "  **** GetRectFromObject: w2 = 38", 1)
 
                             'firefox page tab
@@ -626,7 +626,7 @@ Partial Public Class Monitor
                     End If
 
                     Exit While
-                ElseIf (a.Role = 22) OrElse (a.Role = 18) Then
+                ElseIf (a.Role = AccessibleRole.ToolBar) OrElse (a.Role = AccessibleRole.Dialog) Then
                     ' If the object also matches the next recorded level, the search continues one
                     ' level down with the same object.
                     If w2.Child IsNot Nothing AndAlso GetAForWI(c, w, w2.Child, p, a, h, -1, "") = 1 Then
@@ -641,7 +641,7 @@ Partial Public Class Monitor
                     End If
                 End If
 
-                If (a.Role = 22) AndAlso (w Is w2) Then
+                If (a.Role = AccessibleRole.ToolBar) AndAlso (w Is w2) Then
                     retval = a.Bounds
                     ' The match is checked again with 1 instead of -1. It is accepted only when
                     ' the result is 0 and the size is not empty.
@@ -732,15 +732,15 @@ Partial Public Class Monitor
     ''' </summary>
     Private Function DontAutoCheckForRole(ByVal w As Integer, ByVal a As Integer) As Boolean
         Select Case w
-            Case 18, 43
+            Case AccessibleRole.Dialog, AccessibleRole.PushButton
                 'Menu Item Normally contains an additional menu with the same name but different role
                 Return True
-            Case 46
-                If a = 18 Then
+            Case AccessibleRole.ComboBox
+                If a = AccessibleRole.Dialog Then
                     Return True
                 End If
-            Case 9
-                If a = 9 Then
+            Case AccessibleRole.Window
+                If a = AccessibleRole.Window Then
                     Return True
                 End If
         End Select

@@ -15,7 +15,6 @@ Namespace Classes
 
     Partial Public Class Monitor
 
-        Const VK_MENU As Integer = &H12
         Const WS_VISIBLE As Integer = &H10000000
         Const CBEM_GETITEMA As Integer = (&H400 + 4)
 
@@ -200,7 +199,7 @@ Namespace Classes
             If Log IsNot Nothing AndAlso Log.On Then Log.Add(LogIndex & "  **** GetAForWI: we=" & we.ToString, 1)
 
             p1 = (TypeOf a.Role Is Integer AndAlso w2.Role = a.Role) OrElse
-                 ((w2.ControlWindowName = s2 AndAlso s2 <> "") AndAlso (w2.Role <> AccessibleRole.Window OrElse a.Role = VK_MENU OrElse a.Role = AccessibleRole.ComboBox))
+                 ((w2.ControlWindowName = s2 AndAlso s2 <> "") AndAlso (w2.Role <> AccessibleRole.Window OrElse a.Role = AccessibleRole.Dialog OrElse a.Role = AccessibleRole.ComboBox))
 
             If Log IsNot Nothing AndAlso Log.On Then Log.Add(LogIndex & "  **** GetAForWI: p1=" & p1.ToString, 1)
 

@@ -175,9 +175,9 @@ Partial Public Class Monitor
                     ' Exceptions here are ignored, and the lookup goes on with whatever ao and acc
                     ' hold.
                     Try
-                        If ao.Role = 42 Then
+                        If ao.Role = AccessibleRole.Text Then
                             Dim parentAo As New AccessibleObject(CType(acc.accParent, Accessibility.IAccessible), True, -1, False)
-                            If parentAo.Role = 30 AndAlso parentAo.Name.Trim.Contains(ao.Name.Trim) Then
+                            If parentAo.Role = AccessibleRole.Link AndAlso parentAo.Name.Trim.Contains(ao.Name.Trim) Then
                                 ao = parentAo
                                 acc = CType(parentAo, Accessibility.IAccessible)
                             End If
@@ -282,7 +282,7 @@ Partial Public Class Monitor
             End If
 
             ' SAPInspect is skipped for controls whose role is 12.
-            If SAPSessions.Count > 0 AndAlso wc.Role <> 12 Then
+            If SAPSessions.Count > 0 AndAlso wc.Role <> AccessibleRole.MenuItem Then
                 SAPInspect(p.X, p.Y, wc)
             End If
 
