@@ -263,9 +263,9 @@ Partial Public Class Monitor
                     '**************
                     If Log IsNot Nothing AndAlso Log.On Then Log.Add("  **** GetRectFromWIEnumCallback: ACC = true", 1)
                     Dim p As Accessibility.IAccessible = Nothing
-                    ' Object id 0 asks for the window object itself, and the GUID is the
+                    ' OBJID_WINDOW asks for the window object itself, and the GUID is the
                     ' IAccessible interface id.
-                    AccessibleObjectFromWindow(h, 0, New Guid("618736E0-3C3D-11CF-810C-00AA00389B71"), p)
+                    AccessibleObjectFromWindow(h, Enums.Accessible.OBJID_WINDOW, New Guid("618736E0-3C3D-11CF-810C-00AA00389B71"), p)
 
                     Dim DepthLocal As Integer = 0
 

@@ -446,7 +446,7 @@ Partial Public Class Monitor
     Try
       Dim iacc As Accessibility.IAccessible = Nothing
       ' The requested interface must match iacc's type, IAccessible.
-      AccessibleObjectFromWindow(Hwnd, 0, New Guid("618736E0-3C3D-11CF-810C-00AA00389B71"), iacc)
+      AccessibleObjectFromWindow(Hwnd, Enums.Accessible.OBJID_WINDOW, New Guid("618736E0-3C3D-11CF-810C-00AA00389B71"), iacc)
       ' The flag is True only when the owning process name, lower-cased, is "iexplore.exe".
       Return New AccessibleObject(iacc, GetProcessName(Hwnd).ToLower = "iexplore.exe", -1, False)
     Catch ex As Exception
@@ -468,7 +468,7 @@ Partial Public Class Monitor
   Private Shared Function GetiAcc(ByVal hwnd As Integer) As Accessibility.IAccessible
     Try
       Dim iacc As Accessibility.IAccessible = Nothing
-      AccessibleObjectFromWindow(hwnd, 0, New Guid("618736E0-3C3D-11CF-810C-00AA00389B71"), iacc)
+      AccessibleObjectFromWindow(hwnd, Enums.Accessible.OBJID_WINDOW, New Guid("618736E0-3C3D-11CF-810C-00AA00389B71"), iacc)
       Return iacc
     Catch ex As Exception
       If Not Log Is Nothing AndAlso Log.On Then Log.Add("  ERROR: GetiAcc: " & vbCrLf & ex.ToString & vbCrLf & vbCrLf)

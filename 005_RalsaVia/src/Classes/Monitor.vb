@@ -79,12 +79,12 @@ Partial Public Class Monitor
             wc.ControlText = ControlWindowName
             wc.ControlWindowName = ControlWindowName
 
-            ' For chrome.exe, message 61 goes to the window under the point and to each ancestor
+            ' For chrome.exe, WM_GETOBJECT goes to the window under the point and to each ancestor
             ' until GetParent returns 0. This runs before any accessibility query below.
             If ProccessName = "chrome.exe" Then
                 Dim phwnd As Integer = hwnd
                 While phwnd <> 0
-                    SendMessage(phwnd, 61, 0, 1)
+                    SendMessage(phwnd, Enums.WindowsMessages.WM_GETOBJECT, 0, 1)
                     phwnd = GetParent(phwnd)
                 End While
             End If
@@ -675,7 +675,7 @@ Partial Public Class Monitor
 
                     Dim guid As New Guid("{618736E0-3C3D-11CF-810C-00AA00389B71}")
 
-                    AccessibleObjectFromWindow(hwnd, 0, guid, a)
+                    AccessibleObjectFromWindow(hwnd, Enums.Accessible.OBJID_WINDOW, guid, a)
 
                     Dim ao As AccessibleObject = New AccessibleObject(a, False, -1, False)
 
