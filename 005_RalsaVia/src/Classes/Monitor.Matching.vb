@@ -118,9 +118,8 @@ Namespace Classes
             Dim s As String = ""
             Dim s2 As String = ""
 
-            ' The buffer size comes from CBEM_GETITEMA, &H400 + 4 = 1028 characters, and the same
-            ' buffer is reused for the window text and the class name.
-            Dim sb As New StringBuilder(CBEM_GETITEMA)
+            ' The same 1028-character buffer is reused for the window text and the class name.
+            Dim sb As New StringBuilder(1028)
 
             Dim we As Boolean
             Dim w2e As Boolean
@@ -129,11 +128,11 @@ Namespace Classes
 
                 a = New AccessibleObject(CType(c, Accessibility.IAccessible), w.ProccessName = "iexplore.exe", Child, False)
                 WindowFromAccessibleObject(CType(c, Accessibility.IAccessible), h)
-                GetWindowText(h, sb, CBEM_GETITEMA)
+                GetWindowText(h, sb, 1028)
                 s = sb.ToString.Trim
                 a.WindowText = s
 
-                GetClassName(h, sb, CBEM_GETITEMA)
+                GetClassName(h, sb, 1028)
                 GetWindowInfo(h, wi)
                 s2 = sb.ToString.Trim
                 a.ClassName = s2

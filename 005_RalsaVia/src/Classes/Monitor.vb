@@ -510,12 +510,12 @@ Partial Public Class Monitor
 
                     ' The same builder is reused, so GetClassName overwrites the window text read
                     ' just before.
-                    Dim sb As New System.Text.StringBuilder(CBEM_GETITEMA)
+                    Dim sb As New System.Text.StringBuilder(1028)
 
-                    GetWindowText(hwnd, sb, CBEM_GETITEMA)
+                    GetWindowText(hwnd, sb, 1028)
                     wi.ControlText = sb.ToString.Trim
 
-                    GetClassName(hwnd, sb, CBEM_GETITEMA)
+                    GetClassName(hwnd, sb, 1028)
                     wi.ControlWindowName = sb.ToString.Trim
 
                     If Tree Is Nothing Then
@@ -539,12 +539,12 @@ Partial Public Class Monitor
                     ' that lookup fails, sb stays empty.
                     Try
 
-                        sb = New System.Text.StringBuilder(CBEM_GETITEMA)
+                        sb = New System.Text.StringBuilder(1028)
 
                         hwnd = 0
 
                         WindowFromAccessibleObject(a, hwnd)
-                        GetClassName(hwnd, sb, CBEM_GETITEMA)
+                        GetClassName(hwnd, sb, 1028)
 
                     Catch ex As Exception
 
@@ -604,12 +604,12 @@ Partial Public Class Monitor
 
                     wi.Bounds = ao.Bounds
 
-                    Dim sb As New System.Text.StringBuilder(CBEM_GETITEMA)
+                    Dim sb As New System.Text.StringBuilder(1028)
 
-                    GetWindowText(hwnd, sb, CBEM_GETITEMA)
+                    GetWindowText(hwnd, sb, 1028)
                     wi.ControlText = sb.ToString.Trim
 
-                    GetClassName(hwnd, sb, CBEM_GETITEMA)
+                    GetClassName(hwnd, sb, 1028)
                     wi.ControlWindowName = sb.ToString.Trim
 
                     If wc.Bounds <> wi.Bounds AndAlso wi.Role = AccessibleRole.Window Then
@@ -621,12 +621,12 @@ Partial Public Class Monitor
 
                     Try
 
-                        sb = New System.Text.StringBuilder(CBEM_GETITEMA)
+                        sb = New System.Text.StringBuilder(1028)
 
                         hwnd = 0
 
                         WindowFromAccessibleObject(a, hwnd)
-                        GetClassName(hwnd, sb, CBEM_GETITEMA)
+                        GetClassName(hwnd, sb, 1028)
 
                     Catch ex As Exception
 
@@ -688,12 +688,12 @@ Partial Public Class Monitor
                     menuWindow.ControlWindowIndex = GetWindowIndex(hwnd)
                     menuWindow.Bounds = ao.Bounds
 
-                    Dim sb As New System.Text.StringBuilder(CBEM_GETITEMA)
+                    Dim sb As New System.Text.StringBuilder(1028)
 
-                    GetWindowText(hwnd, sb, CBEM_GETITEMA)
+                    GetWindowText(hwnd, sb, 1028)
                     menuWindow.ControlText = sb.ToString.Trim
 
-                    GetClassName(hwnd, sb, CBEM_GETITEMA)
+                    GetClassName(hwnd, sb, 1028)
                     menuWindow.ControlWindowName = sb.ToString.Trim
 
                     ' menuWindow is inserted between WI and its former parent, with Child links
