@@ -305,9 +305,7 @@ Partial Public Class Monitor
         GetWindowRect(h, r)
 
         ' Edges become a size, e.g. Left 100 and Right 400 give Width 300.
-        Dim retval2 As New Rectangle(r.Left, r.Top, (r.Right - r.Left), (r.Bottom - r.Top))
-
-        Return retval2
+        Return New Rectangle(r.Left, r.Top, (r.Right - r.Left), (r.Bottom - r.Top))
     End Function
 
     ''' <summary>

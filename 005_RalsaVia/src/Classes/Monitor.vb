@@ -179,7 +179,7 @@ Partial Public Class Monitor
                             Dim parentAo As New AccessibleObject(CType(acc.accParent, Accessibility.IAccessible), True, -1, False)
                             If parentAo.Role = AccessibleRole.Link AndAlso parentAo.Name.Trim.Contains(ao.Name.Trim) Then
                                 ao = parentAo
-                                acc = CType(parentAo, Accessibility.IAccessible)
+                                acc = parentAo
                             End If
                         End If
                     Catch ex As Exception

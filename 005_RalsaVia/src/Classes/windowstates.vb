@@ -98,7 +98,7 @@ Public Class WindowManager
             If b <> Nothing Then
                 ' Names are encoded so they are valid in the output. "Main Form" is written as
                 ' "Main_x0020_Form".
-                s = s & "<Window Name='" & XmlConvert.EncodeName(k) & "' x='" & b.X & "' y='" & b.Y & "' w='" & b.Width & "' h='" & CStr(b.Height) & "' />"
+                s = s & "<Window Name='" & XmlConvert.EncodeName(k) & "' x='" & b.X & "' y='" & b.Y & "' w='" & b.Width & "' h='" & b.Height & "' />"
             End If
         Next
         s = s & "</WindowManager>"

@@ -85,7 +85,7 @@ Partial Public Class Toolbar
         Set(ByVal Value As frmBase)
             ' The new owner reaches the window only if the window already exists.
             Me._Owner = Value
-            If Me._Form IsNot Nothing Then Me._Form.Owner = CType(Me._Owner, Form)
+            If Me._Form IsNot Nothing Then Me._Form.Owner = Me._Owner
         End Set
     End Property
 

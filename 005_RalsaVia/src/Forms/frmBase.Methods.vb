@@ -153,9 +153,6 @@ Partial Public MustInherit Class frmBase
         ElseIf _TopChild IsNot Nothing Then
             G.FillRectangle(New SolidBrush(BackColour1), New Rectangle(7, _TopChild.Bounds.Top - Bounds.Top, _TopChild.Bounds.Width, _TopChild.Bounds.Height))
         End If
-        Dim IA As New Imaging.ImageAttributes
-        Dim CM As New Imaging.ColorMatrix
-        IA.Dispose()
         G.TextRenderingHint = Drawing.Text.TextRenderingHint.SystemDefault
         G.Dispose()
         Return Bmp
@@ -372,7 +369,7 @@ Partial Public MustInherit Class frmBase
     Public Sub UnRegisterDocking()
         Dim abd As New APPBARDATA
         ' SHAppBarMessage requires cbSize to equal the structure size.
-        abd.cbSize = CType(System.Runtime.InteropServices.Marshal.SizeOf(abd), Integer)
+        abd.cbSize = System.Runtime.InteropServices.Marshal.SizeOf(abd)
         abd.hwnd = Handle.ToInt32
         ' Removing the appbar releases the screen edge it reserved. DoEvents then processes the
         ' messages this produces.

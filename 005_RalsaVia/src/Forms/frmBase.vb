@@ -735,8 +735,7 @@ Namespace Forms
     Public ReadOnly Property DefaultPadding() As Padding
         Get
             ' Padding order is left, top, right, bottom: 7, 70, 17 and 17 pixels.
-            Dim p As New Padding(7, 70, 17, 17)
-            Return p
+            Return New Padding(7, 70, 17, 17)
         End Get
     End Property
     Dim _Padding As Padding
@@ -755,8 +754,7 @@ Namespace Forms
     Public ReadOnly Property DefaultBorder() As Padding
         Get
             ' Left 0, top 30, right 17 and bottom 17 pixels.
-            Dim p As New Padding(0, 30, 17, 17)
-            Return p
+            Return New Padding(0, 30, 17, 17)
         End Get
     End Property
     Dim _Border As Padding

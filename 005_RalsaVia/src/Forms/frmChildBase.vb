@@ -92,8 +92,7 @@ Namespace Forms
             End Function
             Protected Overrides ReadOnly Property CreateParams() As CreateParams
                 Get
-                    Dim ctrlParams As CreateParams = GetCreateParams()
-                    Return ctrlParams
+                    Return GetCreateParams()
                 End Get
             End Property
 
