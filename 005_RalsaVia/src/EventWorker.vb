@@ -143,20 +143,20 @@ Public Class EventWorker
                         ' events are released.
                         If shutdown_received Then
                             _wtLock.Lock()
-                            Dim foo As EventWorkerThreadEvent
+                            Dim pending As EventWorkerThreadEvent
                             Do While _eventList.Count > 0
-                                foo = _eventList(0)
+                                pending = _eventList(0)
                                 _eventList.RemoveAt(0)
-                                foo.Dispose()
+                                pending.Dispose()
                             Loop
                             Do While eventCompletions.Count > 0
-                                foo = eventCompletions(0)
+                                pending = eventCompletions(0)
                                 eventCompletions.RemoveAt(0)
-                                foo.Dispose()
+                                pending.Dispose()
                             Loop
                             _finished = True
                             _wtLock.Unlock()
-                            foo = Nothing
+                            pending = Nothing
                         End If
 
                         ' The next wait is the smallest delay any event asked for in this pass. If
@@ -212,12 +212,12 @@ Public Class EventWorker
         Try
             If Not _parentsForDisposal Is Nothing Then
                 Do While _parentsForDisposal.Count > 0
-                    Dim nex As Object = _parentsForDisposal(0)
+                    Dim owner As Object = _parentsForDisposal(0)
                     _parentsForDisposal.RemoveAt(0)
                     ' This is a late-bound call, so each owner must expose Dispose. An exception
                     ' here ends the loop, and later owners in the list are not disposed.
-                    nex.Dispose()
-                    nex = Nothing
+                    owner.Dispose()
+                    owner = Nothing
                 Loop
                 _parentsForDisposal = Nothing
             End If
