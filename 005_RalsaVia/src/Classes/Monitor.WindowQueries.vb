@@ -17,14 +17,14 @@ Partial Public Class Monitor
 
     Try
       Dim TempMem As MemoryAllocation
-      Dim id2 As Integer = -1
-      Dim id3 As Integer = GetWindowThreadProcessId(h, id2)
+      Dim pid As Integer = -1
+      Dim tid As Integer = GetWindowThreadProcessId(h, pid)
       ' One remote allocation per process ID is created on first use and reused for every later
       ' call and item in that process.
-      If Not Memory.ContainsKey(id2) Then
-        Memory.Add(id2, New MemoryAllocation(id2, Marshal.SizeOf(GetType(LISTITEM)) + 1024 + Marshal.SizeOf(GetType(RECT))))
+      If Not Memory.ContainsKey(pid) Then
+        Memory.Add(pid, New MemoryAllocation(pid, Marshal.SizeOf(GetType(LISTITEM)) + 1024 + Marshal.SizeOf(GetType(RECT))))
       End If
-      TempMem = Memory.Item(id2)
+      TempMem = Memory.Item(pid)
       If TempMem.OK Then
         Dim count As Integer = SendMessage(h, LVM_GETITEMCOUNT, 0, 0)
         Dim i As Integer
@@ -75,31 +75,31 @@ Partial Public Class Monitor
       Dim count As Integer = SendMessage(h, TVM_GETCOUNT, 0, 0)
       If count > 0 Then
         Dim TempMem As MemoryAllocation
-        Dim id As Integer = -1
-        Dim id2 As Integer = GetWindowThreadProcessId(h, id)
-        If Not Memory.ContainsKey(id) Then
-          Memory.Add(id, New MemoryAllocation(id, Marshal.SizeOf(GetType(LVITEM)) + 1024 + Marshal.SizeOf(GetType(RECT))))
+        Dim pid As Integer = -1
+        Dim hItem As Integer = GetWindowThreadProcessId(h, pid)
+        If Not Memory.ContainsKey(pid) Then
+          Memory.Add(pid, New MemoryAllocation(pid, Marshal.SizeOf(GetType(LVITEM)) + 1024 + Marshal.SizeOf(GetType(RECT))))
         End If
-        TempMem = Memory(id)
+        TempMem = Memory(pid)
         If TempMem.OK Then
           ' Each step passes the handle from the previous step, and the walk ends when the control
           ' returns 0.
-          id2 = SendMessage(h, TVM_GETNEXTITEM, 5, 0)
+          hItem = SendMessage(h, TVM_GETNEXTITEM, 5, 0)
           Dim item As TREEITEM
-          While id2 <> 0
+          While hItem <> 0
             If TempMem.Erase Then
-              item = GetTreeItemFromHWND(h, TempMem, id2)
+              item = GetTreeItemFromHWND(h, TempMem, hItem)
               ' The first item whose bounds contain the point is returned. Otherwise the default
               ' TREEITEM is returned.
               If item.Bounds.Contains(p) Then
                 rv = item
                 Exit While
               Else
-                id2 = SendMessage(h, TVM_GETNEXTITEM, 6, id2)
+                hItem = SendMessage(h, TVM_GETNEXTITEM, 6, hItem)
               End If
             Else
               ' An item that cannot be read is passed over, as in the list and tab lookups.
-              id2 = SendMessage(h, TVM_GETNEXTITEM, 6, id2)
+              hItem = SendMessage(h, TVM_GETNEXTITEM, 6, hItem)
             End If
           End While
         End If
@@ -114,26 +114,26 @@ Partial Public Class Monitor
 
     Try
       Dim TempMem As MemoryAllocation
-      Dim id2 As Integer = -1
-      Dim id3 As Integer = GetWindowThreadProcessId(h, id2)
-      If Not Memory.ContainsKey(id2) Then
-        Memory.Add(id2, New MemoryAllocation(id2, Marshal.SizeOf(GetType(LVITEM)) + 1024 + Marshal.SizeOf(GetType(RECT))))
+      Dim pid As Integer = -1
+      Dim hItem As Integer = GetWindowThreadProcessId(h, pid)
+      If Not Memory.ContainsKey(pid) Then
+        Memory.Add(pid, New MemoryAllocation(pid, Marshal.SizeOf(GetType(LVITEM)) + 1024 + Marshal.SizeOf(GetType(RECT))))
       End If
-      TempMem = Memory.Item(id2)
+      TempMem = Memory.Item(pid)
       If TempMem.OK Then
-        id3 = SendMessage(h, TVM_GETNEXTITEM, 5, 0)
+        hItem = SendMessage(h, TVM_GETNEXTITEM, 5, 0)
         Dim item As TREEITEM
-        While id3 <> 0
+        While hItem <> 0
           If TempMem.Erase Then
-            item = GetTreeItemFromHWND(h, TempMem, id3)
+            item = GetTreeItemFromHWND(h, TempMem, hItem)
             If item.Text = id Then
               rv = item
               Exit While
             Else
-              id3 = SendMessage(h, TVM_GETNEXTITEM, 6, id3)
+              hItem = SendMessage(h, TVM_GETNEXTITEM, 6, hItem)
             End If
           Else
-            id3 = SendMessage(h, TVM_GETNEXTITEM, 6, id3)
+            hItem = SendMessage(h, TVM_GETNEXTITEM, 6, hItem)
           End If
         End While
       End If
@@ -151,12 +151,12 @@ Partial Public Class Monitor
       Dim count As Integer = SendMessage(h, TCM_GETITEMCOUNT, 0, 0)
       If count > 0 Then
         Dim TempMem As MemoryAllocation
-        Dim id As Integer = -1
-        Dim id2 As Integer = GetWindowThreadProcessId(h, id)
-        If Not Memory.ContainsKey(id) Then
-          Memory.Add(id, New MemoryAllocation(id, Marshal.SizeOf(GetType(LVITEM)) + 1024 + Marshal.SizeOf(GetType(RECT))))
+        Dim pid As Integer = -1
+        Dim tid As Integer = GetWindowThreadProcessId(h, pid)
+        If Not Memory.ContainsKey(pid) Then
+          Memory.Add(pid, New MemoryAllocation(pid, Marshal.SizeOf(GetType(LVITEM)) + 1024 + Marshal.SizeOf(GetType(RECT))))
         End If
-        TempMem = Memory(id)
+        TempMem = Memory(pid)
         If TempMem.OK Then
           Dim i As Integer
           Dim item As TABITEM
@@ -183,12 +183,12 @@ Partial Public Class Monitor
 
     Try
       Dim TempMem As MemoryAllocation
-      Dim id2 As Integer = -1
-      Dim id3 As Integer = GetWindowThreadProcessId(h, id2)
-      If Not Memory.ContainsKey(id2) Then
-        Memory.Add(id2, New MemoryAllocation(id2, Marshal.SizeOf(GetType(LVITEM)) + 1024 + Marshal.SizeOf(GetType(RECT))))
+      Dim pid As Integer = -1
+      Dim tid As Integer = GetWindowThreadProcessId(h, pid)
+      If Not Memory.ContainsKey(pid) Then
+        Memory.Add(pid, New MemoryAllocation(pid, Marshal.SizeOf(GetType(LVITEM)) + 1024 + Marshal.SizeOf(GetType(RECT))))
       End If
-      TempMem = Memory.Item(id2)
+      TempMem = Memory.Item(pid)
       If TempMem.OK Then
         Dim count As Integer = SendMessage(h, TCM_GETITEMCOUNT, 0, 0)
         Dim i As Integer
@@ -229,10 +229,10 @@ Partial Public Class Monitor
       ' CBEM_GETITEMA runs inside the target process, so the item structure and its text pointer
       ' must both address that process's memory, never this one's.
       success = SendMessage(h, CBEM_GETITEMA, 0, address) 'send the message to the process which then writes the contents back into memory
-      Dim u1 As Integer = CInt(Marshal.AllocHGlobal(1024))
-      success = ReadProcessMemory(m.PH, address + Marshal.SizeOf(GetType(CBITEM)), u1, 1024, 0) 'read the item's text from memory
-      rv.Text = Marshal.PtrToStringAnsi(CType(u1, IntPtr))
-      Marshal.FreeHGlobal(CType(u1, IntPtr))
+      Dim buffer As Integer = CInt(Marshal.AllocHGlobal(1024))
+      success = ReadProcessMemory(m.PH, address + Marshal.SizeOf(GetType(CBITEM)), buffer, 1024, 0) 'read the item's text from memory
+      rv.Text = Marshal.PtrToStringAnsi(CType(buffer, IntPtr))
+      Marshal.FreeHGlobal(CType(buffer, IntPtr))
       ' When the extended-combo query yields no text, the plain combo box text is asked for by
       ' index. The StringBuilder is sized to the reported length.
       If rv.Text = "" Then 'this is a workaround for item text being null for some weird reason.
@@ -319,10 +319,10 @@ Partial Public Class Monitor
   End Function
   Private Function GetText2(ByVal Hwnd As Integer) As String
     ' The fixed 200-byte buffer is read as ANSI, so longer text is cut short.
-    Dim u1 As IntPtr = Marshal.AllocHGlobal(200)
-    SendMessage(Hwnd, WM_GETTEXT, 200, CInt(u1))
-    Dim strres As String = Marshal.PtrToStringAnsi(u1)
-    Marshal.FreeHGlobal(u1)
+    Dim buffer As IntPtr = Marshal.AllocHGlobal(200)
+    SendMessage(Hwnd, WM_GETTEXT, 200, CInt(buffer))
+    Dim strres As String = Marshal.PtrToStringAnsi(buffer)
+    Marshal.FreeHGlobal(buffer)
     Return strres.Trim
   End Function
 #End Region
