@@ -411,7 +411,7 @@ Partial Public Class Monitor
                 retval = a.Bounds
             End If
 
-            ' For a role-12 item in pdfplus.exe, the size is taken from the recorded bounds. The
+            ' For a MenuItem in pdfplus.exe, the size is taken from the recorded bounds. The
             ' position is shifted by the item's recorded offset from its parent. For example, with
             ' a.Bounds.X 300, recorded X 150 and parent X 100, the result's X becomes 350. Setting
             ' v to 0 makes the loop below return this rectangle as the match.
@@ -726,7 +726,7 @@ Partial Public Class Monitor
     End Function
 
     ''' <summary>
-    ''' True stops GetRectFromObject from jumping straight to the matching child of a role-9 pane.
+    ''' True stops GetRectFromObject from jumping straight to the matching child of a Window.
     ''' </summary>
     Private Function DontAutoCheckForRole(ByVal w As Integer, ByVal a As Integer) As Boolean
         Select Case w

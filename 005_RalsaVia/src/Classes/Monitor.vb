@@ -170,8 +170,8 @@ Partial Public Class Monitor
                 '**************************************************
                 'kludge for IEP bug
                 If ProccessName = "iexplore.exe" Then
-                    ' For iexplore.exe, an object with role 42 is replaced by its parent when the
-                    ' parent has role 30 and a trimmed name containing the child's trimmed name.
+                    ' For iexplore.exe, an object with role Text is replaced by its parent when the
+                    ' parent has role Link and a trimmed name containing the child's trimmed name.
                     ' Exceptions here are ignored, and the lookup goes on with whatever ao and acc
                     ' hold.
                     Try
@@ -281,7 +281,7 @@ Partial Public Class Monitor
                 InitializeSAP()
             End If
 
-            ' SAPInspect is skipped for controls whose role is 12.
+            ' SAPInspect is skipped for controls whose role is MenuItem.
             If SAPSessions.Count > 0 AndAlso wc.Role <> AccessibleRole.MenuItem Then
                 SAPInspect(p.X, p.Y, wc)
             End If
