@@ -851,7 +851,7 @@ Public Class WindowInformation
     ''' <summary>
     ''' Returns a boolean representing whether two window information equal each other or not.
     ''' </summary>
-    Public Function Equals(ByVal x As WindowInformation, Optional ByRef Similarity As Integer = 0, Optional ByVal IgnoreApplicationSpecific As Boolean = False, Optional ByVal ApplicationSpeicifcDepth As Integer = -1, Optional ByVal IgnoreControlName As Boolean = False, Optional ByVal IgnoreWindowIndex As Boolean = True) As Boolean
+    Public Function Equals(ByVal x As WindowInformation, Optional ByRef Similarity As Integer = 0, Optional ByVal IgnoreApplicationSpecific As Boolean = False, Optional ByVal ApplicationSpecificDepth As Integer = -1, Optional ByVal IgnoreControlName As Boolean = False, Optional ByVal IgnoreWindowIndex As Boolean = True) As Boolean
 
         ' Similarity counts how many stages passed before the match succeeded or failed. A full
         ' match in the normal path ends at 12, and a match in the WindowMode2 path ends at 2, so
