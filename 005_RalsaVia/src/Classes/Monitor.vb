@@ -79,12 +79,12 @@ Partial Public Class Monitor
             wc.ControlText = ControlWindowName
             wc.ControlWindowName = ControlWindowName
 
-            ' For chrome.exe, message 61 goes to the window under the point and to each ancestor
+            ' For chrome.exe, WM_GETOBJECT goes to the window under the point and to each ancestor
             ' until GetParent returns 0. This runs before any accessibility query below.
             If ProccessName = "chrome.exe" Then
                 Dim phwnd As Integer = hwnd
                 While phwnd <> 0
-                    SendMessage(phwnd, 61, 0, 1)
+                    SendMessage(phwnd, Enums.WindowsMessages.WM_GETOBJECT, 0, 1)
                     phwnd = GetParent(phwnd)
                 End While
             End If
@@ -170,16 +170,16 @@ Partial Public Class Monitor
                 '**************************************************
                 'kludge for IEP bug
                 If ProccessName = "iexplore.exe" Then
-                    ' For iexplore.exe, an object with role 42 is replaced by its parent when the
-                    ' parent has role 30 and a trimmed name containing the child's trimmed name.
+                    ' For iexplore.exe, an object with role Text is replaced by its parent when the
+                    ' parent has role Link and a trimmed name containing the child's trimmed name.
                     ' Exceptions here are ignored, and the lookup goes on with whatever ao and acc
                     ' hold.
                     Try
-                        If ao.Role = 42 Then
+                        If ao.Role = AccessibleRole.Text Then
                             Dim parentAo As New AccessibleObject(CType(acc.accParent, Accessibility.IAccessible), True, -1, False)
-                            If parentAo.Role = 30 AndAlso parentAo.Name.Trim.Contains(ao.Name.Trim) Then
+                            If parentAo.Role = AccessibleRole.Link AndAlso parentAo.Name.Trim.Contains(ao.Name.Trim) Then
                                 ao = parentAo
-                                acc = CType(parentAo, Accessibility.IAccessible)
+                                acc = parentAo
                             End If
                         End If
                     Catch ex As Exception
@@ -281,8 +281,8 @@ Partial Public Class Monitor
                 InitializeSAP()
             End If
 
-            ' SAPInspect is skipped for controls whose role is 12.
-            If SAPSessions.Count > 0 AndAlso wc.Role <> 12 Then
+            ' SAPInspect is skipped for controls whose role is MenuItem.
+            If SAPSessions.Count > 0 AndAlso wc.Role <> AccessibleRole.MenuItem Then
                 SAPInspect(p.X, p.Y, wc)
             End If
 
@@ -510,12 +510,12 @@ Partial Public Class Monitor
 
                     ' The same builder is reused, so GetClassName overwrites the window text read
                     ' just before.
-                    Dim sb As New System.Text.StringBuilder(CBEM_GETITEMA)
+                    Dim sb As New System.Text.StringBuilder(1028)
 
-                    GetWindowText(hwnd, sb, CBEM_GETITEMA)
+                    GetWindowText(hwnd, sb, 1028)
                     wi.ControlText = sb.ToString.Trim
 
-                    GetClassName(hwnd, sb, CBEM_GETITEMA)
+                    GetClassName(hwnd, sb, 1028)
                     wi.ControlWindowName = sb.ToString.Trim
 
                     If Tree Is Nothing Then
@@ -539,12 +539,12 @@ Partial Public Class Monitor
                     ' that lookup fails, sb stays empty.
                     Try
 
-                        sb = New System.Text.StringBuilder(CBEM_GETITEMA)
+                        sb = New System.Text.StringBuilder(1028)
 
                         hwnd = 0
 
                         WindowFromAccessibleObject(a, hwnd)
-                        GetClassName(hwnd, sb, CBEM_GETITEMA)
+                        GetClassName(hwnd, sb, 1028)
 
                     Catch ex As Exception
 
@@ -604,12 +604,12 @@ Partial Public Class Monitor
 
                     wi.Bounds = ao.Bounds
 
-                    Dim sb As New System.Text.StringBuilder(CBEM_GETITEMA)
+                    Dim sb As New System.Text.StringBuilder(1028)
 
-                    GetWindowText(hwnd, sb, CBEM_GETITEMA)
+                    GetWindowText(hwnd, sb, 1028)
                     wi.ControlText = sb.ToString.Trim
 
-                    GetClassName(hwnd, sb, CBEM_GETITEMA)
+                    GetClassName(hwnd, sb, 1028)
                     wi.ControlWindowName = sb.ToString.Trim
 
                     If wc.Bounds <> wi.Bounds AndAlso wi.Role = AccessibleRole.Window Then
@@ -621,12 +621,12 @@ Partial Public Class Monitor
 
                     Try
 
-                        sb = New System.Text.StringBuilder(CBEM_GETITEMA)
+                        sb = New System.Text.StringBuilder(1028)
 
                         hwnd = 0
 
                         WindowFromAccessibleObject(a, hwnd)
-                        GetClassName(hwnd, sb, CBEM_GETITEMA)
+                        GetClassName(hwnd, sb, 1028)
 
                     Catch ex As Exception
 
@@ -675,7 +675,7 @@ Partial Public Class Monitor
 
                     Dim guid As New Guid("{618736E0-3C3D-11CF-810C-00AA00389B71}")
 
-                    AccessibleObjectFromWindow(hwnd, 0, guid, a)
+                    AccessibleObjectFromWindow(hwnd, Enums.Accessible.OBJID_WINDOW, guid, a)
 
                     Dim ao As AccessibleObject = New AccessibleObject(a, False, -1, False)
 
@@ -688,12 +688,12 @@ Partial Public Class Monitor
                     menuWindow.ControlWindowIndex = GetWindowIndex(hwnd)
                     menuWindow.Bounds = ao.Bounds
 
-                    Dim sb As New System.Text.StringBuilder(CBEM_GETITEMA)
+                    Dim sb As New System.Text.StringBuilder(1028)
 
-                    GetWindowText(hwnd, sb, CBEM_GETITEMA)
+                    GetWindowText(hwnd, sb, 1028)
                     menuWindow.ControlText = sb.ToString.Trim
 
-                    GetClassName(hwnd, sb, CBEM_GETITEMA)
+                    GetClassName(hwnd, sb, 1028)
                     menuWindow.ControlWindowName = sb.ToString.Trim
 
                     ' menuWindow is inserted between WI and its former parent, with Child links

@@ -33,18 +33,18 @@ Partial Public MustInherit Class frmBase
         ' This is a capacity hint: one slot per toolbar and child, plus the form itself and the
         ' menu.
         Dim h As Integer = BeginDeferWindowPos(Toolbars.Count + Children.Count + 2)
-        h = DeferWindowPos(h, Handle.ToInt32, 0, Rect.X, Rect.Y, Rect.Width, Rect.Height, &H214)
+        h = DeferWindowPos(h, Handle.ToInt32, 0, Rect.X, Rect.Y, Rect.Width, Rect.Height, SWP_NOOWNERZORDER Or SWP_NOACTIVATE Or SWP_NOZORDER)
         For Each c As frmChildBase In Children
             ' Children fill the rectangle inset by Padding. For example, a 400x300 rect with
             ' Padding 7 on every side gives a child at X+7, Y+7, sized 386x286.
-            h = DeferWindowPos(h, c.Handle.ToInt32, 0, Rect.X + Padding.Left, Rect.Y + Padding.Top, Rect.Width - Padding.Left - Padding.Right, Rect.Height - Padding.Top - Padding.Bottom, &H214)
+            h = DeferWindowPos(h, c.Handle.ToInt32, 0, Rect.X + Padding.Left, Rect.Y + Padding.Top, Rect.Width - Padding.Left - Padding.Right, Rect.Height - Padding.Top - Padding.Bottom, SWP_NOOWNERZORDER Or SWP_NOACTIVATE Or SWP_NOZORDER)
         Next
         Dim r As Rectangle
         For Each tb As Toolbar In Toolbars
             r = Toolbars.GetBounds(tb, Rect)
-            h = DeferWindowPos(h, tb.Handle, 0, r.X, r.Y, r.Width, r.Height, &H214)
+            h = DeferWindowPos(h, tb.Handle, 0, r.X, r.Y, r.Width, r.Height, SWP_NOOWNERZORDER Or SWP_NOACTIVATE Or SWP_NOZORDER)
         Next
-        h = DeferWindowPos(h, Menu.Handle.ToInt32, 0, Rect.X, Rect.Y, Menu.Bounds.Width, Menu.Bounds.Height, &H214)
+        h = DeferWindowPos(h, Menu.Handle.ToInt32, 0, Rect.X, Rect.Y, Menu.Bounds.Width, Menu.Bounds.Height, SWP_NOOWNERZORDER Or SWP_NOACTIVATE Or SWP_NOZORDER)
         ' All queued moves are applied in one step, so the frame, children, toolbars and menu do
         ' not drift apart while dragging. Where nothing takes the queued moves (the win32
         ' stand-in), each window is moved on its own to the same place.
@@ -109,18 +109,18 @@ Partial Public MustInherit Class frmBase
         G.DrawImageUnscaled(My.Resources.ds_tr, New Point(Width - 16, 33))
         Dim TB As New TextureBrush(My.Resources.ds_r)
         ' The brush is shifted so the texture tiles line up with the strip's left edge.
-        TB.TranslateTransform(Width - HTTOPRIGHT, 0)
+        TB.TranslateTransform(Width - 14, 0)
         ' The right strip runs from below the top-right corner piece down to 19 px above the
         ' bottom, where ds_br is drawn.
-        G.FillRectangle(TB, New Rectangle(Width - HTTOPRIGHT, My.Resources.ds_tr.Height + 33, HTTOPRIGHT, Height - (My.Resources.ds_tr.Height + 33 + 19)))
+        G.FillRectangle(TB, New Rectangle(Width - 14, My.Resources.ds_tr.Height + 33, 14, Height - (My.Resources.ds_tr.Height + 33 + 19)))
         TB.Dispose()
 
         Dim Image As Bitmap = My.Resources.ds_r
         ' Rotating the vertical strip turns it into a tile for the bottom edge.
         Image.RotateFlip(RotateFlipType.Rotate90FlipNone)
         TB = New TextureBrush(Image)
-        TB.TranslateTransform(0, Height - HTTOPRIGHT)
-        G.FillRectangle(TB, New Rectangle(20, Height - HTTOPRIGHT, Width - 39, HTTOPRIGHT))
+        TB.TranslateTransform(0, Height - 14)
+        G.FillRectangle(TB, New Rectangle(20, Height - 14, Width - 39, 14))
         TB.Dispose()
         Image.Dispose()
 
@@ -153,9 +153,6 @@ Partial Public MustInherit Class frmBase
         ElseIf _TopChild IsNot Nothing Then
             G.FillRectangle(New SolidBrush(BackColour1), New Rectangle(7, _TopChild.Bounds.Top - Bounds.Top, _TopChild.Bounds.Width, _TopChild.Bounds.Height))
         End If
-        Dim IA As New Imaging.ImageAttributes
-        Dim CM As New Imaging.ColorMatrix
-        IA.Dispose()
         G.TextRenderingHint = Drawing.Text.TextRenderingHint.SystemDefault
         G.Dispose()
         Return Bmp
@@ -372,7 +369,7 @@ Partial Public MustInherit Class frmBase
     Public Sub UnRegisterDocking()
         Dim abd As New APPBARDATA
         ' SHAppBarMessage requires cbSize to equal the structure size.
-        abd.cbSize = CType(System.Runtime.InteropServices.Marshal.SizeOf(abd), Integer)
+        abd.cbSize = System.Runtime.InteropServices.Marshal.SizeOf(abd)
         abd.hwnd = Handle.ToInt32
         ' Removing the appbar releases the screen edge it reserved. DoEvents then processes the
         ' messages this produces.

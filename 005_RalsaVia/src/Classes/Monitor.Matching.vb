@@ -15,7 +15,6 @@ Namespace Classes
 
     Partial Public Class Monitor
 
-        Const VK_MENU As Integer = &H12
         Const WS_VISIBLE As Integer = &H10000000
         Const CBEM_GETITEMA As Integer = (&H400 + 4)
 
@@ -119,9 +118,8 @@ Namespace Classes
             Dim s As String = ""
             Dim s2 As String = ""
 
-            ' The buffer size comes from CBEM_GETITEMA, &H400 + 4 = 1028 characters, and the same
-            ' buffer is reused for the window text and the class name.
-            Dim sb As New StringBuilder(CBEM_GETITEMA)
+            ' The same 1028-character buffer is reused for the window text and the class name.
+            Dim sb As New StringBuilder(1028)
 
             Dim we As Boolean
             Dim w2e As Boolean
@@ -130,11 +128,11 @@ Namespace Classes
 
                 a = New AccessibleObject(CType(c, Accessibility.IAccessible), w.ProccessName = "iexplore.exe", Child, False)
                 WindowFromAccessibleObject(CType(c, Accessibility.IAccessible), h)
-                GetWindowText(h, sb, CBEM_GETITEMA)
+                GetWindowText(h, sb, 1028)
                 s = sb.ToString.Trim
                 a.WindowText = s
 
-                GetClassName(h, sb, CBEM_GETITEMA)
+                GetClassName(h, sb, 1028)
                 GetWindowInfo(h, wi)
                 s2 = sb.ToString.Trim
                 a.ClassName = s2
@@ -200,7 +198,7 @@ Namespace Classes
             If Log IsNot Nothing AndAlso Log.On Then Log.Add(LogIndex & "  **** GetAForWI: we=" & we.ToString, 1)
 
             p1 = (TypeOf a.Role Is Integer AndAlso w2.Role = a.Role) OrElse
-                 ((w2.ControlWindowName = s2 AndAlso s2 <> "") AndAlso (w2.Role <> AccessibleRole.Window OrElse a.Role = VK_MENU OrElse a.Role = AccessibleRole.ComboBox))
+                 ((w2.ControlWindowName = s2 AndAlso s2 <> "") AndAlso (w2.Role <> AccessibleRole.Window OrElse a.Role = AccessibleRole.Dialog OrElse a.Role = AccessibleRole.ComboBox))
 
             If Log IsNot Nothing AndAlso Log.On Then Log.Add(LogIndex & "  **** GetAForWI: p1=" & p1.ToString, 1)
 
