@@ -58,7 +58,7 @@ Public Class AssessmentHistoryFile
     ''' and an existing one is replaced only when the incoming revision is strictly higher. An equal
     ''' or lower revision keeps the owner's copy.
     ''' </summary>
-    Private Sub Assessments_AssesmentAdded(ByVal sender As Object, ByVal a As Assessment) Handles _Assessments.AssessmentAdded
+    Private Sub Assessments_AssessmentAdded(ByVal sender As Object, ByVal a As Assessment) Handles _Assessments.AssessmentAdded
         If Owner Is Nothing Then
             _AssessmentCache.Add(a)
         Else
@@ -77,7 +77,7 @@ Public Class AssessmentHistoryFile
     ''' This resolves metadata to the full assessment from the same store the add handler used. It
     ''' yields Nothing when that store has no match.
     ''' </summary>
-    Private Sub Assessments_AssesmentAdded(ByVal sender As AssessmentMetadata, ByRef a As Assessment) Handles _Assessments.GetAssessment
+    Private Sub Assessments_GetAssessment(ByVal sender As AssessmentMetadata, ByRef a As Assessment) Handles _Assessments.GetAssessment
         If Owner Is Nothing Then
             a = _AssessmentCache.FromGuid(sender.ID)
         Else
