@@ -153,7 +153,7 @@ Public Class AssessmentHistoryFile
             If Filename.ToLower().EndsWith(".asp") Then
                 Dim httpRequest As HttpWebRequest = Nothing
                 Dim requestBytes As Byte() = Nothing
-                Dim responseFilename As String = ""
+                Dim responseText As String = ""
                 Dim responseStream As Stream
                 Dim defaultTimeout As Integer = 150000
                 Dim domainname As String = [Shared].WindowsUsername
@@ -173,8 +173,8 @@ Public Class AssessmentHistoryFile
                     ' limit.
                     httpRequest.Timeout = Integer.MaxValue
                     responseStream = httpRequest.GetResponse().GetResponseStream()
-                    responseFilename = New StreamReader(responseStream).ReadToEnd : responseStream.Close()
-                    If responseFilename.ToLower.Trim = "directory" Then
+                    responseText = New StreamReader(responseStream).ReadToEnd : responseStream.Close()
+                    If responseText.ToLower.Trim = "directory" Then
                         httpRequest = CType(WebRequest.Create(Filename), HttpWebRequest)
                         httpRequest.Method = "POST"
                         requestBytes = System.Text.Encoding.ASCII.GetBytes("Mode=" & "Get")
@@ -184,17 +184,17 @@ Public Class AssessmentHistoryFile
                         httpRequest.GetRequestStream().Write(requestBytes, 0, requestBytes.Length)
                         httpRequest.Timeout = Integer.MaxValue
                         responseStream = httpRequest.GetResponse().GetResponseStream()
-                        responseFilename = New StreamReader(responseStream).ReadToEnd : responseStream.Close()
+                        responseText = New StreamReader(responseStream).ReadToEnd : responseStream.Close()
 
                         Dim i As Integer = 0
-                        Dim cb As Exception = Nothing
+                        Dim lastException As Exception = Nothing
                         Try
                             Dim x As New XmlDocument
                             x.XmlResolver = Nothing
                             ' Every "&" is escaped so raw ampersands in names or URLs parse. The
                             ' values read back contain "&" as the server sent it.
-                            responseFilename = responseFilename.Replace("&", "&amp;")
-                            x.LoadXml(responseFilename)
+                            responseText = responseText.Replace("&", "&amp;")
+                            x.LoadXml(responseText)
                             Dim choices As New Dictionary(Of String, List(Of String))
                             For Each n As XmlNode In x.DocumentElement.ChildNodes
                                 ' A node missing url or name is counted and skipped without
@@ -300,13 +300,13 @@ Public Class AssessmentHistoryFile
                             End If
                         Catch ex As Exception
                             i += 1
-                            cb = ex
+                            lastException = ex
                         End Try
                         ' One message covers all problems. The count includes skipped nodes, but
                         ' only the last exception's text is shown.
                         If i > 0 Then
                             Dim m As String = ""
-                            If Not cb Is Nothing Then m = cb.Message & vbNewLine & vbNewLine
+                            If Not lastException Is Nothing Then m = lastException.Message & vbNewLine & vbNewLine
                             MessageBox.Show("Some errors were encountered while opening the results file." & vbNewLine & vbNewLine & m & "Please contact RalsaVia Support (support@ralsavia.example) for further assistance.", "", MessageBoxButtons.OK, MessageBoxIcon.Error)
                         End If
                         ' Directory mode ends here, so neither _Log nor the single-file read below
@@ -426,13 +426,13 @@ Public Class AssessmentHistoryFile
                     Dim n As XmlNode = d.DocumentElement.SelectSingleNode("Assessments")
                     Dim n2 As XmlNode = d.DocumentElement.SelectSingleNode("History")
                     Dim c As Integer = 0
-                    Dim aa As Integer = 0
-                    Dim ha As Integer = 0
+                    Dim assessmentCount As Integer = 0
+                    Dim historyCount As Integer = 0
                     For Each o As Object In _LoadedFrom(key)
                         If TypeOf o Is AssessmentMetadata Then
                             If Assessments.Contains(CType(o, AssessmentMetadata)) Then
                                 c += 1
-                                aa += 1
+                                assessmentCount += 1
                                 Dim a As AssessmentMetadata = o
                                 ' Each write-back lowers the in-memory metadata revision by one
                                 ' before serialising. This persists across saves and affects the
@@ -444,7 +444,7 @@ Public Class AssessmentHistoryFile
                         ElseIf TypeOf o Is Assessment.History Then
                             If History.Contains(o) Then
                                 c += 1
-                                ha += 1
+                                historyCount += 1
                                 n2.InnerXml &= CType(o, Assessment.History).ToXML
                             End If
                         End If
@@ -452,7 +452,7 @@ Public Class AssessmentHistoryFile
                     Try
                         ' The entry takes the history count first, then the assessment count. A
                         ' failure here is ignored so the data still uploads without the log.
-                        _LoadedFromLog(key).Add(New Assessment.HistoryLogEntry(ha, aa))
+                        _LoadedFromLog(key).Add(New Assessment.HistoryLogEntry(historyCount, assessmentCount))
                         d.DocumentElement.InnerXml &= _LoadedFromLog(key).ToXML
                     Catch ex As Exception
 
@@ -460,7 +460,7 @@ Public Class AssessmentHistoryFile
 
                     System.GC.Collect()
                     ' A .tlc source with no assessments is not uploaded.
-                    If key.EndsWith(".tlc") AndAlso aa < 1 Then
+                    If key.EndsWith(".tlc") AndAlso assessmentCount < 1 Then
                         'skip!
                     Else
                         If Filename.ToLower().StartsWith("http") Then
@@ -573,8 +573,8 @@ Public Class AssessmentHistoryFile
             Try
                 Dim httpRequest As System.Net.HttpWebRequest = Nothing
                 Dim requestBytes As Byte() = Nothing
-                Dim responseFilename As String = ""
-                Dim defaultTimeout As Integer = 150000
+                Dim responseText As String = ""
+                Dim chunkSize As Integer = 150000
 
                 Dim multipart As Boolean = False
                 Dim nonce As String = System.Guid.NewGuid.ToString
@@ -590,21 +590,21 @@ Public Class AssessmentHistoryFile
                     httpRequest.GetRequestStream().Write(requestBytes, 0, requestBytes.Length)
                     httpRequest.Timeout = Integer.MaxValue
                     Dim responseStream As Stream = httpRequest.GetResponse().GetResponseStream()
-                    responseFilename = New StreamReader(responseStream).ReadToEnd : responseStream.Close()
-                    modeName = responseFilename.ToLower.Trim
+                    responseText = New StreamReader(responseStream).ReadToEnd : responseStream.Close()
+                    modeName = responseText.ToLower.Trim
                     Dim s = xml
                     ' The chunk size is 150000 characters, counted before URL encoding. For
                     ' example, 320000 characters go as parts starting at 0, 150000 and 300000, the
                     ' last holding 20000. The loop bound is inclusive, so a length that is an
                     ' exact multiple (or zero) also sends one empty final part.
-                    For i As Integer = 0 To s.Length Step defaultTimeout
+                    For i As Integer = 0 To s.Length Step chunkSize
                         httpRequest = CType(WebRequest.Create(Filename), HttpWebRequest)
                         httpRequest.Method = "POST"
                         Dim t = ""
-                        If i + defaultTimeout > s.Length Then
+                        If i + chunkSize > s.Length Then
                             t = s.Substring(i)
                         Else
-                            t = s.Substring(i, defaultTimeout)
+                            t = s.Substring(i, chunkSize)
                         End If
                         t = System.Web.HttpUtility.UrlEncode(t)
                         ' Every part carries the same "C" plus nonce tag, and the commit request
@@ -617,7 +617,7 @@ Public Class AssessmentHistoryFile
                         httpRequest.GetRequestStream().Write(requestBytes, 0, requestBytes.Length)
                         httpRequest.Timeout = Integer.MaxValue
                         responseStream = httpRequest.GetResponse().GetResponseStream()
-                        responseFilename = New StreamReader(responseStream).ReadToEnd : responseStream.Close()
+                        responseText = New StreamReader(responseStream).ReadToEnd : responseStream.Close()
                     Next
 
                     httpRequest = CType(WebRequest.Create(Filename), HttpWebRequest)
@@ -643,7 +643,7 @@ Public Class AssessmentHistoryFile
                     ' assemble a large update.
                     httpRequest.Timeout = 20000000
                     responseStream = httpRequest.GetResponse().GetResponseStream()
-                    responseFilename = New StreamReader(responseStream).ReadToEnd : responseStream.Close()
+                    responseText = New StreamReader(responseStream).ReadToEnd : responseStream.Close()
 
                 Else
                     httpRequest = CType(WebRequest.Create(Filename), HttpWebRequest)
@@ -655,7 +655,7 @@ Public Class AssessmentHistoryFile
                     httpRequest.GetRequestStream().Write(requestBytes, 0, requestBytes.Length)
                     httpRequest.Timeout = 20000000
                     Dim responseStream As Stream = httpRequest.GetResponse.GetResponseStream()
-                    responseFilename = New StreamReader(responseStream).ReadToEnd : responseStream.Close()
+                    responseText = New StreamReader(responseStream).ReadToEnd : responseStream.Close()
                 End If
             Catch ex As Exception
                 ' When an .xml target fails, the same content is retried against the .asp, .php
