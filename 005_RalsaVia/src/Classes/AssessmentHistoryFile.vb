@@ -155,10 +155,6 @@ Public Class AssessmentHistoryFile
                 Dim requestBytes As Byte() = Nothing
                 Dim responseText As String = ""
                 Dim responseStream As Stream
-                Dim defaultTimeout As Integer = 150000
-                Dim domainname As String = [Shared].WindowsUsername
-                Dim filename2 As String = Now.ToString.Replace("/", "-").Replace(":", ".")
-                Dim teacherNumber As Integer = 1
                 ' The Mode probe decides the layout. A "directory" reply means several server-side
                 ' result sets, and any other reply means one .xml beside the endpoint.
                 If Filename.ToLower().EndsWith("asp") Then
@@ -439,7 +435,7 @@ Public Class AssessmentHistoryFile
                                 ' revision comparison made when assessments are added to the
                                 ' owner.
                                 a.Revision -= 1
-                                n.InnerXml &= CType(o, AssessmentMetadata).ToAssessment.ToXML
+                                n.InnerXml &= a.ToAssessment.ToXML
                             End If
                         ElseIf TypeOf o Is Assessment.History Then
                             If History.Contains(o) Then
@@ -576,7 +572,6 @@ Public Class AssessmentHistoryFile
                 Dim responseText As String = ""
                 Dim chunkSize As Integer = 150000
 
-                Dim multipart As Boolean = False
                 Dim nonce As String = System.Guid.NewGuid.ToString
                 Dim modeName As String = "file"
 
@@ -592,19 +587,18 @@ Public Class AssessmentHistoryFile
                     Dim responseStream As Stream = httpRequest.GetResponse().GetResponseStream()
                     responseText = New StreamReader(responseStream).ReadToEnd : responseStream.Close()
                     modeName = responseText.ToLower.Trim
-                    Dim s = xml
                     ' The chunk size is 150000 characters, counted before URL encoding. For
                     ' example, 320000 characters go as parts starting at 0, 150000 and 300000, the
                     ' last holding 20000. The loop bound is inclusive, so a length that is an
                     ' exact multiple (or zero) also sends one empty final part.
-                    For i As Integer = 0 To s.Length Step chunkSize
+                    For i As Integer = 0 To xml.Length Step chunkSize
                         httpRequest = CType(WebRequest.Create(Filename), HttpWebRequest)
                         httpRequest.Method = "POST"
                         Dim t = ""
-                        If i + chunkSize > s.Length Then
-                            t = s.Substring(i)
+                        If i + chunkSize > xml.Length Then
+                            t = xml.Substring(i)
                         Else
-                            t = s.Substring(i, chunkSize)
+                            t = xml.Substring(i, chunkSize)
                         End If
                         t = System.Web.HttpUtility.UrlEncode(t)
                         ' Every part carries the same "C" plus nonce tag, and the commit request
