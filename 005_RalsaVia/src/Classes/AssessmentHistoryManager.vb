@@ -10,7 +10,6 @@ Public Class AssessmentHistoryManager
     ''' </summary>
     Public Sub Save(Optional ByVal UI As Boolean = True)
 
-        Dim e As Exception
 
         RaiseEvent SaveBegin()
 
@@ -30,11 +29,10 @@ Public Class AssessmentHistoryManager
 
         Catch ex As Exception
 
-            e = ex
 
             If UI Then
 
-                MessageBox.Show("Errors were encountered while attemping to save the results." & vbNewLine & vbNewLine & e.Message, "", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                MessageBox.Show("Errors were encountered while attemping to save the results." & vbNewLine & vbNewLine & ex.Message, "", MessageBoxButtons.OK, MessageBoxIcon.Error)
 
             End If
 
