@@ -178,7 +178,7 @@ Public Class AssessmentHistoryManager
 
     Private Sub File_LoadEnd()
 
-        Dim T As Boolean = True
+        Dim allLoaded As Boolean = True
 
         ' LoadEnd waits until every file reports Loaded, so it fires once after the last file
         ' finishes.
@@ -186,7 +186,7 @@ Public Class AssessmentHistoryManager
 
             If Not f.Loaded Then
 
-                T = False
+                allLoaded = False
 
                 Exit For
 
@@ -194,7 +194,7 @@ Public Class AssessmentHistoryManager
 
         Next
 
-        If T Then
+        If allLoaded Then
 
             _Loading = False
 
