@@ -1215,7 +1215,7 @@ Namespace Classes
     <Serializable()> Public Class InstructionCollection
         Inherits List(Of Instruction)
 
-        Private Function SortComnparison(ByVal x As Instruction, ByVal y As Instruction) As Integer
+        Private Function SortComparison(ByVal x As Instruction, ByVal y As Instruction) As Integer
             If x Is Nothing AndAlso y Is Nothing Then Return 0
             If x IsNot Nothing AndAlso y Is Nothing Then Return -1
             If x Is Nothing AndAlso y IsNot Nothing Then Return 1
@@ -1227,7 +1227,7 @@ Namespace Classes
             If Me.IndexOf(x) > IndexOf(y) Then Return 1 Else Return -1
         End Function
         Public Shadows Sub Sort()
-            MyBase.Sort(AddressOf SortComnparison)
+            MyBase.Sort(AddressOf SortComparison)
         End Sub
 
         Public Function FromPosition(ByVal p As Integer, ByVal IncludeGreaterThan As Boolean) As Instruction()
