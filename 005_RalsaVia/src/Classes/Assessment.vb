@@ -458,13 +458,11 @@ Namespace Classes
             Me.Type = Type
         End Sub
         Public Sub New(ByVal si As Runtime.Serialization.SerializationInfo, ByVal sc As Runtime.Serialization.StreamingContext)
-            Dim bAddedScore As Boolean = False
             Dim fv As Runtime.Serialization.SerializationEntry
             Dim obj As Runtime.Serialization.SerializationInfoEnumerator = si.GetEnumerator
             While obj.MoveNext
                 fv = obj.Current
                 Try
-                    If fv.Name = "_Score" Then bAddedScore = True
                     Me.GetType.GetField(fv.Name, Reflection.BindingFlags.GetField Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic).SetValue(Me, fv.Value)
                 Catch
 
@@ -674,11 +672,9 @@ Namespace Classes
             l.Location = New Point(Offset.X, y + 2)
             ReDim Preserve RVal(RVal.Length)
             RVal(RVal.Length - 1) = l
-            Dim s As String = ""
-            s = w.KeyDisplayString
             Dim t As New EditBox
             t.Font = New Font("Segoe UI", 12)
-            t.Text = s
+            t.Text = w.KeyDisplayString
             t.Multiline = True
             t.Width = 250
             t.Height = 29
@@ -882,9 +878,7 @@ Namespace Classes
             Return RVal
         End Function
         Private Sub txtKeyPress_Update(ByVal t As EditBox, ByVal k As KeyInformation)
-            Dim s As String = ""
-            s &= k.KeyDisplayString
-            t.Text = s
+            t.Text = k.KeyDisplayString
             t.Tag = k
         End Sub
         Private Sub txtKeyPress_KeyDown(ByVal sender As Object, ByVal k As KeyInformation)
@@ -982,7 +976,6 @@ Namespace Classes
             Friend Declare Function GetKeyboardLayout Lib "user32.dll" (ByVal dwLayout As Integer) As Integer
             Private Declare Function MapVirtualKey Lib "user32.dll" Alias "MapVirtualKeyA" (ByVal wCode As Integer, ByVal wMapType As Integer) As Integer
             Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, ByVal keyData As System.Windows.Forms.Keys) As Boolean
-                Dim sText As String = ""
 
                 '==========================================================================================================================================================
                 '== More detailed key information
@@ -1095,14 +1088,12 @@ Namespace Classes
             Me.Data = Data
         End Sub
         Public Sub New(ByVal si As Runtime.Serialization.SerializationInfo, ByVal sc As Runtime.Serialization.StreamingContext)
-            Dim bAddedScore As Boolean = False
             Dim fv As Runtime.Serialization.SerializationEntry
             Dim obj As Runtime.Serialization.SerializationInfoEnumerator = si.GetEnumerator
 
             While obj.MoveNext
                 fv = obj.Current
                 Try
-                    If fv.Name = "_Score" Then bAddedScore = True
                     Me.GetType.GetField(fv.Name, Reflection.BindingFlags.GetField Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic).SetValue(Me, fv.Value)
                 Catch
 
