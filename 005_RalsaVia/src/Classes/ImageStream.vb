@@ -624,23 +624,19 @@ Public Class ImageStreamFrame
         ret = BitConverter.GetBytes(Me.Rectangle.X)
         Array.Copy(ret, 0, b, 56, ret.Length)
         'Rectangle.X
-        Dim r As Rectangle = Me.Rectangle
-        ret = BitConverter.GetBytes(r.Y)
+        ret = BitConverter.GetBytes(Me.Rectangle.Y)
         Array.Copy(ret, 0, b, 60, ret.Length)
         'Rectangle.Y
-        r = Me.Rectangle
-        ret = BitConverter.GetBytes(r.Width)
+        ret = BitConverter.GetBytes(Me.Rectangle.Width)
         Array.Copy(ret, 0, b, 64, ret.Length)
         'Rectangle.Width
-        r = Me.Rectangle
-        ret = BitConverter.GetBytes(r.Height)
+        ret = BitConverter.GetBytes(Me.Rectangle.Height)
         Array.Copy(ret, 0, b, 68, ret.Length)
         'Rectangle.Height
         ret = BitConverter.GetBytes(Me.Cursor.X)
         Array.Copy(ret, 0, b, 72, ret.Length)
         'Point.X
-        Dim p As Point = Me.Cursor
-        ret = BitConverter.GetBytes(p.Y)
+        ret = BitConverter.GetBytes(Me.Cursor.Y)
         Array.Copy(ret, 0, b, 76, ret.Length)
         'Point.Y
         Array.Copy(data, 0, b, 80, data.Length)
