@@ -531,7 +531,7 @@ Public Class ImageStreamFrame
                         Dim g2 As Integer = bts2(lpos2 + 1)
                         Dim r2 As Integer = bts2(lpos2 + 2)
                         Dim a2 As Integer = bts2(lpos2 + 3)
-                        Dim pos3 As Object = r * bmd3.Stride + c * 4
+                        Dim pos3 As Integer = r * bmd3.Stride + c * 4
                         Dim b3 As Integer = bts3(pos3)
                         Dim g3 As Integer = bts3(pos3 + 1)
                         Dim r3 As Integer = bts3(pos3 + 2)
