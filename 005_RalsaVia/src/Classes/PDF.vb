@@ -329,7 +329,7 @@ Namespace Classes
 				End If
 
 				If m.Success Then
-					_ItemData = m.Value.ToString
+					_ItemData = m.Value
 					_Title = m.Groups("t").Value.Replace("\(", "(").Replace("\)", ")")
 					If _Title.StartsWith("\376\377") Then
 						r = New Regex("(?<!\\)\\")

@@ -193,7 +193,7 @@ Namespace Templates
             Dim s As New System.Text.StringBuilder()
             ' EncodeName escapes the spaces, commas and '=' of the assembly-qualified name, and
             ' GetControl reverses it with DecodeName.
-            s.Append("<" & c.GetType.Name.ToString() & " q=""" & XmlConvert.EncodeName(c.GetType.AssemblyQualifiedName) & """>")
+            s.Append("<" & c.GetType.Name & " q=""" & XmlConvert.EncodeName(c.GetType.AssemblyQualifiedName) & """>")
 
             'used to compare an objects property to a default object of the same type - the
             'point is, if the property is NOT different from a "default" object of the same type
@@ -278,7 +278,7 @@ Namespace Templates
                     End If
                 End If
             Next
-            s.Append("</" & c.GetType.Name.ToString() & ">")
+            s.Append("</" & c.GetType.Name & ">")
 
             Return s.ToString
         End Function

@@ -191,7 +191,7 @@ Namespace Templates
 
             If Properties Is Nothing Then Properties = FormTemplateControl.Properties
             Dim mXML As New System.Text.StringBuilder
-            mXML.Append("<" & c.GetType.Name.ToString & " q=""" & XmlConvert.EncodeName(c.GetType.AssemblyQualifiedName) & """>")
+            mXML.Append("<" & c.GetType.Name & " q=""" & XmlConvert.EncodeName(c.GetType.AssemblyQualifiedName) & """>")
 
             Dim NewC As Control = Nothing
             Try
@@ -255,7 +255,7 @@ Namespace Templates
 
                 End If
             Next
-            mXML.Append("</" & c.GetType.Name.ToString & ">")
+            mXML.Append("</" & c.GetType.Name & ">")
             Return mXML.ToString
         End Function
 
