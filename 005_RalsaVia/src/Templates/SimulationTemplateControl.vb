@@ -325,19 +325,19 @@ Namespace Templates
             Dim x As New XmlDocument
             ' With no resolver, DTDs and external entities in v are not fetched.
             x.XmlResolver = Nothing
-            Dim t As System.Windows.Forms.Control = Nothing
+            Dim c As System.Windows.Forms.Control = Nothing
             Try
                 If Not v = "" Then
                     x.LoadXml(v)
                 End If
                 If Not x.DocumentElement Is Nothing Then
-                    Dim tT As Type = Type.GetType(XmlConvert.DecodeName(x.DocumentElement.Attributes("q").Value))
-                    If tT Is Nothing OrElse Not GetType(System.Windows.Forms.Control).IsAssignableFrom(tT) Then
-                        Return t
+                    Dim controlType As Type = Type.GetType(XmlConvert.DecodeName(x.DocumentElement.Attributes("q").Value))
+                    If controlType Is Nothing OrElse Not GetType(System.Windows.Forms.Control).IsAssignableFrom(controlType) Then
+                        Return c
                     End If
                     ' This needs a public parameterless constructor. Without one, GetConstructor
                     ' returns Nothing and Invoke throws, so the method returns Nothing.
-                    t = tT.GetConstructor(Type.EmptyTypes).Invoke(Nothing)
+                    c = controlType.GetConstructor(Type.EmptyTypes).Invoke(Nothing)
 
                     For Each d As XmlNode In x.DocumentElement.ChildNodes()
                         Try
@@ -345,31 +345,31 @@ Namespace Templates
                             If pN.ToLower = "items" Then
                                 ' Items are appended, through a late-bound Add, to whatever the
                                 ' fresh control's collection already holds.
-                                Dim pIi As PropertyInfo = t.GetType.GetProperty(pN, System.Reflection.BindingFlags.Public Or System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.IgnoreCase)
-                                Dim v2 As Object = pIi.GetValue(t, Nothing)
+                                Dim itemsProperty As PropertyInfo = c.GetType.GetProperty(pN, System.Reflection.BindingFlags.Public Or System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.IgnoreCase)
+                                Dim items As Object = itemsProperty.GetValue(c, Nothing)
                                 For Each item As XmlNode In d.ChildNodes
 
                                     Try
-                                        Dim v3 As Object = Nothing
+                                        Dim itemValue As Object = Nothing
                                         If Not item.Attributes("s") Is Nothing Then
-                                            Dim vtO As Type = Type.GetType(XmlConvert.DecodeName(item.Attributes("s").Value))
+                                            Dim itemType As Type = Type.GetType(XmlConvert.DecodeName(item.Attributes("s").Value))
                                             ' The s attribute can only pick a type from
                                             ' SimpleSerialization or an enum; items naming any
                                             ' other type are skipped.
-                                            If vtO Is Nothing OrElse Not (SimpleSerialization.Contains(vtO.FullName) OrElse vtO.IsEnum) Then
+                                            If itemType Is Nothing OrElse Not (SimpleSerialization.Contains(itemType.FullName) OrElse itemType.IsEnum) Then
                                                 Continue For
                                             End If
-                                            If vtO.IsSubclassOf(GetType(System.Enum)) Then
-                                                v3 = [Enum].Parse(vtO, XmlConvert.DecodeName(item.InnerXml))
+                                            If itemType.IsSubclassOf(GetType(System.Enum)) Then
+                                                itemValue = [Enum].Parse(itemType, XmlConvert.DecodeName(item.InnerXml))
                                             Else
-                                                v3 = Convert.ChangeType(XmlConvert.DecodeName(item.InnerXml), vtO)
+                                                itemValue = Convert.ChangeType(XmlConvert.DecodeName(item.InnerXml), itemType)
                                             End If
                                         Else
-                                            v3 = Classes.[Shared].XMLDeserialize(item.InnerXml)
+                                            itemValue = Classes.[Shared].XMLDeserialize(item.InnerXml)
                                         End If
 
 
-                                        v2.GetType.InvokeMember("Add", Reflection.BindingFlags.InvokeMethod Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public, Nothing, v2, New Object() {v3})
+                                        items.GetType.InvokeMember("Add", Reflection.BindingFlags.InvokeMethod Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public, Nothing, items, New Object() {itemValue})
                                     Catch
 
                                     End Try
@@ -382,8 +382,8 @@ Namespace Templates
 
                             ' A name with no matching property leaves pI Nothing, so the next use
                             ' throws and the element is ignored.
-                            Dim pI As PropertyInfo = t.GetType.GetProperty(pN, System.Reflection.BindingFlags.Public Or System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.IgnoreCase)
-                            Dim v1 As Object = Nothing
+                            Dim pI As PropertyInfo = c.GetType.GetProperty(pN, System.Reflection.BindingFlags.Public Or System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.IgnoreCase)
+                            Dim propertyValue As Object = Nothing
 
                             If Not d.InnerXml = "Nothing" OrElse Not d.Attributes("s") Is Nothing Then
 
@@ -393,18 +393,18 @@ Namespace Templates
                                 If (SimpleSerialization.Contains(pI.PropertyType.FullName) OrElse pI.PropertyType.IsSubclassOf(GetType([Enum]))) OrElse Not d.Attributes("s") Is Nothing Then
                                     'this is a simple value
                                     If pI.PropertyType.IsSubclassOf(GetType([Enum])) Then
-                                        v1 = [Enum].Parse(pI.PropertyType, XmlConvert.DecodeName(d.InnerXml))
+                                        propertyValue = [Enum].Parse(pI.PropertyType, XmlConvert.DecodeName(d.InnerXml))
                                     Else
-                                        v1 = Convert.ChangeType(XmlConvert.DecodeName(d.InnerXml), pI.PropertyType)
+                                        propertyValue = Convert.ChangeType(XmlConvert.DecodeName(d.InnerXml), pI.PropertyType)
                                     End If
                                 Else
-                                    v1 = Classes.[Shared].XMLDeserialize(d.InnerXml)
+                                    propertyValue = Classes.[Shared].XMLDeserialize(d.InnerXml)
                                 End If
                             End If
 
 
                             ' This also runs when the text was Nothing, which clears the property.
-                            pI.SetValue(t, v1, Nothing)
+                            pI.SetValue(c, propertyValue, Nothing)
                         Catch
                         End Try
                     Next
@@ -417,7 +417,7 @@ Namespace Templates
                 GC.Collect()
             End Try
 
-            Return t
+            Return c
         End Function
 
         ''' <summary>

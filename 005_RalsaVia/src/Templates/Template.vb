@@ -294,7 +294,7 @@ Namespace Templates
                             Dim s As String = xN.Name
                             If s.ToLower = "items" Then
                                 Dim pi As PropertyInfo = c.GetType.GetProperty(s, BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.IgnoreCase)
-                                Dim NewValue2 As Object = pi.GetValue(c, Nothing)
+                                Dim items As Object = pi.GetValue(c, Nothing)
                                 For Each xN2 As XmlNode In xN.ChildNodes
                                     Try
                                         Dim Value As Object = Nothing
@@ -308,7 +308,7 @@ Namespace Templates
                                         Else
                                             Value = [Shared].XMLDeserialize(xN2.InnerXml)
                                         End If
-                                        NewValue2.GetType.InvokeMember("Add", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.InvokeMethod, Nothing, NewValue2, New Object() {Value})
+                                        items.GetType.InvokeMember("Add", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.InvokeMethod, Nothing, items, New Object() {Value})
                                     Catch
                                     End Try
                                 Next
