@@ -33,13 +33,13 @@ Public Class AssessmentMetadata
 
     End Function
 
-    Public Shared Function FromXML(ByVal XMl As String) As AssessmentMetadata
+    Public Shared Function FromXML(ByVal XML As String) As AssessmentMetadata
 
         Try
             ' ID must come before Revision within the same tag for the pattern to match, and
             ' matching ignores case.
             Dim r As New Regex("ID\=""(?'i'[^""]+)""[^>]*Revision\=""(?'r'[^""]+)""", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-            Dim m As Match = r.Match(XMl)
+            Dim m As Match = r.Match(XML)
 
             If m.Success Then
 

@@ -142,7 +142,7 @@ Namespace Templates
             Private _lblTitle As New Label
             Private _lblSubTitle As New Label
             Private _lblName As New Label
-            Private _lblURl As New Label
+            Private _lblUrl As New Label
             Private _NoLoop As Boolean = False
             Private _blnChanged As Boolean = False
 
@@ -260,11 +260,11 @@ Namespace Templates
                 _txtName.BringToFront()
                 AddHandler _txtName.TextChanged, AddressOf txt_TextChanged
 
-                _lblURl.Text = "URL"
-                _lblURl.Location = New Point(20, 100)
-                _lblURl.ForeColor = Color.FromArgb(100, 100, 100)
-                _lblURl.Font = New Font(FontPicker.FontName, 9)
-                _pnlControls.Controls.Add(_lblURl)
+                _lblUrl.Text = "URL"
+                _lblUrl.Location = New Point(20, 100)
+                _lblUrl.ForeColor = Color.FromArgb(100, 100, 100)
+                _lblUrl.Font = New Font(FontPicker.FontName, 9)
+                _pnlControls.Controls.Add(_lblUrl)
 
                 _txtUrl.Location = New Point(70, 97)
                 _txtUrl.Font = New Font(FontPicker.FontName, 10)

@@ -345,11 +345,11 @@ Namespace Templates
         End Function
 
         Public Function GetControlValue() As Object
-            Dim t As Boolean = False
+            Dim force As Boolean = False
             If Not GetControl(False) Is Nothing Then
-                t = GetControl(False).InvokeRequired()
+                force = GetControl(False).InvokeRequired()
             End If
-            Dim c As Control = GetControl(t)
+            Dim c As Control = GetControl(force)
             If TypeOf c Is TextBox OrElse TypeOf c Is Label Then Return c.Text
             If TypeOf c Is RadioButton Then Return CType(c, RadioButton).Checked.ToString
             If TypeOf c Is CheckBox Then Return CType(c, CheckBox).Checked
