@@ -146,8 +146,7 @@ Namespace Classes
 				ms.Seek(0, SeekOrigin.Begin)
 				Dim f As New BinaryFormatter
 				f.Binder = New XMLSerializerBinder
-				Dim Obj As Object = f.Deserialize(ms)
-				ret = Obj
+				ret = f.Deserialize(ms)
 			Catch ex As Exception
 				Throw ex
 			End Try
