@@ -1042,36 +1042,35 @@ Namespace Classes
         End Function
         Public Function MultiActionDisplayString(Optional ByVal blnPresentTense As Boolean = False) As String
             With Me
-                Dim blnPresentTenseVerbs As Boolean = blnPresentTense
                 Dim strStoreAction As String = "Clicked"
-                If blnPresentTenseVerbs Then strStoreAction = "Click"
+                If blnPresentTense Then strStoreAction = "Click"
                 If .Type = eType.DoubleClick Then
                     strStoreAction = "Double Clicked"
-                    If blnPresentTenseVerbs Then strStoreAction = "Double Click"
+                    If blnPresentTense Then strStoreAction = "Double Click"
                 ElseIf .Type = eType.RightClick Then
                     strStoreAction = "Right Clicked"
-                    If blnPresentTenseVerbs Then strStoreAction = "Right Click"
+                    If blnPresentTense Then strStoreAction = "Right Click"
                 ElseIf .Type = eType.RightDoubleClick Then
                     strStoreAction = "Right Double Clicked"
-                    If blnPresentTenseVerbs Then strStoreAction = "Right Double Click"
+                    If blnPresentTense Then strStoreAction = "Right Double Click"
                 ElseIf .Type = eType.KeyPress Then
                     strStoreAction = "Pressed"
-                    If blnPresentTenseVerbs Then strStoreAction = "Press"
+                    If blnPresentTense Then strStoreAction = "Press"
                 ElseIf .Type = eType.Type Then
                     strStoreAction = "Typed"
-                    If blnPresentTenseVerbs Then strStoreAction = "Type"
+                    If blnPresentTense Then strStoreAction = "Type"
                 ElseIf .Type = eType.Drag Then
                     strStoreAction = "Dragged"
-                    If blnPresentTenseVerbs Then strStoreAction = "Drag"
+                    If blnPresentTense Then strStoreAction = "Drag"
                 ElseIf .Type = eType.RightDrag Then
                     strStoreAction = "Right Dragged"
-                    If blnPresentTenseVerbs Then strStoreAction = "Right Drag"
+                    If blnPresentTense Then strStoreAction = "Right Drag"
                 ElseIf .Type = eType.Select Then
                     strStoreAction = "Selected from"
-                    If blnPresentTenseVerbs Then strStoreAction = "Select from"
+                    If blnPresentTense Then strStoreAction = "Select from"
                 ElseIf .Type = eType.RightSelect Then
                     strStoreAction = "Right Selected from"
-                    If blnPresentTenseVerbs Then strStoreAction = "Right Select from"
+                    If blnPresentTense Then strStoreAction = "Right Select from"
                 End If
                 Return strStoreAction
             End With

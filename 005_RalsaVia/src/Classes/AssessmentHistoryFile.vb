@@ -485,7 +485,6 @@ Public Class AssessmentHistoryFile
                     d = AssessmentHistoryFile.Create()
                     Dim n As XmlNode = d.DocumentElement.SelectSingleNode("Assessments")
                     Dim n2 As XmlNode = d.DocumentElement.SelectSingleNode("History")
-                    Dim i As Integer = 0
                     For Each a As AssessmentMetadata In Assessments
                         n.InnerXml &= a.ToAssessment.ToXML
                     Next
