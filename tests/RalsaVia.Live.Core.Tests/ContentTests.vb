@@ -104,7 +104,7 @@ Public Class ContentTests
         Using f As New Form
             f.Controls.AddRange(c)
             f.Show()
-            Dim m As Message = Message.Create(c(1).Handle, &H100, New IntPtr(66), IntPtr.Zero)
+            Dim m As Message = Message.Create(c(1).Handle, RalsaVia.Enums.WindowsMessages.WM_KEYDOWN, New IntPtr(66), IntPtr.Zero)
             GetType(Action.EditBox).GetMethod("ProcessCmdKey", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(c(1), New Object() {m, Keys.B Or Keys.Shift Or Keys.Alt})
             Assert.Equal("Shift+Alt+[B]", c(1).Text)
             a.SetEditControls(c)
