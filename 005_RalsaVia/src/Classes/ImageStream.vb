@@ -639,7 +639,7 @@ Public Class ImageStreamFrame
         ret = BitConverter.GetBytes(Me.Cursor.Y)
         Array.Copy(ret, 0, b, 76, ret.Length)
         'Point.Y
-        Array.Copy(data, 0, b, 80, data.Length)
+        Array.Copy(data, 0, b, HeaderSize, data.Length)
         data = New Byte(0) {}
         Return b
     End Function
@@ -674,7 +674,7 @@ Public Class ImageStreamFrame
             End If
             ' The image data is the stored length minus the 80-byte header.
             ReDim ret._Data(total - HeaderSize - 1)
-            Array.Copy(data, 80, ret._Data, 0, ret._Data.Length)
+            Array.Copy(data, HeaderSize, ret._Data, 0, ret._Data.Length)
         End If
         Return ret
     End Function
