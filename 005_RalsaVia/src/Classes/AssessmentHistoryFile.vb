@@ -139,7 +139,7 @@ Public Class AssessmentHistoryFile
         Try
             ' NUL and carriage-return characters are removed so a name read from a file or the
             ' clipboard still matches.
-            Dim Filename As String = o.ToString.Trim.Replace(Chr(0), "").Replace(Chr(13), "")
+            Dim Filename As String = o.ToString.Trim.Replace(vbNullChar, "").Replace(vbCr, "")
             Dim oFilename As String = Filename
             ' Fresh maps on every load mean SaveAs writes back only the sources of the latest
             ' load. A single-file load leaves them empty, so SaveAs takes the single-document
