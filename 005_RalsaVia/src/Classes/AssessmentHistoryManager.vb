@@ -131,7 +131,6 @@ Public Class AssessmentHistoryManager
         RemoveHandler f.LoadBegin, AddressOf File_LoadBegin
         RemoveHandler f.LoadEnd, AddressOf File_LoadEnd
 
-        Dim r As New List(Of Assessment)
 
         ' An assessment is dropped from the manager only when no file in Files still refers to its
         ' ID.

@@ -102,7 +102,6 @@ Namespace Classes
 					End While
 				End If
 
-				Dim id As String = ""
 				reg = New Regex("Outlines\/First (?'f'[0-9]+) 0 R/Last (?'l'[0-9]+) 0 R")
 				m = reg.Match(Text)
 				If m.Success Then
