@@ -1171,32 +1171,32 @@ Namespace Classes
             Return RVal
         End Function
         Public Function Compress(ByVal Data As String) As String
-            Dim _Data() As Byte = System.Text.Encoding.UTF8.GetBytes(Data)
+            Dim bytes() As Byte = System.Text.Encoding.UTF8.GetBytes(Data)
             Dim FullStream As New IO.MemoryStream
             Dim zipstream As New IO.Compression.GZipStream(FullStream, IO.Compression.CompressionMode.Compress)
-            zipstream.Write(_Data, 0, _Data.Length)
+            zipstream.Write(bytes, 0, bytes.Length)
             zipstream.Close()
-            _Data = FullStream.ToArray
-            Return Convert.ToBase64String(_Data)
+            bytes = FullStream.ToArray
+            Return Convert.ToBase64String(bytes)
         End Function
         Public Function Decompress(ByVal Data As String) As String
             Try
-                Dim _Data() As Byte = Convert.FromBase64String(Data)
+                Dim bytes() As Byte = Convert.FromBase64String(Data)
                 Dim CompressedStream As New IO.MemoryStream
-                CompressedStream.Write(_Data, 0, _Data.Length)
+                CompressedStream.Write(bytes, 0, bytes.Length)
                 CompressedStream.Seek(0, IO.SeekOrigin.Begin)
                 Dim DecompressedStream As New IO.MemoryStream
                 Dim _Size As Integer
                 Dim zipstream As New IO.Compression.GZipStream(CompressedStream, IO.Compression.CompressionMode.Decompress)
-                ReDim _Data(99999)
-                _Size = zipstream.Read(_Data, 0, _Data.Length)
+                ReDim bytes(99999)
+                _Size = zipstream.Read(bytes, 0, bytes.Length)
                 Do While _Size > 0
-                    DecompressedStream.Write(_Data, 0, _Size)
-                    _Size = zipstream.Read(_Data, 0, _Data.Length)
+                    DecompressedStream.Write(bytes, 0, _Size)
+                    _Size = zipstream.Read(bytes, 0, bytes.Length)
                 Loop
                 zipstream.Close()
-                _Data = DecompressedStream.ToArray
-                Return System.Text.Encoding.UTF8.GetString(_Data)
+                bytes = DecompressedStream.ToArray
+                Return System.Text.Encoding.UTF8.GetString(bytes)
             Catch ex As Exception
                 Return Data
             End Try
@@ -1342,32 +1342,32 @@ Namespace Classes
             End Property
             Public Property Compressed As Boolean = False
             Public Function Compress(ByVal Data As String) As String
-                Dim _Data() As Byte = System.Text.Encoding.UTF8.GetBytes(Data)
+                Dim bytes() As Byte = System.Text.Encoding.UTF8.GetBytes(Data)
                 Dim FullStream As New IO.MemoryStream
                 Dim zipstream As New IO.Compression.GZipStream(FullStream, IO.Compression.CompressionMode.Compress)
-                zipstream.Write(_Data, 0, _Data.Length)
+                zipstream.Write(bytes, 0, bytes.Length)
                 zipstream.Close()
-                _Data = FullStream.ToArray
-                Return Convert.ToBase64String(_Data)
+                bytes = FullStream.ToArray
+                Return Convert.ToBase64String(bytes)
             End Function
             Public Function Decompress(ByVal Data As String) As String
                 Try
-                    Dim _Data() As Byte = Convert.FromBase64String(Data)
+                    Dim bytes() As Byte = Convert.FromBase64String(Data)
                     Dim CompressedStream As New IO.MemoryStream
-                    CompressedStream.Write(_Data, 0, _Data.Length)
+                    CompressedStream.Write(bytes, 0, bytes.Length)
                     CompressedStream.Seek(0, IO.SeekOrigin.Begin)
                     Dim DecompressedStream As New IO.MemoryStream
                     Dim _Size As Integer
                     Dim zipstream As New IO.Compression.GZipStream(CompressedStream, IO.Compression.CompressionMode.Decompress)
-                    ReDim _Data(99999)
-                    _Size = zipstream.Read(_Data, 0, _Data.Length)
+                    ReDim bytes(99999)
+                    _Size = zipstream.Read(bytes, 0, bytes.Length)
                     Do While _Size > 0
-                        DecompressedStream.Write(_Data, 0, _Size)
-                        _Size = zipstream.Read(_Data, 0, _Data.Length)
+                        DecompressedStream.Write(bytes, 0, _Size)
+                        _Size = zipstream.Read(bytes, 0, bytes.Length)
                     Loop
                     zipstream.Close()
-                    _Data = DecompressedStream.ToArray
-                    Return System.Text.Encoding.UTF8.GetString(_Data)
+                    bytes = DecompressedStream.ToArray
+                    Return System.Text.Encoding.UTF8.GetString(bytes)
                 Catch ex As Exception
                     Return Data
                 End Try
