@@ -458,13 +458,11 @@ Namespace Classes
             Me.Type = Type
         End Sub
         Public Sub New(ByVal si As Runtime.Serialization.SerializationInfo, ByVal sc As Runtime.Serialization.StreamingContext)
-            Dim bAddedScore As Boolean = False
             Dim fv As Runtime.Serialization.SerializationEntry
             Dim obj As Runtime.Serialization.SerializationInfoEnumerator = si.GetEnumerator
             While obj.MoveNext
                 fv = obj.Current
                 Try
-                    If fv.Name = "_Score" Then bAddedScore = True
                     Me.GetType.GetField(fv.Name, Reflection.BindingFlags.GetField Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic).SetValue(Me, fv.Value)
                 Catch
 
@@ -674,11 +672,9 @@ Namespace Classes
             l.Location = New Point(Offset.X, y + 2)
             ReDim Preserve RVal(RVal.Length)
             RVal(RVal.Length - 1) = l
-            Dim s As String = ""
-            s = w.KeyDisplayString
             Dim t As New EditBox
             t.Font = New Font("Segoe UI", 12)
-            t.Text = s
+            t.Text = w.KeyDisplayString
             t.Multiline = True
             t.Width = 250
             t.Height = 29
@@ -882,9 +878,7 @@ Namespace Classes
             Return RVal
         End Function
         Private Sub txtKeyPress_Update(ByVal t As EditBox, ByVal k As KeyInformation)
-            Dim s As String = ""
-            s &= k.KeyDisplayString
-            t.Text = s
+            t.Text = k.KeyDisplayString
             t.Tag = k
         End Sub
         Private Sub txtKeyPress_KeyDown(ByVal sender As Object, ByVal k As KeyInformation)
@@ -982,7 +976,6 @@ Namespace Classes
             Friend Declare Function GetKeyboardLayout Lib "user32.dll" (ByVal dwLayout As Integer) As Integer
             Private Declare Function MapVirtualKey Lib "user32.dll" Alias "MapVirtualKeyA" (ByVal wCode As Integer, ByVal wMapType As Integer) As Integer
             Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, ByVal keyData As System.Windows.Forms.Keys) As Boolean
-                Dim sText As String = ""
 
                 '==========================================================================================================================================================
                 '== More detailed key information
@@ -1049,36 +1042,35 @@ Namespace Classes
         End Function
         Public Function MultiActionDisplayString(Optional ByVal blnPresentTense As Boolean = False) As String
             With Me
-                Dim blnPresentTenseVerbs As Boolean = blnPresentTense
                 Dim strStoreAction As String = "Clicked"
-                If blnPresentTenseVerbs Then strStoreAction = "Click"
+                If blnPresentTense Then strStoreAction = "Click"
                 If .Type = eType.DoubleClick Then
                     strStoreAction = "Double Clicked"
-                    If blnPresentTenseVerbs Then strStoreAction = "Double Click"
+                    If blnPresentTense Then strStoreAction = "Double Click"
                 ElseIf .Type = eType.RightClick Then
                     strStoreAction = "Right Clicked"
-                    If blnPresentTenseVerbs Then strStoreAction = "Right Click"
+                    If blnPresentTense Then strStoreAction = "Right Click"
                 ElseIf .Type = eType.RightDoubleClick Then
                     strStoreAction = "Right Double Clicked"
-                    If blnPresentTenseVerbs Then strStoreAction = "Right Double Click"
+                    If blnPresentTense Then strStoreAction = "Right Double Click"
                 ElseIf .Type = eType.KeyPress Then
                     strStoreAction = "Pressed"
-                    If blnPresentTenseVerbs Then strStoreAction = "Press"
+                    If blnPresentTense Then strStoreAction = "Press"
                 ElseIf .Type = eType.Type Then
                     strStoreAction = "Typed"
-                    If blnPresentTenseVerbs Then strStoreAction = "Type"
+                    If blnPresentTense Then strStoreAction = "Type"
                 ElseIf .Type = eType.Drag Then
                     strStoreAction = "Dragged"
-                    If blnPresentTenseVerbs Then strStoreAction = "Drag"
+                    If blnPresentTense Then strStoreAction = "Drag"
                 ElseIf .Type = eType.RightDrag Then
                     strStoreAction = "Right Dragged"
-                    If blnPresentTenseVerbs Then strStoreAction = "Right Drag"
+                    If blnPresentTense Then strStoreAction = "Right Drag"
                 ElseIf .Type = eType.Select Then
                     strStoreAction = "Selected from"
-                    If blnPresentTenseVerbs Then strStoreAction = "Select from"
+                    If blnPresentTense Then strStoreAction = "Select from"
                 ElseIf .Type = eType.RightSelect Then
                     strStoreAction = "Right Selected from"
-                    If blnPresentTenseVerbs Then strStoreAction = "Right Select from"
+                    If blnPresentTense Then strStoreAction = "Right Select from"
                 End If
                 Return strStoreAction
             End With
@@ -1095,14 +1087,12 @@ Namespace Classes
             Me.Data = Data
         End Sub
         Public Sub New(ByVal si As Runtime.Serialization.SerializationInfo, ByVal sc As Runtime.Serialization.StreamingContext)
-            Dim bAddedScore As Boolean = False
             Dim fv As Runtime.Serialization.SerializationEntry
             Dim obj As Runtime.Serialization.SerializationInfoEnumerator = si.GetEnumerator
 
             While obj.MoveNext
                 fv = obj.Current
                 Try
-                    If fv.Name = "_Score" Then bAddedScore = True
                     Me.GetType.GetField(fv.Name, Reflection.BindingFlags.GetField Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic).SetValue(Me, fv.Value)
                 Catch
 
@@ -1181,32 +1171,32 @@ Namespace Classes
             Return RVal
         End Function
         Public Function Compress(ByVal Data As String) As String
-            Dim _Data() As Byte = System.Text.Encoding.UTF8.GetBytes(Data)
+            Dim bytes() As Byte = System.Text.Encoding.UTF8.GetBytes(Data)
             Dim FullStream As New IO.MemoryStream
             Dim zipstream As New IO.Compression.GZipStream(FullStream, IO.Compression.CompressionMode.Compress)
-            zipstream.Write(_Data, 0, _Data.Length)
+            zipstream.Write(bytes, 0, bytes.Length)
             zipstream.Close()
-            _Data = FullStream.ToArray
-            Return Convert.ToBase64String(_Data)
+            bytes = FullStream.ToArray
+            Return Convert.ToBase64String(bytes)
         End Function
         Public Function Decompress(ByVal Data As String) As String
             Try
-                Dim _Data() As Byte = Convert.FromBase64String(Data)
+                Dim bytes() As Byte = Convert.FromBase64String(Data)
                 Dim CompressedStream As New IO.MemoryStream
-                CompressedStream.Write(_Data, 0, _Data.Length)
+                CompressedStream.Write(bytes, 0, bytes.Length)
                 CompressedStream.Seek(0, IO.SeekOrigin.Begin)
                 Dim DecompressedStream As New IO.MemoryStream
                 Dim _Size As Integer
                 Dim zipstream As New IO.Compression.GZipStream(CompressedStream, IO.Compression.CompressionMode.Decompress)
-                ReDim _Data(99999)
-                _Size = zipstream.Read(_Data, 0, _Data.Length)
+                ReDim bytes(99999)
+                _Size = zipstream.Read(bytes, 0, bytes.Length)
                 Do While _Size > 0
-                    DecompressedStream.Write(_Data, 0, _Size)
-                    _Size = zipstream.Read(_Data, 0, _Data.Length)
+                    DecompressedStream.Write(bytes, 0, _Size)
+                    _Size = zipstream.Read(bytes, 0, bytes.Length)
                 Loop
                 zipstream.Close()
-                _Data = DecompressedStream.ToArray
-                Return System.Text.Encoding.UTF8.GetString(_Data)
+                bytes = DecompressedStream.ToArray
+                Return System.Text.Encoding.UTF8.GetString(bytes)
             Catch ex As Exception
                 Return Data
             End Try
@@ -1215,7 +1205,7 @@ Namespace Classes
     <Serializable()> Public Class InstructionCollection
         Inherits List(Of Instruction)
 
-        Private Function SortComnparison(ByVal x As Instruction, ByVal y As Instruction) As Integer
+        Private Function SortComparison(ByVal x As Instruction, ByVal y As Instruction) As Integer
             If x Is Nothing AndAlso y Is Nothing Then Return 0
             If x IsNot Nothing AndAlso y Is Nothing Then Return -1
             If x Is Nothing AndAlso y IsNot Nothing Then Return 1
@@ -1227,7 +1217,7 @@ Namespace Classes
             If Me.IndexOf(x) > IndexOf(y) Then Return 1 Else Return -1
         End Function
         Public Shadows Sub Sort()
-            MyBase.Sort(AddressOf SortComnparison)
+            MyBase.Sort(AddressOf SortComparison)
         End Sub
 
         Public Function FromPosition(ByVal p As Integer, ByVal IncludeGreaterThan As Boolean) As Instruction()
@@ -1352,32 +1342,32 @@ Namespace Classes
             End Property
             Public Property Compressed As Boolean = False
             Public Function Compress(ByVal Data As String) As String
-                Dim _Data() As Byte = System.Text.Encoding.UTF8.GetBytes(Data)
+                Dim bytes() As Byte = System.Text.Encoding.UTF8.GetBytes(Data)
                 Dim FullStream As New IO.MemoryStream
                 Dim zipstream As New IO.Compression.GZipStream(FullStream, IO.Compression.CompressionMode.Compress)
-                zipstream.Write(_Data, 0, _Data.Length)
+                zipstream.Write(bytes, 0, bytes.Length)
                 zipstream.Close()
-                _Data = FullStream.ToArray
-                Return Convert.ToBase64String(_Data)
+                bytes = FullStream.ToArray
+                Return Convert.ToBase64String(bytes)
             End Function
             Public Function Decompress(ByVal Data As String) As String
                 Try
-                    Dim _Data() As Byte = Convert.FromBase64String(Data)
+                    Dim bytes() As Byte = Convert.FromBase64String(Data)
                     Dim CompressedStream As New IO.MemoryStream
-                    CompressedStream.Write(_Data, 0, _Data.Length)
+                    CompressedStream.Write(bytes, 0, bytes.Length)
                     CompressedStream.Seek(0, IO.SeekOrigin.Begin)
                     Dim DecompressedStream As New IO.MemoryStream
                     Dim _Size As Integer
                     Dim zipstream As New IO.Compression.GZipStream(CompressedStream, IO.Compression.CompressionMode.Decompress)
-                    ReDim _Data(99999)
-                    _Size = zipstream.Read(_Data, 0, _Data.Length)
+                    ReDim bytes(99999)
+                    _Size = zipstream.Read(bytes, 0, bytes.Length)
                     Do While _Size > 0
-                        DecompressedStream.Write(_Data, 0, _Size)
-                        _Size = zipstream.Read(_Data, 0, _Data.Length)
+                        DecompressedStream.Write(bytes, 0, _Size)
+                        _Size = zipstream.Read(bytes, 0, bytes.Length)
                     Loop
                     zipstream.Close()
-                    _Data = DecompressedStream.ToArray
-                    Return System.Text.Encoding.UTF8.GetString(_Data)
+                    bytes = DecompressedStream.ToArray
+                    Return System.Text.Encoding.UTF8.GetString(bytes)
                 Catch ex As Exception
                     Return Data
                 End Try

@@ -10,7 +10,6 @@ Public Class AssessmentHistoryManager
     ''' </summary>
     Public Sub Save(Optional ByVal UI As Boolean = True)
 
-        Dim e As Exception
 
         RaiseEvent SaveBegin()
 
@@ -30,11 +29,10 @@ Public Class AssessmentHistoryManager
 
         Catch ex As Exception
 
-            e = ex
 
             If UI Then
 
-                MessageBox.Show("Errors were encountered while attemping to save the results." & vbNewLine & vbNewLine & e.Message, "", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                MessageBox.Show("Errors were encountered while attemping to save the results." & vbNewLine & vbNewLine & ex.Message, "", MessageBoxButtons.OK, MessageBoxIcon.Error)
 
             End If
 
@@ -133,7 +131,6 @@ Public Class AssessmentHistoryManager
         RemoveHandler f.LoadBegin, AddressOf File_LoadBegin
         RemoveHandler f.LoadEnd, AddressOf File_LoadEnd
 
-        Dim r As New List(Of Assessment)
 
         ' An assessment is dropped from the manager only when no file in Files still refers to its
         ' ID.
@@ -180,7 +177,7 @@ Public Class AssessmentHistoryManager
 
     Private Sub File_LoadEnd()
 
-        Dim T As Boolean = True
+        Dim allLoaded As Boolean = True
 
         ' LoadEnd waits until every file reports Loaded, so it fires once after the last file
         ' finishes.
@@ -188,7 +185,7 @@ Public Class AssessmentHistoryManager
 
             If Not f.Loaded Then
 
-                T = False
+                allLoaded = False
 
                 Exit For
 
@@ -196,7 +193,7 @@ Public Class AssessmentHistoryManager
 
         Next
 
-        If T Then
+        If allLoaded Then
 
             _Loading = False
 

@@ -531,7 +531,7 @@ Public Class ImageStreamFrame
                         Dim g2 As Integer = bts2(lpos2 + 1)
                         Dim r2 As Integer = bts2(lpos2 + 2)
                         Dim a2 As Integer = bts2(lpos2 + 3)
-                        Dim pos3 As Object = r * bmd3.Stride + c * 4
+                        Dim pos3 As Integer = r * bmd3.Stride + c * 4
                         Dim b3 As Integer = bts3(pos3)
                         Dim g3 As Integer = bts3(pos3 + 1)
                         Dim r3 As Integer = bts3(pos3 + 2)
@@ -624,26 +624,22 @@ Public Class ImageStreamFrame
         ret = BitConverter.GetBytes(Me.Rectangle.X)
         Array.Copy(ret, 0, b, 56, ret.Length)
         'Rectangle.X
-        Dim r As Rectangle = Me.Rectangle
-        ret = BitConverter.GetBytes(r.Y)
+        ret = BitConverter.GetBytes(Me.Rectangle.Y)
         Array.Copy(ret, 0, b, 60, ret.Length)
         'Rectangle.Y
-        r = Me.Rectangle
-        ret = BitConverter.GetBytes(r.Width)
+        ret = BitConverter.GetBytes(Me.Rectangle.Width)
         Array.Copy(ret, 0, b, 64, ret.Length)
         'Rectangle.Width
-        r = Me.Rectangle
-        ret = BitConverter.GetBytes(r.Height)
+        ret = BitConverter.GetBytes(Me.Rectangle.Height)
         Array.Copy(ret, 0, b, 68, ret.Length)
         'Rectangle.Height
         ret = BitConverter.GetBytes(Me.Cursor.X)
         Array.Copy(ret, 0, b, 72, ret.Length)
         'Point.X
-        Dim p As Point = Me.Cursor
-        ret = BitConverter.GetBytes(p.Y)
+        ret = BitConverter.GetBytes(Me.Cursor.Y)
         Array.Copy(ret, 0, b, 76, ret.Length)
         'Point.Y
-        Array.Copy(data, 0, b, 80, data.Length)
+        Array.Copy(data, 0, b, HeaderSize, data.Length)
         data = New Byte(0) {}
         Return b
     End Function
@@ -678,7 +674,7 @@ Public Class ImageStreamFrame
             End If
             ' The image data is the stored length minus the 80-byte header.
             ReDim ret._Data(total - HeaderSize - 1)
-            Array.Copy(data, 80, ret._Data, 0, ret._Data.Length)
+            Array.Copy(data, HeaderSize, ret._Data, 0, ret._Data.Length)
         End If
         Return ret
     End Function

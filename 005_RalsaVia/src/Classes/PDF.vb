@@ -102,7 +102,6 @@ Namespace Classes
 					End While
 				End If
 
-				Dim id As String = ""
 				reg = New Regex("Outlines\/First (?'f'[0-9]+) 0 R/Last (?'l'[0-9]+) 0 R")
 				m = reg.Match(Text)
 				If m.Success Then
@@ -329,7 +328,7 @@ Namespace Classes
 				End If
 
 				If m.Success Then
-					_ItemData = m.Value.ToString
+					_ItemData = m.Value
 					_Title = m.Groups("t").Value.Replace("\(", "(").Replace("\)", ")")
 					If _Title.StartsWith("\376\377") Then
 						r = New Regex("(?<!\\)\\")

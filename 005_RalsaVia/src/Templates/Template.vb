@@ -191,7 +191,7 @@ Namespace Templates
 
             If Properties Is Nothing Then Properties = FormTemplateControl.Properties
             Dim mXML As New System.Text.StringBuilder
-            mXML.Append("<" & c.GetType.Name.ToString & " q=""" & XmlConvert.EncodeName(c.GetType.AssemblyQualifiedName) & """>")
+            mXML.Append("<" & c.GetType.Name & " q=""" & XmlConvert.EncodeName(c.GetType.AssemblyQualifiedName) & """>")
 
             Dim NewC As Control = Nothing
             Try
@@ -255,7 +255,7 @@ Namespace Templates
 
                 End If
             Next
-            mXML.Append("</" & c.GetType.Name.ToString & ">")
+            mXML.Append("</" & c.GetType.Name & ">")
             Return mXML.ToString
         End Function
 
@@ -294,7 +294,7 @@ Namespace Templates
                             Dim s As String = xN.Name
                             If s.ToLower = "items" Then
                                 Dim pi As PropertyInfo = c.GetType.GetProperty(s, BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.IgnoreCase)
-                                Dim NewValue2 As Object = pi.GetValue(c, Nothing)
+                                Dim items As Object = pi.GetValue(c, Nothing)
                                 For Each xN2 As XmlNode In xN.ChildNodes
                                     Try
                                         Dim Value As Object = Nothing
@@ -308,7 +308,7 @@ Namespace Templates
                                         Else
                                             Value = [Shared].XMLDeserialize(xN2.InnerXml)
                                         End If
-                                        NewValue2.GetType.InvokeMember("Add", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.InvokeMethod, Nothing, NewValue2, New Object() {Value})
+                                        items.GetType.InvokeMember("Add", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.InvokeMethod, Nothing, items, New Object() {Value})
                                     Catch
                                     End Try
                                 Next
@@ -345,11 +345,11 @@ Namespace Templates
         End Function
 
         Public Function GetControlValue() As Object
-            Dim t As Boolean = False
+            Dim force As Boolean = False
             If Not GetControl(False) Is Nothing Then
-                t = GetControl(False).InvokeRequired()
+                force = GetControl(False).InvokeRequired()
             End If
-            Dim c As Control = GetControl(t)
+            Dim c As Control = GetControl(force)
             If TypeOf c Is TextBox OrElse TypeOf c Is Label Then Return c.Text
             If TypeOf c Is RadioButton Then Return CType(c, RadioButton).Checked.ToString
             If TypeOf c Is CheckBox Then Return CType(c, CheckBox).Checked
