@@ -39,7 +39,7 @@ Public Class AssessmentManagerTests
     End Function
 
     <Fact>
-    Public Sub Job1_RunsFromInstructionToInstructionRecordsAndScoresIt()
+    Public Sub RunsFromInstructionToInstructionRecordsAndScoresIt()
         Dim m As New AssessmentManager(Content(True))
         Dim Shown As New List(Of Integer), Completed As Boolean = False
         AddHandler m.InstructionChanged, Sub(i) Shown.Add(m.Assessment.Instructions.IndexOf(i))
@@ -75,7 +75,7 @@ Public Class AssessmentManagerTests
     End Sub
 
     <Fact>
-    Public Sub Job7_TangInstructionHostsThePlayerUntilItsAssessmentFrame()
+    Public Sub TangInstructionHostsThePlayerUntilItsAssessmentFrame()
         Dim x As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString & ".xml")
         File.WriteAllText(x, "<lesson id=""L1"" name=""Lesson"" width=""300"" height=""200""><frame id=""F1"">One</frame></lesson>")
         Dim a As New Assessment

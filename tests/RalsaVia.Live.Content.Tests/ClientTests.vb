@@ -39,7 +39,7 @@ Public Class ClientTests
     End Sub
 
     <Fact>
-    Public Sub Job1_StartsWithoutArgumentsAndKeepsRunning()
+    Public Sub StartsWithoutArgumentsAndKeepsRunning()
         Dim Ended As Boolean
         Run(Player, "", 8, Ended)
         Assert.False(Ended)
@@ -47,7 +47,7 @@ Public Class ClientTests
     End Sub
 
     <Fact>
-    Public Sub Job2_RightClickShowsDropMenuAtBottomRight()
+    Public Sub RightClickShowsDropMenuAtBottomRight()
         Dim c As New Client()
         Assert.NotNull(c.Icon)
         Member(c, "NotifyIcon_MouseClick", c, New MouseEventArgs(MouseButtons.Right, 1, 0, 0, 0))
@@ -67,7 +67,7 @@ Public Class ClientTests
     End Sub
 
     <Fact>
-    Public Sub Job3_TrayMenuShowsHistoryAndExitEndsAfterCleanUp()
+    Public Sub TrayMenuShowsHistoryAndExitEndsAfterCleanUp()
         Dim c As New Client()
         Dim ShowHistory As ToolStripMenuItem = Client.cmsNotify.Items("tsmiShowHistory")
         Assert.False(Client.cmsNotify.Items("tsmiSetInstrucitonSize").Available)
@@ -86,7 +86,7 @@ Public Class ClientTests
     End Sub
 
     <Fact>
-    Public Sub Job4_CrashesAreLoggedBesideExeWithBackupAndAssembliesResolve()
+    Public Sub CrashesAreLoggedBesideExeWithBackupAndAssembliesResolve()
         Dim Dir = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
         Directory.CreateDirectory(Path.Combine(Dir, "ext"))
         For Each f In Directory.GetFiles(Path.GetDirectoryName(Tests))
@@ -119,7 +119,7 @@ Public Class ClientTests
     End Sub
 
     <Fact>
-    Public Sub Job5_ComStartRunsClientOnItsThreadWithTrayHiddenAndComClassRaisesPageEvents()
+    Public Sub ComStartRunsClientOnItsThreadWithTrayHiddenAndComClassRaisesPageEvents()
         Dim Before = Client.cmsNotify
         Dim c As Client = Nothing
         Try
@@ -154,7 +154,7 @@ Public Class ClientTests
     End Sub
 
     <Fact>
-    Public Sub Job6_OptionsReturnOkAndRendererAndButtonDraw()
+    Public Sub OptionsReturnOkAndRendererAndButtonDraw()
         Using f As New Forms.frmClientOptions
             Dim t As New Timer With {.Interval = 300}
             AddHandler t.Tick, Sub()

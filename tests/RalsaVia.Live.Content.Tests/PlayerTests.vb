@@ -48,7 +48,7 @@ Public Class PlayerTests
     End Function
 
     <Fact>
-    Public Sub Job1_PlaysInstructionsToTheEndAndRecordsTheRun()
+    Public Sub PlaysInstructionsToTheEndAndRecordsTheRun()
         Dim Dir = NewDir()
         Tlc(Dir, Text(0), Text(1, 1), Text(2))
         Dim Ended As Boolean
@@ -61,7 +61,7 @@ Public Class PlayerTests
     End Sub
 
     <Fact>
-    Public Sub Job2_BrokenContentWritesLaunchLogShowsTheMessageAndEnds()
+    Public Sub BrokenContentWritesLaunchLogShowsTheMessageAndEnds()
         Dim Dir = NewDir()
         Directory.CreateDirectory(Dir)
         File.WriteAllText(Path.Combine(Dir, "Content.tlc"), "Not content")
@@ -76,7 +76,7 @@ Public Class PlayerTests
     End Sub
 
     <Fact>
-    Public Sub Job3_HistoryArgumentShowsTheHistory()
+    Public Sub HistoryArgumentShowsTheHistory()
         Dim Dir = NewDir()
         Directory.CreateDirectory(Dir)
         Dim h As New Assessment.History(Guid.NewGuid)
@@ -93,7 +93,7 @@ Public Class PlayerTests
     ''' for its size (SetSize), then stops the preview.
     ''' </summary>
     <Fact>
-    Public Sub Job4_PreviewFromAuthoringToolExchangesMessagesThroughTheSharedFile()
+    Public Sub PreviewFromAuthoringToolExchangesMessagesThroughTheSharedFile()
         Dim Dir = NewDir()
         Tlc(Dir, Text(0), Text(1))
         Dim x = Path.Combine(Dir, "exchange")
@@ -123,7 +123,7 @@ Public Class PlayerTests
 
     ''' <summary>Started with quick exit, the toolbar's Close ends the preview without asking.</summary>
     <Fact>
-    Public Sub Job5_InProcessPreviewStartsAtTheInstructionAndTellsTheManagerOnExit()
+    Public Sub InProcessPreviewStartsAtTheInstructionAndTellsTheManagerOnExit()
         Dim Dir = NewDir()
         Tlc(Dir, Text(0), Text(1))
         Dim Ended As Boolean
@@ -138,7 +138,7 @@ Public Class PlayerTests
     ''' above the toolbar; then an HTML one at grid position 0 (top left).
     ''' </summary>
     <Fact>
-    Public Sub Job6_InstructionShowsAsCalloutOnTheGridOrAtItsControl()
+    Public Sub InstructionShowsAsCalloutOnTheGridOrAtItsControl()
         Dim Dir = NewDir()
         Dim i0 = Text(0), i1 = Text(0), i2 = Text(0)
         i0.InstructionOptions.Location = 8

@@ -71,7 +71,7 @@ Public Class TrackingTests
     End Function
 
     <Fact>
-    Public Sub Job1_AiccReadsLearnerThenPutsScoreStatusTimeAndExits()
+    Public Sub AiccReadsLearnerThenPutsScoreStatusTimeAndExits()
         Dim Server As New AiccLms.Server(FreePort())
         Dim Sid = Server.AddSession("[Core]" & vbLf & "Student_ID=s1" & vbLf & "Student_Name=Doe, Jo" & vbLf & "Lesson_Mode=Normal" & vbLf & "Credit=Credit" & vbLf & "[Student_Data]" & vbLf & "Mastery_Score=90" & vbLf)
         Server.Start()
@@ -93,7 +93,7 @@ Public Class TrackingTests
     ''' of the LMS page; each starts the player on it: a completed lesson, then a failed quiz.
     ''' </summary>
     <Fact>
-    Public Sub Job2_Scorm12FromThePlayersStartStoresEachLearnersStatusScoreAndTime()
+    Public Sub Scorm12FromThePlayersStartStoresEachLearnersStatusScoreAndTime()
         Dim Server As New AiccLms.Server(FreePort())
         Dim Lesson = Server.AddScormSession("1.2", Content(AssessmentTracking.eMode.Lesson), New Dictionary(Of String, String) From {{"cmi.core.student_name", "Doe, Jo"}, {"cmi.core.lesson_mode", "normal"}, {"cmi.core.credit", "credit"}})
         Dim Quiz = Server.AddScormSession("1.2", Content(AssessmentTracking.eMode.Quiz), New Dictionary(Of String, String) From {{"cmi.core.student_name", "Roe, Al"}, {"cmi.student_data.mastery_score", "90"}})
@@ -113,7 +113,7 @@ Public Class TrackingTests
 
     ''' <summary>Issue 16: SCORM 2004, the content in a pop-up window the LMS page opened.</summary>
     <Fact>
-    Public Sub Job3_Scorm2004FromThePlayersStartStoresCompletionSuccessScoreTimeAndTerminates()
+    Public Sub Scorm2004FromThePlayersStartStoresCompletionSuccessScoreTimeAndTerminates()
         Dim Server As New AiccLms.Server(FreePort())
         Dim Quiz = Server.AddScormSession("2004", Content(AssessmentTracking.eMode.Quiz), New Dictionary(Of String, String) From {{"cmi.learner_name", "Doe, Jo"}, {"cmi.mode", "normal"}, {"cmi.credit", "credit"}})
         Server.Start()
@@ -130,7 +130,7 @@ Public Class TrackingTests
     End Sub
 
     <Fact>
-    Public Sub Job4_OtherUrlRunsUntrackedAndUnreachableLmsGivesNoTracking()
+    Public Sub OtherUrlRunsUntrackedAndUnreachableLmsGivesNoTracking()
         Dim m = Play("http://127.0.0.1/course/content.tlc", AssessmentTracking.eMode.Percentage)
         Assert.Equal(GetType(AssesssmentTrackingManager), m.Tracking.GetType())
         Assert.Equal(80.0, m.Tracking.Score)
@@ -140,7 +140,7 @@ Public Class TrackingTests
 
     ''' <summary>Issue 16: SCORM_LMS names a stand-in that is not running: the run plays to its end untracked.</summary>
     <Fact>
-    Public Sub Job5_ScormLmsNamedButNotRunningPlaysUntracked()
+    Public Sub ScormLmsNamedButNotRunningPlaysUntracked()
         Dim Lesson = Content(AssessmentTracking.eMode.Lesson)
         RunPlayer(Lesson, "http://127.0.0.1:" & FreePort() & "/")
         Dim Backup = IO.Directory.GetFiles(IO.Path.Combine(IO.Path.GetDirectoryName(Lesson), "cfg"), "Backup.xml", IO.SearchOption.AllDirectories).Single()
