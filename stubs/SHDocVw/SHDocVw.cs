@@ -2,7 +2,7 @@
 // browser windows) and Microsoft.mshtml (their documents, frames and windows). Internet Explorer
 // is a host program that is not here: the windows are those of the learner's browser that the LMS
 // stand-in stubs/AiccLms holds, read from it when the environment variable SCORM_LMS names its
-// address (http://127.0.0.1:PORT/), with only the members 002's AssesssmentTrackingSCORM calls.
+// address (http://127.0.0.1:PORT/), with only the members 002's AssessmentTrackingSCORM calls.
 // With nothing named, no window is open. A page's script globals API and API_1484_11 are fields of
 // its window, holding an Lms.ScormApi that forwards each call to the LMS (see Lms.cs). No script
 // engine runs here: setTimeout only keeps the script it is given.

@@ -68,7 +68,7 @@ Public Class AssessmentManagerTests
         m.Start(0)
         Member(m, "Monitor_Event", Wi("OK0"), Monitor.eFrom.Mouse)
         m.Stop()
-        Dim t As Object = Create("RalsaVia.Classes.AssesssmentTrackingManager", "")
+        Dim t As Object = Create("RalsaVia.Classes.AssessmentTrackingManager", "")
         t.Finish(m)
         Assert.Equal(50.0, CDbl(t.Progress))
         Assert.Equal(50.0, CDbl(t.Score))

@@ -76,7 +76,7 @@ Public Class TrackingTests
         Dim Sid = Server.AddSession("[Core]" & vbLf & "Student_ID=s1" & vbLf & "Student_Name=Doe, Jo" & vbLf & "Lesson_Mode=Normal" & vbLf & "Credit=Credit" & vbLf & "[Student_Data]" & vbLf & "Mastery_Score=90" & vbLf)
         Server.Start()
         Try
-            Dim t = Assert.IsType(Of AssesssmentTrackingAICC)(Play("http://127.0.0.1/course/launch.html?aicc_sid=" & Sid & "&aicc_url=" & Uri.EscapeDataString(Server.Url), AssessmentTracking.eMode.Percentage).Tracking)
+            Dim t = Assert.IsType(Of AssessmentTrackingAICC)(Play("http://127.0.0.1/course/launch.html?aicc_sid=" & Sid & "&aicc_url=" & Uri.EscapeDataString(Server.Url), AssessmentTracking.eMode.Percentage).Tracking)
             Assert.Equal("Doe, Jo", t.InitialData.student_name)
             Dim Put = Server.Sessions(Sid).Puts.Single()
             Assert.Contains("lesson_status=Failed", Put)
@@ -132,10 +132,10 @@ Public Class TrackingTests
     <Fact>
     Public Sub OtherUrlRunsUntrackedAndUnreachableLmsGivesNoTracking()
         Dim m = Play("http://127.0.0.1/course/content.tlc", AssessmentTracking.eMode.Percentage)
-        Assert.Equal(GetType(AssesssmentTrackingManager), m.Tracking.GetType())
+        Assert.Equal(GetType(AssessmentTrackingManager), m.Tracking.GetType())
         Assert.Equal(80.0, m.Tracking.Score)
-        Dim t = AssesssmentTrackingManager.GetCompatibleType("http://127.0.0.1/c.html?aicc_sid=1&aicc_url=http://127.0.0.1:" & FreePort() & "/aicc/")
-        Assert.Equal(GetType(AssesssmentTrackingManager), t.GetType())
+        Dim t = AssessmentTrackingManager.GetCompatibleType("http://127.0.0.1/c.html?aicc_sid=1&aicc_url=http://127.0.0.1:" & FreePort() & "/aicc/")
+        Assert.Equal(GetType(AssessmentTrackingManager), t.GetType())
     End Sub
 
     ''' <summary>Issue 16: SCORM_LMS names a stand-in that is not running: the run plays to its end untracked.</summary>

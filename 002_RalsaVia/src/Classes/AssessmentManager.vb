@@ -30,12 +30,12 @@ Namespace Classes
         Private WithEvents _tmrAutoAdvance As New Timer
         Private _AutoAdvanceAt As Date = Nothing
         Private _Context As Threading.SynchronizationContext = Nothing
-        Private _Tracking As AssesssmentTrackingManager = Nothing
+        Private _Tracking As AssessmentTrackingManager = Nothing
 
         ''' <summary>The URL the content was launched from, if any: Start picks the LMS tracking for it.</summary>
         Public Property LaunchURL As String = ""
         ''' <summary>The run's LMS tracking (AICC, SCORM or none), told the result when the run ends.</summary>
-        Public ReadOnly Property Tracking() As AssesssmentTrackingManager
+        Public ReadOnly Property Tracking() As AssessmentTrackingManager
             Get
                 Return _Tracking
             End Get
@@ -108,7 +108,7 @@ Namespace Classes
             _Context = Threading.SynchronizationContext.Current
             _History = New Assessment.History(_Assessment.ID)
             _Mode = eMode.Running
-            If LaunchURL <> "" Then _Tracking = AssesssmentTrackingManager.GetCompatibleType(LaunchURL)
+            If LaunchURL <> "" Then _Tracking = AssessmentTrackingManager.GetCompatibleType(LaunchURL)
             _Path = Nothing
             _ActionIndex = 0
             _Monitor = New Monitor

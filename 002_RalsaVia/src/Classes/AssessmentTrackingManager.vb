@@ -1,7 +1,7 @@
 Imports RalsaVia.Classes.AssessmentManager
 
 Namespace Classes
-    Public Class AssesssmentTrackingManager
+    Public Class AssessmentTrackingManager
         Private _URLSensitive As String = ""
         Public ReadOnly Property URLSensitive As String
             Get
@@ -80,23 +80,23 @@ Namespace Classes
             _URL = url.ToLower
             SessionTime.Start()
         End Sub
-        Public Shared Function GetCompatibleType(ByVal url As String) As AssesssmentTrackingManager
+        Public Shared Function GetCompatibleType(ByVal url As String) As AssessmentTrackingManager
             If url = Nothing Then url = ""
             If url.ToLower.Contains("aicc_url=") AndAlso url.ToLower.Contains("aicc_sid=") Then
                 Try
-                    Return New AssesssmentTrackingAICC(url)
+                    Return New AssessmentTrackingAICC(url)
                 Catch ex As Exception
-                    Return New AssesssmentTrackingManager(url)
+                    Return New AssessmentTrackingManager(url)
                 End Try
             End If
             Try
-                If AssesssmentTrackingSCORM.Test(url) Then
-                    Return New AssesssmentTrackingSCORM(url)
+                If AssessmentTrackingSCORM.Test(url) Then
+                    Return New AssessmentTrackingSCORM(url)
                 End If
             Catch ex As Exception
-                Return New AssesssmentTrackingManager(url)
+                Return New AssessmentTrackingManager(url)
             End Try
-            Return New AssesssmentTrackingManager(url)
+            Return New AssessmentTrackingManager(url)
         End Function
         Public Overridable Sub Finish(ByVal Manager As AssessmentManager)
             SessionTime.Stop()
@@ -128,8 +128,8 @@ Namespace Classes
     End Class
 
 
-    Public Class AssesssmentTrackingAICC
-        Inherits AssesssmentTrackingManager
+    Public Class AssessmentTrackingAICC
+        Inherits AssessmentTrackingManager
         Private _aicc_url As String = ""
 
         Public Property aicc_url As String
@@ -245,7 +245,7 @@ Namespace Classes
         End Function
         Public Overrides Sub Finish(ByVal Manager As AssessmentManager)
             MyBase.Finish(Manager)
-            Dim UpdateData As New AssesssmentTrackingAICC.Data
+            Dim UpdateData As New AssessmentTrackingAICC.Data
             UpdateData.SetTime(SessionTime.Elapsed)
             If Mode = AssessmentTracking.eMode.Progress Then
                 UpdateData.score = Progress.ToString & ",100,0"

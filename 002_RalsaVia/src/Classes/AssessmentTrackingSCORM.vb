@@ -5,8 +5,8 @@ Namespace Classes
     ''' Tracks one lesson or quiz session over SCORM. Discovery state is Shared, so every instance
     ''' talks to the same API, window and browser.
     ''' </summary>
-    Public Class AssesssmentTrackingSCORM
-        Inherits AssesssmentTrackingManager
+    Public Class AssessmentTrackingSCORM
+        Inherits AssessmentTrackingManager
 
         Private _Parameters As String = ""
         Private _InitialData As Data = Nothing
