@@ -134,7 +134,7 @@ Public Class Client
         MyBase.New()
 
         AddMouseLLWindows7Fix()
-        k()
+        Initialize()
 
     End Sub
 
@@ -190,7 +190,7 @@ Public Class Client
         _AssessmentPreviewQuickExit = QuickExit
         _AssessmentPreviewForceScore = ForceScore
 
-        k(False)
+        Initialize(False)
         CType(_AssessmentPreviewManager, PreviewManager).Register()
 
         ' The handler is attached before StartAssessment, so a stop raised during start-up still
@@ -214,7 +214,7 @@ Public Class Client
         _AssessmentPreviewQuickExit = QuickExit
         _AssessmentPreviewForceScore = ForceScore
 
-        k(False)
+        Initialize(False)
 
         AddHandler _ToolTipForm.AssessmentStopped, AddressOf AssessmentPreivew_AssessmentStopped
         _ToolTipForm.StartAssessment(a, Instruction)
@@ -590,7 +590,7 @@ Public Class Client
     ''' through another Client. Me.Icon must be set before Load, which reads it for the Exit item's
     ''' image.
     ''' </summary>
-    Public Sub k(Optional ByVal Startup As Boolean = True)
+    Public Sub Initialize(Optional ByVal Startup As Boolean = True)
 
         ' _NoLoop is held True while the menus are built, so MonitorEvent ignores any events
         ' raised meanwhile.
@@ -886,7 +886,8 @@ Public Class Client
         End Try
     End Sub
     ''' <summary>
-    ''' Removes the click handler, so tray clicks do nothing until a constructor or k adds it again.
+    ''' Removes the click handler, so tray clicks do nothing until a constructor or Initialize adds it
+    ''' again.
     ''' </summary>
     Public Sub AssessmentDisableIcon(ByVal Text As String)
         NotifyIcon.Text = Text
