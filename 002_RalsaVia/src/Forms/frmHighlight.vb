@@ -254,10 +254,9 @@ Namespace Forms
 
         Public ReadOnly Property DefaultPadding() As System.Windows.Forms.Padding
             Get
-                ' HTTOPRIGHT is used here only for its value, 14. This matches the padding the
-                ' CalloutPosition setter gives positions above 2, which includes the initial value
-                ' of 4.
-                Return New System.Windows.Forms.Padding(HTTOPRIGHT, HTTOPRIGHT, HTTOPRIGHT, 24)
+                ' This matches the padding the CalloutPosition setter gives positions above 2,
+                ' which includes the initial value of 4.
+                Return New System.Windows.Forms.Padding(14, 14, 14, 24)
             End Get
         End Property
 
@@ -313,11 +312,11 @@ Namespace Forms
                 ' Positions 0 to 2 reserve it at the top instead, and the child moves down to make
                 ' room.
                 If Not ShowCallout OrElse CalloutPosition > 2 Then
-                    Me.Padding = New Windows.Forms.Padding(HTTOPRIGHT, HTTOPRIGHT, HTTOPRIGHT, 24)
-                    Me.Border = New Windows.Forms.Padding(0, 0, HTTOPRIGHT, 24)
+                    Me.Padding = New Windows.Forms.Padding(14, 14, 14, 24)
+                    Me.Border = New Windows.Forms.Padding(0, 0, 14, 24)
                 Else
-                    Me.Padding = New Windows.Forms.Padding(HTTOPRIGHT, 24, HTTOPRIGHT, HTTOPRIGHT)
-                    Me.Border = New Windows.Forms.Padding(0, 24, HTTOPRIGHT, 0)
+                    Me.Padding = New Windows.Forms.Padding(14, 24, 14, 14)
+                    Me.Border = New Windows.Forms.Padding(0, 24, 14, 0)
                 End If
 
 

@@ -281,20 +281,19 @@ Public Class frmToolbar
         Dim gfx As Graphics = Graphics.FromImage(bmp)
         gfx.SmoothingMode = SmoothingMode.AntiAlias
         Dim p As GraphicsPath = New GraphicsPath
-        ' WM_ERASEBKGND is used here only for its value, 20, as the diameter of each shadow corner
-        ' arc. The right and bottom arcs start 21 px from the edge, so they end 1 px inside the
-        ' bitmap.
-        p.AddArc(New Rectangle(0, 0, WM_ERASEBKGND, WM_ERASEBKGND), 180, 90)
-        p.AddArc(New Rectangle(bmp.Width - 21, 0, WM_ERASEBKGND, WM_ERASEBKGND), 270, 90)
-        p.AddArc(New Rectangle(bmp.Width - 21, bmp.Height - 21, WM_ERASEBKGND, WM_ERASEBKGND), 0, 90)
+        ' Each shadow corner arc is 20 px across. The right and bottom arcs start 21 px from the
+        ' edge, so they end 1 px inside the bitmap.
+        p.AddArc(New Rectangle(0, 0, 20, 20), 180, 90)
+        p.AddArc(New Rectangle(bmp.Width - 21, 0, 20, 20), 270, 90)
+        p.AddArc(New Rectangle(bmp.Width - 21, bmp.Height - 21, 20, 20), 0, 90)
         ' With a progress bar, the bottom-left corner steps inward, so the shadow follows the same
         ' notch that the body path draws below.
         If AutoNaivgateMax > 0 Then
-            p.AddArc(New Rectangle(33, bmp.Height - 21, WM_ERASEBKGND, WM_ERASEBKGND), 90, 90)
-            p.AddArc(New Rectangle(13, bmp.Height - 41, WM_ERASEBKGND, WM_ERASEBKGND), 0, -90)
-            p.AddArc(New Rectangle(0, bmp.Height - 61, WM_ERASEBKGND, WM_ERASEBKGND), 90, 90)
+            p.AddArc(New Rectangle(33, bmp.Height - 21, 20, 20), 90, 90)
+            p.AddArc(New Rectangle(13, bmp.Height - 41, 20, 20), 0, -90)
+            p.AddArc(New Rectangle(0, bmp.Height - 61, 20, 20), 90, 90)
         Else
-            p.AddArc(New Rectangle(0, bmp.Height - 21, WM_ERASEBKGND, WM_ERASEBKGND), 90, 90)
+            p.AddArc(New Rectangle(0, bmp.Height - 21, 20, 20), 90, 90)
         End If
         p.CloseFigure()
         Dim br As PathGradientBrush = New PathGradientBrush(p)
@@ -361,9 +360,8 @@ Public Class frmToolbar
             Dim str As String
             Dim fmt As StringFormat
             bkwidth = 0
-            ' HTTOP is used here only for its value, 12, as the bar height. The bar loses 2 px on
-            ' windows shorter than 65 px.
-            rectTop = New Rectangle(Me.Border.Left + 2, Me.Height - Me.Padding.Bottom - Me.Border.Bottom - HTTOP, Me.Width - Me.Border.Right - Me.Border.Left - 4, HTTOP)
+            ' The bar is 12 px high and loses 2 px on windows shorter than 65 px.
+            rectTop = New Rectangle(Me.Border.Left + 2, Me.Height - Me.Padding.Bottom - Me.Border.Bottom - 12, Me.Width - Me.Border.Right - Me.Border.Left - 4, 12)
             If Me.Height < 65 Then
                 rectTop.Height = rectTop.Height - 2
             End If
@@ -417,7 +415,7 @@ Public Class frmToolbar
             n = rectTop.Width
             n = n / AutoNaivgateMax * AutoNaivgateIn
             n = rectTop.Width - n
-            rectBkTop = New Rectangle(Me.Border.Left + 2, Me.Height - Me.Padding.Bottom - Me.Border.Bottom - HTTOP, n, HTTOP)
+            rectBkTop = New Rectangle(Me.Border.Left + 2, Me.Height - Me.Padding.Bottom - Me.Border.Bottom - 12, n, 12)
             If Me.Height < 65 Then
                 rectBkTop.Height = rectBkTop.Height - 2
             End If

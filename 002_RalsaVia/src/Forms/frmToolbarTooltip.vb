@@ -187,9 +187,9 @@ Public Class frmToolbarTooltip
             ' repaints it at full opacity, for example after a text change.
             If Not Visible() Then
                 MyBase.Show()
-                ' The step constant equals 20, so alpha runs 50, 70 … 250 over 11 frames about 10
-                ' ms apart. The step never lands on 255, so full opacity is set after the loop.
-                For i As Integer = 50 To 255 Step WM_ERASEBKGND
+                ' Alpha runs 50, 70 … 250 over 11 frames about 10 ms apart. The step never lands
+                ' on 255, so full opacity is set after the loop.
+                For i As Integer = 50 To 255 Step 20
                     Alpha = i
                     Refresh()
                     System.Threading.Thread.Sleep(10)
