@@ -823,13 +823,13 @@ Public Class Client
     Private Function GetWindowIcon(ByVal Handle As Integer) As System.Drawing.Bitmap
 
         Dim H As Integer = 0
-        Monitor.SendMessageTimeout(Handle, &H7F, 0, 0, 2, 1000, H)
+        Monitor.SendMessageTimeout(Handle, Enums.WindowsMessages.WM_GETICON, Enums.WindowsMessages.ICON_SMALL, 0, Enums.WindowsMessages.SMTO_ABORTIFHUNG, 1000, H)
 
         If H = 0 Then
-            H = Monitor.GetClassLong(Handle, -34)
+            H = Monitor.GetClassLong(Handle, Enums.WindowsMessages.GCL_HICONSM)
         End If
         If H = 0 Then
-            Monitor.SendMessageTimeout(Handle, &H37, 0, 0, 2, 1000, H)
+            Monitor.SendMessageTimeout(Handle, Enums.WindowsMessages.WM_QUERYDRAGICON, 0, 0, Enums.WindowsMessages.SMTO_ABORTIFHUNG, 1000, H)
         End If
 
         If H <> 0 Then

@@ -791,11 +791,11 @@ Partial Public Class frmHighlightChild
             Control = True
             Keys_KeyVal = Keys_KeyVal Or Windows.Forms.Keys.Control
         End If
-        If GetAsyncKeyState(18) And &H8000 Then
+        If GetAsyncKeyState(VK_MENU) And &H8000 Then
             Alt = True
             Keys_KeyVal = Keys_KeyVal Or Windows.Forms.Keys.Alt
         End If
-        If GetAsyncKeyState(16) And &H8000 Then
+        If GetAsyncKeyState(VK_SHIFT) And &H8000 Then
             Shift = True
             Keys_KeyVal = Keys_KeyVal Or Windows.Forms.Keys.Shift
         End If

@@ -231,16 +231,16 @@ Public Class frmToolbar
                 Me.Refresh()
             End If
             RetVal = BeginDeferWindowPos(2)
-            ' 4 Or 512 Or 16 (= 532) is SWP_NOZORDER, SWP_NOOWNERZORDER and SWP_NOACTIVATE, so the
-            ' stacking order and focus stay as they are.
-            RetVal = DeferWindowPos(RetVal, Me.Handle.ToInt32, 0, Rect.X, Rect.Y, Rect.Width, Rect.Height, 4 Or 512 Or 16)
+            ' SWP_NOZORDER, SWP_NOOWNERZORDER and SWP_NOACTIVATE keep the stacking order and focus
+            ' as they are.
+            RetVal = DeferWindowPos(RetVal, Me.Handle.ToInt32, 0, Rect.X, Rect.Y, Rect.Width, Rect.Height, SWP_NOZORDER Or SWP_NOOWNERZORDER Or SWP_NOACTIVATE)
             ' When auto-advance is on, Child is made 16 px shorter so the progress bar strip stays
             ' uncovered. With a 300x200 rectangle and a border of 10 on every side, Child gets
             ' 280x164 at (X+10, Y+10).
             If AutoNaivgateMax > 0 Then
-                RetVal = DeferWindowPos(RetVal, Me.Child.Handle.ToInt32, 0, Rect.X + Me.Border.Left, Rect.Y + Me.Border.Top, Rect.Width - Me.Border.Left - Me.Border.Right, Rect.Height - Me.Border.Top - Me.Border.Bottom - 16, 4 Or 512 Or 16)
+                RetVal = DeferWindowPos(RetVal, Me.Child.Handle.ToInt32, 0, Rect.X + Me.Border.Left, Rect.Y + Me.Border.Top, Rect.Width - Me.Border.Left - Me.Border.Right, Rect.Height - Me.Border.Top - Me.Border.Bottom - 16, SWP_NOZORDER Or SWP_NOOWNERZORDER Or SWP_NOACTIVATE)
             Else
-                RetVal = DeferWindowPos(RetVal, Me.Child.Handle.ToInt32, 0, Rect.X + Me.Border.Left, Rect.Y + Me.Border.Top, Rect.Width - Me.Border.Left - Me.Border.Right, Rect.Height - Me.Border.Top - Me.Border.Bottom, 4 Or 512 Or 16)
+                RetVal = DeferWindowPos(RetVal, Me.Child.Handle.ToInt32, 0, Rect.X + Me.Border.Left, Rect.Y + Me.Border.Top, Rect.Width - Me.Border.Left - Me.Border.Right, Rect.Height - Me.Border.Top - Me.Border.Bottom, SWP_NOZORDER Or SWP_NOOWNERZORDER Or SWP_NOACTIVATE)
             End If
             ' Where nothing takes the queued moves (the win32 stand-in), each window is moved on
             ' its own to the same place.
