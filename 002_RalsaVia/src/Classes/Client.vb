@@ -732,7 +732,6 @@ Public Class Client
         If _NoLoop = True Then Exit Sub
 
         If WindowInformation Is Nothing Then Exit Sub
-        Dim msg As String = ""
 
         ControlOfSameApplication(WindowInformation)
 

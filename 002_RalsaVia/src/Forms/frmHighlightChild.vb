@@ -827,11 +827,11 @@ Partial Public Class frmHighlightChild
             'Key Presses
             '
 
-            kp = New System.Windows.Forms.KeyPressEventArgs(CType(Chr(lp_Chr), System.Char))
+            kp = New System.Windows.Forms.KeyPressEventArgs(Chr(lp_Chr))
 
             If Control = True Or Alt = True Or Shift = True Then
                 'Send If CTRL, ALT, or SHIFT is being pressed send the Keys Down event
-                RaiseEvent TANGKeyDown(Keys_KeyVal, CType(Chr(lp_Chr), System.Char))
+                RaiseEvent TANGKeyDown(Keys_KeyVal, Chr(lp_Chr))
 
             Else
 

@@ -150,8 +150,7 @@ Public Class frmToolbarTooltip
     Public ReadOnly Property Border() As Padding
         Get
             ' A new Padding is returned on each call: 6 px left and right, 3 px top and bottom.
-            Dim p As New Padding(6, 3, 6, 3)
-            Return p
+            Return New Padding(6, 3, 6, 3)
         End Get
     End Property
 
@@ -168,7 +167,7 @@ Public Class frmToolbarTooltip
         ' This hides Control.Refresh. It rebuilds the whole bubble bitmap and hands it to iPaint
         ' with the current location and Alpha.
         Using b As Bitmap = GetBitmap()
-            RalsaVia.Classes.Shared.iPaint(CType(b, Image), Handle.ToInt32, Location, Alpha)
+            RalsaVia.Classes.Shared.iPaint(b, Handle.ToInt32, Location, Alpha)
         End Using
     End Sub
 
