@@ -16,7 +16,7 @@ Public Class frmClientOptions
         tsOK.Renderer = tsMenuRenderer
     End Sub
 
-    Private Sub frmContentInformation_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmClientOptions_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
     End Sub
 

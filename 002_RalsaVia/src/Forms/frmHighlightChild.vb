@@ -136,7 +136,7 @@ Partial Public Class frmHighlightChild
     '
     '--------------------------------------------------------------------------------------
     Public Sub ShowInstruction(ByVal i As Classes.Assessment.Instruction)
-        If Me.InvokeRequired Then Me.Invoke(New dParameterless(AddressOf ShowInstruction), New Object() {i}) : Exit Sub
+        If Me.InvokeRequired Then Me.Invoke(New dShowInstruction(AddressOf ShowInstruction), New Object() {i}) : Exit Sub
         If Me.IsDisposed Then Exit Sub
         If i Is Nothing OrElse i Is _CurrentInstruction Then Exit Sub
         _tmrHighlight.Enabled = False
@@ -383,7 +383,7 @@ Partial Public Class frmHighlightChild
         End If
     End Sub
 
-    Private Delegate Sub dParameterless(ByVal i As Classes.Assessment.Instruction)
+    Private Delegate Sub dShowInstruction(ByVal i As Classes.Assessment.Instruction)
     Private Delegate Sub dShowHighlightComplete(ByVal r As Rectangle, ByVal h As Integer, ByVal ShowCallout As Boolean)
 
     Private Function _ShowHighlight() As Integer

@@ -341,7 +341,7 @@ Public Class frmToolbarGallery
     ''' <summary>
     ''' The child is closed together with the frame.
     ''' </summary>
-    Private Sub frmToolbar_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles MyBase.FormClosing
+    Private Sub frmToolbarGallery_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles MyBase.FormClosing
         If _Child IsNot Nothing Then
             _Child.Close()
         End If
@@ -517,13 +517,13 @@ Public Class frmToolbarGallery
 #End Region
 
 
-    Private Sub frmToolbar_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
+    Private Sub frmToolbarGallery_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
         _MouseDown = True
         ' The grab point is stored in client coordinates.
         _MouseDownPoint = e.Location
     End Sub
 
-    Private Sub frmToolbar_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseMove
+    Private Sub frmToolbarGallery_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseMove
         If _MouseDown Then
             ' This keeps the grabbed point under the cursor. A grab at (40,10) with the cursor at
             ' (500,300) places the form at (460,290). The size is unchanged, so no repaint is
@@ -532,7 +532,7 @@ Public Class frmToolbarGallery
         End If
     End Sub
 
-    Private Sub frmToolbar_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseUp
+    Private Sub frmToolbarGallery_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseUp
         _MouseDown = False
     End Sub
 
