@@ -4,9 +4,9 @@ Imports RalsaVia.Classes
 Imports Xunit
 
 ''' <summary>
-''' 002 part 2 (issue 9): AssessmentManager runs content saved with 005's Assessment; a TANG
-''' instruction hosts the player. The call-out and tracking classes are reached by name, as they
-''' build only with the player's other parts.
+''' AssessmentManager runs content saved with 005's Assessment; a TANG instruction hosts the
+''' player. The call-out and tracking classes are reached by name, as they build only with the
+''' player's other parts.
 ''' </summary>
 <Collection("Forms")>
 Public Class AssessmentManagerTests

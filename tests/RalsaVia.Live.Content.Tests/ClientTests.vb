@@ -8,8 +8,8 @@ Imports RalsaVia.Classes
 Imports Xunit
 
 ''' <summary>
-''' 002 part 1 (issue 8): the player starts, its tray menu, exit, crash log, COM start, options;
-''' one test per job. Forms share one display, so these run one at a time.
+''' The player starts, its tray menu, exit, crash log, COM start, options. Forms share one
+''' display, so these run one at a time.
 ''' </summary>
 <Collection("Forms")>
 Public Class ClientTests

@@ -6,8 +6,8 @@ Imports RalsaVia.Classes
 Imports Xunit
 
 ''' <summary>
-''' 002 part 2 (issue 9), the overlay (frmTooltip): jobs 1-6, each playing a .tlc built with 005's
-''' Assessment. Paths that end the player run in a child process (Driver scenarios below).
+''' The overlay (frmTooltip), each test playing a .tlc built with 005's Assessment. Paths that end
+''' the player run in a child process (Driver scenarios below).
 ''' </summary>
 <Collection("Forms")>
 Public Class PlayerTests

@@ -2,9 +2,9 @@ Imports RalsaVia.Classes
 Imports Xunit
 
 ''' <summary>
-''' 002 part 3 (issue 10): LMS tracking of content launched from an LMS, through the player's
-''' AssessmentManager; one test per job. The LMS is stubs/AiccLms: AICC, or SCORM through the browser
-''' windows it holds, which stubs/SHDocVw shows the player (started as a user does).
+''' LMS tracking of content launched from an LMS, through the player's AssessmentManager. The LMS
+''' is stubs/AiccLms: AICC, or SCORM through the browser windows it holds, which stubs/SHDocVw
+''' shows the player (started as a user does).
 ''' </summary>
 <Collection("Forms")>
 Public Class TrackingTests
