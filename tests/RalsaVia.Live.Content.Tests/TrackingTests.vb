@@ -89,7 +89,7 @@ Public Class TrackingTests
     End Sub
 
     ''' <summary>
-    ''' Issue 16: two learners, each in the LMS's browser (stubs/AiccLms) with the content as a frame
+    ''' Two learners, each in the LMS's browser (stubs/AiccLms) with the content as a frame
     ''' of the LMS page; each starts the player on it: a completed lesson, then a failed quiz.
     ''' </summary>
     <Fact>
@@ -111,7 +111,7 @@ Public Class TrackingTests
         End Try
     End Sub
 
-    ''' <summary>Issue 16: SCORM 2004, the content in a pop-up window the LMS page opened.</summary>
+    ''' <summary>SCORM 2004, the content in a pop-up window the LMS page opened.</summary>
     <Fact>
     Public Sub Scorm2004FromThePlayersStartStoresCompletionSuccessScoreTimeAndTerminates()
         Dim Server As New AiccLms.Server(FreePort())
@@ -138,7 +138,7 @@ Public Class TrackingTests
         Assert.Equal(GetType(AssessmentTrackingManager), t.GetType())
     End Sub
 
-    ''' <summary>Issue 16: SCORM_LMS names a stand-in that is not running: the run plays to its end untracked.</summary>
+    ''' <summary>SCORM_LMS names a stand-in that is not running: the run plays to its end untracked.</summary>
     <Fact>
     Public Sub ScormLmsNamedButNotRunningPlaysUntracked()
         Dim Lesson = Content(AssessmentTracking.eMode.Lesson)
