@@ -4,9 +4,9 @@ Imports RalsaVia.Classes
 Imports Xunit
 
 ''' <summary>
-''' 002 part 2 (issue 9): AssessmentManager runs content saved with 005's Assessment; a TANG
-''' instruction hosts the player. The call-out and tracking classes are reached by name, as they
-''' build only with the player's other parts.
+''' AssessmentManager runs content saved with 005's Assessment; a TANG instruction hosts the
+''' player. The call-out and tracking classes are reached by name, as they build only with the
+''' player's other parts.
 ''' </summary>
 <Collection("Forms")>
 Public Class AssessmentManagerTests
@@ -39,7 +39,7 @@ Public Class AssessmentManagerTests
     End Function
 
     <Fact>
-    Public Sub Job1_RunsFromInstructionToInstructionRecordsAndScoresIt()
+    Public Sub RunsFromInstructionToInstructionRecordsAndScoresIt()
         Dim m As New AssessmentManager(Content(True))
         Dim Shown As New List(Of Integer), Completed As Boolean = False
         AddHandler m.InstructionChanged, Sub(i) Shown.Add(m.Assessment.Instructions.IndexOf(i))
@@ -68,14 +68,14 @@ Public Class AssessmentManagerTests
         m.Start(0)
         Member(m, "Monitor_Event", Wi("OK0"), Monitor.eFrom.Mouse)
         m.Stop()
-        Dim t As Object = Create("RalsaVia.Classes.AssesssmentTrackingManager", "")
+        Dim t As Object = Create("RalsaVia.Classes.AssessmentTrackingManager", "")
         t.Finish(m)
         Assert.Equal(50.0, CDbl(t.Progress))
         Assert.Equal(50.0, CDbl(t.Score))
     End Sub
 
     <Fact>
-    Public Sub Job7_TangInstructionHostsThePlayerUntilItsAssessmentFrame()
+    Public Sub TangInstructionHostsThePlayerUntilItsAssessmentFrame()
         Dim x As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString & ".xml")
         File.WriteAllText(x, "<lesson id=""L1"" name=""Lesson"" width=""300"" height=""200""><frame id=""F1"">One</frame></lesson>")
         Dim a As New Assessment

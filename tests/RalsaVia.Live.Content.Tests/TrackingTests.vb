@@ -2,9 +2,9 @@ Imports RalsaVia.Classes
 Imports Xunit
 
 ''' <summary>
-''' 002 part 3 (issue 10): LMS tracking of content launched from an LMS, through the player's
-''' AssessmentManager; one test per job. The LMS is stubs/AiccLms: AICC, or SCORM through the browser
-''' windows it holds, which stubs/SHDocVw shows the player (started as a user does).
+''' LMS tracking of content launched from an LMS, through the player's AssessmentManager. The LMS
+''' is stubs/AiccLms: AICC, or SCORM through the browser windows it holds, which stubs/SHDocVw
+''' shows the player (started as a user does).
 ''' </summary>
 <Collection("Forms")>
 Public Class TrackingTests
@@ -71,12 +71,12 @@ Public Class TrackingTests
     End Function
 
     <Fact>
-    Public Sub Job1_AiccReadsLearnerThenPutsScoreStatusTimeAndExits()
+    Public Sub AiccReadsLearnerThenPutsScoreStatusTimeAndExits()
         Dim Server As New AiccLms.Server(FreePort())
         Dim Sid = Server.AddSession("[Core]" & vbLf & "Student_ID=s1" & vbLf & "Student_Name=Doe, Jo" & vbLf & "Lesson_Mode=Normal" & vbLf & "Credit=Credit" & vbLf & "[Student_Data]" & vbLf & "Mastery_Score=90" & vbLf)
         Server.Start()
         Try
-            Dim t = Assert.IsType(Of AssesssmentTrackingAICC)(Play("http://127.0.0.1/course/launch.html?aicc_sid=" & Sid & "&aicc_url=" & Uri.EscapeDataString(Server.Url), AssessmentTracking.eMode.Percentage).Tracking)
+            Dim t = Assert.IsType(Of AssessmentTrackingAICC)(Play("http://127.0.0.1/course/launch.html?aicc_sid=" & Sid & "&aicc_url=" & Uri.EscapeDataString(Server.Url), AssessmentTracking.eMode.Percentage).Tracking)
             Assert.Equal("Doe, Jo", t.InitialData.student_name)
             Dim Put = Server.Sessions(Sid).Puts.Single()
             Assert.Contains("lesson_status=Failed", Put)
@@ -89,11 +89,11 @@ Public Class TrackingTests
     End Sub
 
     ''' <summary>
-    ''' Issue 16: two learners, each in the LMS's browser (stubs/AiccLms) with the content as a frame
+    ''' Two learners, each in the LMS's browser (stubs/AiccLms) with the content as a frame
     ''' of the LMS page; each starts the player on it: a completed lesson, then a failed quiz.
     ''' </summary>
     <Fact>
-    Public Sub Job2_Scorm12FromThePlayersStartStoresEachLearnersStatusScoreAndTime()
+    Public Sub Scorm12FromThePlayersStartStoresEachLearnersStatusScoreAndTime()
         Dim Server As New AiccLms.Server(FreePort())
         Dim Lesson = Server.AddScormSession("1.2", Content(AssessmentTracking.eMode.Lesson), New Dictionary(Of String, String) From {{"cmi.core.student_name", "Doe, Jo"}, {"cmi.core.lesson_mode", "normal"}, {"cmi.core.credit", "credit"}})
         Dim Quiz = Server.AddScormSession("1.2", Content(AssessmentTracking.eMode.Quiz), New Dictionary(Of String, String) From {{"cmi.core.student_name", "Roe, Al"}, {"cmi.student_data.mastery_score", "90"}})
@@ -111,9 +111,9 @@ Public Class TrackingTests
         End Try
     End Sub
 
-    ''' <summary>Issue 16: SCORM 2004, the content in a pop-up window the LMS page opened.</summary>
+    ''' <summary>SCORM 2004, the content in a pop-up window the LMS page opened.</summary>
     <Fact>
-    Public Sub Job3_Scorm2004FromThePlayersStartStoresCompletionSuccessScoreTimeAndTerminates()
+    Public Sub Scorm2004FromThePlayersStartStoresCompletionSuccessScoreTimeAndTerminates()
         Dim Server As New AiccLms.Server(FreePort())
         Dim Quiz = Server.AddScormSession("2004", Content(AssessmentTracking.eMode.Quiz), New Dictionary(Of String, String) From {{"cmi.learner_name", "Doe, Jo"}, {"cmi.mode", "normal"}, {"cmi.credit", "credit"}})
         Server.Start()
@@ -130,17 +130,17 @@ Public Class TrackingTests
     End Sub
 
     <Fact>
-    Public Sub Job4_OtherUrlRunsUntrackedAndUnreachableLmsGivesNoTracking()
+    Public Sub OtherUrlRunsUntrackedAndUnreachableLmsGivesNoTracking()
         Dim m = Play("http://127.0.0.1/course/content.tlc", AssessmentTracking.eMode.Percentage)
-        Assert.Equal(GetType(AssesssmentTrackingManager), m.Tracking.GetType())
+        Assert.Equal(GetType(AssessmentTrackingManager), m.Tracking.GetType())
         Assert.Equal(80.0, m.Tracking.Score)
-        Dim t = AssesssmentTrackingManager.GetCompatibleType("http://127.0.0.1/c.html?aicc_sid=1&aicc_url=http://127.0.0.1:" & FreePort() & "/aicc/")
-        Assert.Equal(GetType(AssesssmentTrackingManager), t.GetType())
+        Dim t = AssessmentTrackingManager.GetCompatibleType("http://127.0.0.1/c.html?aicc_sid=1&aicc_url=http://127.0.0.1:" & FreePort() & "/aicc/")
+        Assert.Equal(GetType(AssessmentTrackingManager), t.GetType())
     End Sub
 
-    ''' <summary>Issue 16: SCORM_LMS names a stand-in that is not running: the run plays to its end untracked.</summary>
+    ''' <summary>SCORM_LMS names a stand-in that is not running: the run plays to its end untracked.</summary>
     <Fact>
-    Public Sub Job5_ScormLmsNamedButNotRunningPlaysUntracked()
+    Public Sub ScormLmsNamedButNotRunningPlaysUntracked()
         Dim Lesson = Content(AssessmentTracking.eMode.Lesson)
         RunPlayer(Lesson, "http://127.0.0.1:" & FreePort() & "/")
         Dim Backup = IO.Directory.GetFiles(IO.Path.Combine(IO.Path.GetDirectoryName(Lesson), "cfg"), "Backup.xml", IO.SearchOption.AllDirectories).Single()

@@ -134,7 +134,7 @@ Public Class Client
         MyBase.New()
 
         AddMouseLLWindows7Fix()
-        k()
+        Initialize()
 
     End Sub
 
@@ -190,7 +190,7 @@ Public Class Client
         _AssessmentPreviewQuickExit = QuickExit
         _AssessmentPreviewForceScore = ForceScore
 
-        k(False)
+        Initialize(False)
         CType(_AssessmentPreviewManager, PreviewManager).Register()
 
         ' The handler is attached before StartAssessment, so a stop raised during start-up still
@@ -214,7 +214,7 @@ Public Class Client
         _AssessmentPreviewQuickExit = QuickExit
         _AssessmentPreviewForceScore = ForceScore
 
-        k(False)
+        Initialize(False)
 
         AddHandler _ToolTipForm.AssessmentStopped, AddressOf AssessmentPreivew_AssessmentStopped
         _ToolTipForm.StartAssessment(a, Instruction)
@@ -590,7 +590,7 @@ Public Class Client
     ''' through another Client. Me.Icon must be set before Load, which reads it for the Exit item's
     ''' image.
     ''' </summary>
-    Public Sub k(Optional ByVal Startup As Boolean = True)
+    Public Sub Initialize(Optional ByVal Startup As Boolean = True)
 
         ' _NoLoop is held True while the menus are built, so MonitorEvent ignores any events
         ' raised meanwhile.
@@ -732,7 +732,6 @@ Public Class Client
         If _NoLoop = True Then Exit Sub
 
         If WindowInformation Is Nothing Then Exit Sub
-        Dim msg As String = ""
 
         ControlOfSameApplication(WindowInformation)
 
@@ -823,13 +822,13 @@ Public Class Client
     Private Function GetWindowIcon(ByVal Handle As Integer) As System.Drawing.Bitmap
 
         Dim H As Integer = 0
-        Monitor.SendMessageTimeout(Handle, &H7F, 0, 0, 2, 1000, H)
+        Monitor.SendMessageTimeout(Handle, Enums.WindowsMessages.WM_GETICON, Enums.WindowsMessages.ICON_SMALL, 0, Enums.WindowsMessages.SMTO_ABORTIFHUNG, 1000, H)
 
         If H = 0 Then
-            H = Monitor.GetClassLong(Handle, -34)
+            H = Monitor.GetClassLong(Handle, Enums.WindowsMessages.GCL_HICONSM)
         End If
         If H = 0 Then
-            Monitor.SendMessageTimeout(Handle, &H37, 0, 0, 2, 1000, H)
+            Monitor.SendMessageTimeout(Handle, Enums.WindowsMessages.WM_QUERYDRAGICON, 0, 0, Enums.WindowsMessages.SMTO_ABORTIFHUNG, 1000, H)
         End If
 
         If H <> 0 Then
@@ -886,7 +885,8 @@ Public Class Client
         End Try
     End Sub
     ''' <summary>
-    ''' Removes the click handler, so tray clicks do nothing until a constructor or k adds it again.
+    ''' Removes the click handler, so tray clicks do nothing until a constructor or Initialize adds it
+    ''' again.
     ''' </summary>
     Public Sub AssessmentDisableIcon(ByVal Text As String)
         NotifyIcon.Text = Text

@@ -136,7 +136,7 @@ Partial Public Class frmHighlightChild
     '
     '--------------------------------------------------------------------------------------
     Public Sub ShowInstruction(ByVal i As Classes.Assessment.Instruction)
-        If Me.InvokeRequired Then Me.Invoke(New dParameterless(AddressOf ShowInstruction), New Object() {i}) : Exit Sub
+        If Me.InvokeRequired Then Me.Invoke(New dShowInstruction(AddressOf ShowInstruction), New Object() {i}) : Exit Sub
         If Me.IsDisposed Then Exit Sub
         If i Is Nothing OrElse i Is _CurrentInstruction Then Exit Sub
         _tmrHighlight.Enabled = False
@@ -383,7 +383,7 @@ Partial Public Class frmHighlightChild
         End If
     End Sub
 
-    Private Delegate Sub dParameterless(ByVal i As Classes.Assessment.Instruction)
+    Private Delegate Sub dShowInstruction(ByVal i As Classes.Assessment.Instruction)
     Private Delegate Sub dShowHighlightComplete(ByVal r As Rectangle, ByVal h As Integer, ByVal ShowCallout As Boolean)
 
     Private Function _ShowHighlight() As Integer
@@ -791,11 +791,11 @@ Partial Public Class frmHighlightChild
             Control = True
             Keys_KeyVal = Keys_KeyVal Or Windows.Forms.Keys.Control
         End If
-        If GetAsyncKeyState(18) And &H8000 Then
+        If GetAsyncKeyState(VK_MENU) And &H8000 Then
             Alt = True
             Keys_KeyVal = Keys_KeyVal Or Windows.Forms.Keys.Alt
         End If
-        If GetAsyncKeyState(16) And &H8000 Then
+        If GetAsyncKeyState(VK_SHIFT) And &H8000 Then
             Shift = True
             Keys_KeyVal = Keys_KeyVal Or Windows.Forms.Keys.Shift
         End If
@@ -827,11 +827,11 @@ Partial Public Class frmHighlightChild
             'Key Presses
             '
 
-            kp = New System.Windows.Forms.KeyPressEventArgs(CType(Chr(lp_Chr), System.Char))
+            kp = New System.Windows.Forms.KeyPressEventArgs(Chr(lp_Chr))
 
             If Control = True Or Alt = True Or Shift = True Then
                 'Send If CTRL, ALT, or SHIFT is being pressed send the Keys Down event
-                RaiseEvent TANGKeyDown(Keys_KeyVal, CType(Chr(lp_Chr), System.Char))
+                RaiseEvent TANGKeyDown(Keys_KeyVal, Chr(lp_Chr))
 
             Else
 

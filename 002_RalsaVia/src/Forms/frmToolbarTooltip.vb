@@ -150,8 +150,7 @@ Public Class frmToolbarTooltip
     Public ReadOnly Property Border() As Padding
         Get
             ' A new Padding is returned on each call: 6 px left and right, 3 px top and bottom.
-            Dim p As New Padding(6, 3, 6, 3)
-            Return p
+            Return New Padding(6, 3, 6, 3)
         End Get
     End Property
 
@@ -168,7 +167,7 @@ Public Class frmToolbarTooltip
         ' This hides Control.Refresh. It rebuilds the whole bubble bitmap and hands it to iPaint
         ' with the current location and Alpha.
         Using b As Bitmap = GetBitmap()
-            RalsaVia.Classes.Shared.iPaint(CType(b, Image), Handle.ToInt32, Location, Alpha)
+            RalsaVia.Classes.Shared.iPaint(b, Handle.ToInt32, Location, Alpha)
         End Using
     End Sub
 
@@ -187,9 +186,9 @@ Public Class frmToolbarTooltip
             ' repaints it at full opacity, for example after a text change.
             If Not Visible() Then
                 MyBase.Show()
-                ' The step constant equals 20, so alpha runs 50, 70 … 250 over 11 frames about 10
-                ' ms apart. The step never lands on 255, so full opacity is set after the loop.
-                For i As Integer = 50 To 255 Step WM_ERASEBKGND
+                ' Alpha runs 50, 70 … 250 over 11 frames about 10 ms apart. The step never lands
+                ' on 255, so full opacity is set after the loop.
+                For i As Integer = 50 To 255 Step 20
                     Alpha = i
                     Refresh()
                     System.Threading.Thread.Sleep(10)
@@ -311,18 +310,18 @@ Public Class frmToolbarTooltip
 
     Private _MouseDown As Boolean = False
     Private _MouseDownPoint As System.Drawing.Point = Nothing
-    Private Sub frmToolbar_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub frmToolbarTooltip_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
 
     End Sub
 
-    Private Sub frmToolbar_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
+    Private Sub frmToolbarTooltip_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
         _MouseDown = True
         _MouseDownPoint = e.Location
     End Sub
-    Private Sub frmToolbar_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
+    Private Sub frmToolbarTooltip_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
 
     End Sub
-    Private Sub frmToolbar_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseUp
+    Private Sub frmToolbarTooltip_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseUp
         _MouseDown = False
     End Sub
 
