@@ -66,8 +66,6 @@ Partial Public Class Monitor
     End Function
 
     Private Function GetRectFromWIFindJavaEnumCallback3(ByVal h As Integer, ByVal lparam As Integer) As Boolean
-        Dim s As String = GetClassName(h)
-
         'Look for a Java window
         If _JAB IsNot Nothing AndAlso _JAB.IsJava(h) Then
             _RectChildWindowJava = h
@@ -79,8 +77,6 @@ Partial Public Class Monitor
     End Function
 
     Private Function GetRectFromWIFindJavaEnumCallback4(ByVal h As Integer, ByVal lparam As Integer) As Boolean
-        Dim s As String = GetClassName(h)
-
         'Look for a Java window
         If _JAB IsNot Nothing AndAlso _JAB.IsJava(h) Then
             _RectChildWindowJava = h
@@ -92,8 +88,6 @@ Partial Public Class Monitor
     End Function
 
     Private Function GetRectFromWIFindJavaEnumCallback5(ByVal h As Integer, ByVal lparam As Integer) As Boolean
-        Dim s As String = GetClassName(h)
-
         'Look for a Java window
         If _JAB IsNot Nothing AndAlso _JAB.IsJava(h) Then
             _RectChildWindowJava = h
@@ -105,8 +99,6 @@ Partial Public Class Monitor
     End Function
 
     Private Function GetRectFromWIFindJavaEnumCallback6(ByVal h As Integer, ByVal lparam As Integer) As Boolean
-        Dim s As String = GetClassName(h)
-
         'Look for a Java window
         If _JAB IsNot Nothing AndAlso _JAB.IsJava(h) Then
             _RectChildWindowJava = h

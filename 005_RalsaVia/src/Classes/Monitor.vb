@@ -500,8 +500,6 @@ Partial Public Class Monitor
 
                     If TypeOf ao.Role Is Integer Then
                         wi.Role = CType(ao.Role, Integer)
-                    ElseIf TypeOf ao.Role Is String Then
-                        Dim s As String = CType(ao.Role, String)
                     End If
 
                     wi.ControlWindowIndex = GetWindowIndex(hwnd)
@@ -596,8 +594,6 @@ Partial Public Class Monitor
 
                     If TypeOf ao.Role Is Integer Then
                         wi.Role = CType(ao.Role, Integer)
-                    ElseIf TypeOf ao.Role Is String Then
-                        Dim s As String = CType(ao.Role, String)
                     End If
 
                     wi.ControlWindowIndex = GetWindowIndex(hwnd)
