@@ -18,7 +18,6 @@ Module modMain
             Application.EnableVisualStyles()
             Dim quietMode As Boolean = False
             Dim javaFolder As String = "C:\Program Files\Java"
-            Dim loggingConcluded As Boolean = False
             If args.Length > 0 Then
                 For Each arg As String In args
                     ' The quiet switch is "\q" in any letter case. Any other argument that names
