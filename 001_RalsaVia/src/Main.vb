@@ -41,7 +41,7 @@ Module Main
                     Process.Start(WebUpdaterPath, args)
                 Catch ex As Exception
                     If Not QuietMode Then MessageBox.Show("The web update facility could not be launched." & vbCrLf & _
-                                 "Please contact RalsaVia Support (support@vendor.example) for assistance" & vbCr & "The specific error information is: " & vbCrLf & ex.Message.ToString, "Update", _
+                                 "Please contact RalsaVia Support (support@vendor.example) for assistance" & vbCr & "The specific error information is: " & vbCrLf & ex.Message, "Update", _
                                      MessageBoxButtons.OK, MessageBoxIcon.Information)
                     Exit Sub
                 End Try
