@@ -55,13 +55,13 @@ namespace RalsaVia.Virtualization.ICAif
 				}
 				string pipeName = Name.Substring(0, (int)length);
 				this.m_NamedPipeName = pipeName;
-				char* ptr = (char*)(void*)Marshal.StringToHGlobalUni(pipeName);
+				char* ptr = (char*)Marshal.StringToHGlobalUni(pipeName);
 				if (ptr != null) {
 					// The native call gets 1 for Server and 0 for everything else, including
 					// Client.
 					int server = (TypeOfEndpoint == NamedPipeServiceType.Server ? 1 : 0);
 					this.m_dwStatus = Unmanaged.OpenBlockingNamedPipe((umBlockingNamedPipe*)this.umThis, ptr, server, uPipeSize, Timeout, 0);
-					Marshal.FreeHGlobal((IntPtr)((void*)ptr));
+					Marshal.FreeHGlobal((IntPtr)ptr);
 				}
 				else
 				{

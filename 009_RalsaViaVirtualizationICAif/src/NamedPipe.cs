@@ -51,12 +51,12 @@ namespace RalsaVia.Virtualization.ICAif
 				string pipeName = Name.Substring(0, (int)length);
 				this.m_NamedPipeName = pipeName;
 				// The UTF-16 copy lives only for the native call and is freed straight after it.
-				char* ptr = (char*)(void*)Marshal.StringToHGlobalUni(pipeName);
+				char* ptr = (char*)Marshal.StringToHGlobalUni(pipeName);
 				if (ptr != null) {
 					// Any type other than Server, Client included, sends 0.
 					int server = (TypeOfEndpoint == NamedPipeServiceType.Server ? 1 : 0);
 					this.m_dwStatus = Unmanaged.OpenNamedPipe((umNamedPipe*)this.umThis, ptr, server, uPipeSize, Timeout, 0);
-					Marshal.FreeHGlobal((IntPtr)((void*)ptr));
+					Marshal.FreeHGlobal((IntPtr)ptr);
 				}
 				else
 				{

@@ -41,12 +41,12 @@ namespace RalsaVia.Virtualization.ICAif
 				string channelName = Name.Substring(0, (int)length);
 				this.m_VirtualChannelName = channelName;
 				// Channel names are marshalled as ANSI, while both pipe wrappers use UTF-16.
-				sbyte* ptr = (sbyte*)(void*)Marshal.StringToHGlobalAnsi(channelName);
+				sbyte* ptr = (sbyte*)Marshal.StringToHGlobalAnsi(channelName);
 				if (ptr != null) {
 					// SessionID is cast to unsigned for the native call, so -1 arrives as
 					// 4294967295.
 					this.m_dwStatus = Unmanaged.OpenVirtualChannel((umVirtualChannel*)this.umThis, ptr, (uint)SessionID);
-					Marshal.FreeHGlobal((IntPtr)((void*)ptr));
+					Marshal.FreeHGlobal((IntPtr)ptr);
 				}
 				else
 				{
