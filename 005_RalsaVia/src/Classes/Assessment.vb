@@ -981,7 +981,6 @@ Namespace Classes
                 '== More detailed key information
                 '==========================================================================================================================================================
                 Dim key As New KeyInformation
-                Dim vscan As Integer
                 With key
                     .c = (keyData And Keys.Control) = Keys.Control AndAlso msg.WParam.ToInt32 <> VK_CONTROL
                     .a = (keyData And Keys.Alt) = Keys.Alt AndAlso msg.WParam.ToInt32 <> VK_MENU
@@ -992,7 +991,7 @@ Namespace Classes
                 Dim keybdData(254) As Byte
                 Dim uKeyboardLayout As Integer
                 uKeyboardLayout = GetKeyboardLayout(0) 'get the thread's keyboard layout to use it with ToAsciiEx syntax
-                vscan = ToAsciiEx(msg.WParam.ToInt32, MapVirtualKey(msg.WParam.ToInt32, 0), keybdData(0), code, 0, uKeyboardLayout)
+                ToAsciiEx(msg.WParam.ToInt32, MapVirtualKey(msg.WParam.ToInt32, 0), keybdData(0), code, 0, uKeyboardLayout)
                 With key
                     .vk = CType(msg.WParam, Integer)
 
