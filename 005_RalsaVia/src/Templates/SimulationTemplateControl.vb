@@ -233,7 +233,7 @@ Namespace Templates
                                     ' Items are numbered Item1, Item2 and so on, but only document
                                     ' order is read back. An item that fails to serialize is
                                     ' skipped and still uses up its number.
-                                    Dim z = 1
+                                    Dim itemNumber = 1
                                     For Each o In CType(oV, IEnumerable)
 
                                         oV = o
@@ -242,15 +242,15 @@ Namespace Templates
                                             ' attribute. Other items have none and are read back
                                             ' through XMLDeserialize.
                                             If SimpleSerialization.Contains(oV.GetType.FullName) OrElse TypeOf oV Is [Enum] Then
-                                                s.Append("<Item" & z.ToString & " s=""" & XmlConvert.EncodeName(oV.GetType.AssemblyQualifiedName) & """>" & XmlConvert.EncodeName(oV.ToString) & "</Item" & z.ToString & ">")
+                                                s.Append("<Item" & itemNumber.ToString & " s=""" & XmlConvert.EncodeName(oV.GetType.AssemblyQualifiedName) & """>" & XmlConvert.EncodeName(oV.ToString) & "</Item" & itemNumber.ToString & ">")
 
                                             Else
-                                                s.Append("<Item" & z.ToString & ">" & Classes.[Shared].XMLSerialize(oV) & "</Item" & z.ToString & ">")
+                                                s.Append("<Item" & itemNumber.ToString & ">" & Classes.[Shared].XMLSerialize(oV) & "</Item" & itemNumber.ToString & ">")
                                             End If
 
                                         Catch
                                         End Try
-                                        z = z + 1
+                                        itemNumber = itemNumber + 1
                                     Next
                                 End If
                                 s.Append("</" & p & ">")
