@@ -577,10 +577,10 @@ Public Class ImageStreamFrame
     End Function
     Public Function ComposeBitmap(ByVal LastFrame As Bitmap) As Boolean
         Try
-            Dim img1 As Bitmap = ImageStreamFrame.DecodeBitmap(Me.Data)
-            If LastFrame IsNot Nothing AndAlso img1 IsNot Nothing Then
-                Dim img0 As New Bitmap(img1.Width, img1.Height)
-                Dim g As Graphics = Graphics.FromImage(img0)
+            Dim decoded As Bitmap = ImageStreamFrame.DecodeBitmap(Me.Data)
+            If LastFrame IsNot Nothing AndAlso decoded IsNot Nothing Then
+                Dim composed As New Bitmap(decoded.Width, decoded.Height)
+                Dim g As Graphics = Graphics.FromImage(composed)
                 ' The previous picture is drawn first. The new data is then drawn over it with
                 ' mask pixels made fully transparent, so unchanged areas show the previous frame.
                 g.DrawImage(LastFrame, New Rectangle(0, 0, LastFrame.Width, LastFrame.Height))
@@ -589,11 +589,11 @@ Public Class ImageStreamFrame
                 cm.OldColor = ImageStreamFrame.Mask
                 cm.NewColor = Color.FromArgb(0, 0, 0, 0)
                 ia.SetRemapTable(New ColorMap() {cm})
-                g.DrawImage(img1, New Rectangle(0, 0, img0.Width, img0.Height), 0, 0, img1.Width, img1.Height, GraphicsUnit.Pixel, ia)
-                img1.Dispose()
-                Me.Bitmap = img0
+                g.DrawImage(decoded, New Rectangle(0, 0, composed.Width, composed.Height), 0, 0, decoded.Width, decoded.Height, GraphicsUnit.Pixel, ia)
+                decoded.Dispose()
+                Me.Bitmap = composed
             Else
-                Me.Bitmap = img1
+                Me.Bitmap = decoded
             End If
             Return (Me.Bitmap IsNot Nothing)
         Catch ex As Exception
