@@ -27,13 +27,13 @@ Namespace Classes
 #Region "Methods"
 
 		Public Shared Function Compress(ByVal Data As String) As String
-			Dim o() As Byte = System.Text.Encoding.ASCII.GetBytes(Data)
+			Dim bytes() As Byte = System.Text.Encoding.ASCII.GetBytes(Data)
 			Dim ms As New MemoryStream
 			Dim gzs As New System.IO.Compression.GZipStream(ms, CompressionMode.Compress)
-			gzs.Write(o, 0, o.Length)
+			gzs.Write(bytes, 0, bytes.Length)
 			gzs.Close()
-			o = ms.ToArray
-			Return Convert.ToBase64String(o)
+			bytes = ms.ToArray
+			Return Convert.ToBase64String(bytes)
 		End Function
 
 		Public Shared Function Decompress(ByVal Data As String) As Byte()
