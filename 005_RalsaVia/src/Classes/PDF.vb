@@ -315,15 +315,15 @@ Namespace Classes
 #Region "Methods"
 
 			Private Sub Parse()
-				Const d1 As String = "Dest(?: )?(?:\(|\[)(?'d'[^\)\]]+?)(?:\)|(?:\/[^\r\n]*?\]))[^\r\n]*?"
+				Const destEntry As String = "Dest(?: )?(?:\(|\[)(?'d'[^\)\]]+?)(?:\)|(?:\/[^\r\n]*?\]))[^\r\n]*?"
 
 				Dim m As Match
-				Dim r As Regex = New Regex("(?<![0-9])" & _Id.ToString & " 0 obj.{0,2}<<[^\r\n]*?(?:" & d1 & ")?Title(?: )?\((?'t'.+?)(?<!\\)\)(?:" & d1 & ")?[^\r\n]*?>>.{0,2}endobj", RegexOptions.Singleline)
+				Dim r As Regex = New Regex("(?<![0-9])" & _Id.ToString & " 0 obj.{0,2}<<[^\r\n]*?(?:" & destEntry & ")?Title(?: )?\((?'t'.+?)(?<!\\)\)(?:" & destEntry & ")?[^\r\n]*?>>.{0,2}endobj", RegexOptions.Singleline)
 
 				m = r.Match(Data)
 				If Not m.Success Then
-					Const d2 As String = "(?:(?:Dest(?: )?(?:\(|\[)(?'d'[^\)\]]+?)(?:\)|(?:\/[^>]*\])))|(?:A(?'d'[^>]+)))[^>]*?"
-					r = New Regex("(?<![0-9])" & _Id.ToString & " 0 obj.{0,2}<<[^>]*?(?:" & d2 & ")?Title(?: )?\((?'t'.+?)(?<!\\)\).{0,3}[^>]*?(?:" & d2 & ")?>>", RegexOptions.Singleline)
+					Const destOrActionEntry As String = "(?:(?:Dest(?: )?(?:\(|\[)(?'d'[^\)\]]+?)(?:\)|(?:\/[^>]*\])))|(?:A(?'d'[^>]+)))[^>]*?"
+					r = New Regex("(?<![0-9])" & _Id.ToString & " 0 obj.{0,2}<<[^>]*?(?:" & destOrActionEntry & ")?Title(?: )?\((?'t'.+?)(?<!\\)\).{0,3}[^>]*?(?:" & destOrActionEntry & ")?>>", RegexOptions.Singleline)
 					m = r.Match(Data)
 				End If
 
