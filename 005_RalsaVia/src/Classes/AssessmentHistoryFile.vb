@@ -501,9 +501,9 @@ Public Class AssessmentHistoryFile
                     End Try
                     System.GC.Collect()
                     _Saved = False
-                    Dim ts2 As New ParameterizedThreadStart(AddressOf Save)
-                    Dim t2 As New Thread(ts2)
-                    t2.Start(New Object() {Filename, d.OuterXml})
+                    Dim ts As New ParameterizedThreadStart(AddressOf Save)
+                    Dim t As New Thread(ts)
+                    t.Start(New Object() {Filename, d.OuterXml})
                     Do Until _Saved
                         Application.DoEvents()
                         System.Threading.Thread.Sleep(10)
