@@ -16,7 +16,7 @@ Module Program
         ' instruction, saved as a .tlc file and loaded back.
         Dim lesson As New Assessment With {.Name = "Example lesson", .Author = "Example"}
         Dim s As New Assessment.Step
-        s.Actions.Add(New Assessment.Action(Assessment.Action.eType.Click) With {.Data = New WindowInformation("notepad", "Notepad", "Untitled - Notepad", "Untitled - Notepad", "", "", "", "OK", "OK", "", "", 43, 43, 0, 0)})
+        s.Actions.Add(New Assessment.Action(Assessment.Action.eType.Click) With {.Data = New WindowInformation("notepad", "Notepad", "Untitled - Notepad", "Untitled - Notepad", "", "", "", "OK", "OK", "", "", Windows.Forms.AccessibleRole.PushButton, Windows.Forms.AccessibleRole.PushButton, 0, 0)})
         Dim alternative As New Assessment.Step
         alternative.Actions.Add(New Assessment.Action(Assessment.Action.eType.KeyPress) With {.Data = New KeyInformation(Windows.Forms.Keys.Enter, False, False, False)})
         s.Alternatives.Add(alternative)

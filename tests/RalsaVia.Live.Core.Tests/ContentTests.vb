@@ -73,7 +73,7 @@ Public Class ContentTests
 
     <Fact>
     Public Sub ActionsMatchAndDisplay()
-        Dim w As New WindowInformation With {.Role = 43, .ControlName = "OK", .ProccessName = "app.exe"}
+        Dim w As New WindowInformation With {.Role = AccessibleRole.PushButton, .ControlName = "OK", .ProccessName = "app.exe"}
         Dim a As New Action With {.Data = w}
         Dim b As New Action With {.Data = w.Clone}
         Assert.True(a = b)
