@@ -1453,22 +1453,22 @@ Namespace Classes
         End Function
         Public Shared Function Decompress(ByVal Data As String) As Byte()
             Try
-                Dim _Data() As Byte = Convert.FromBase64String(Data)
+                Dim bytes() As Byte = Convert.FromBase64String(Data)
                 Dim CompressedStream As New IO.MemoryStream
-                CompressedStream.Write(_Data, 0, _Data.Length)
+                CompressedStream.Write(bytes, 0, bytes.Length)
                 CompressedStream.Seek(0, IO.SeekOrigin.Begin)
                 Dim DecompressedStream As New IO.MemoryStream
                 Dim _Size As Integer
                 Dim zipstream As New IO.Compression.GZipStream(CompressedStream, IO.Compression.CompressionMode.Decompress)
-                ReDim _Data(99999)
-                _Size = zipstream.Read(_Data, 0, _Data.Length)
+                ReDim bytes(99999)
+                _Size = zipstream.Read(bytes, 0, bytes.Length)
                 Do While _Size > 0
-                    DecompressedStream.Write(_Data, 0, _Size)
-                    _Size = zipstream.Read(_Data, 0, _Data.Length)
+                    DecompressedStream.Write(bytes, 0, _Size)
+                    _Size = zipstream.Read(bytes, 0, bytes.Length)
                 Loop
                 zipstream.Close()
-                _Data = DecompressedStream.ToArray
-                Return _Data
+                bytes = DecompressedStream.ToArray
+                Return bytes
             Catch ex As Exception
                 Return Nothing
             End Try
