@@ -366,8 +366,7 @@ Public Class ImageStreamHeader
             Dim ret As New ImageStreamHeader
             ret.Duration = BitConverter.ToInt64(b, 4)
             ret.TotalFrames = BitConverter.ToInt64(b, 12)
-            Dim r As New Rectangle(BitConverter.ToInt32(b, 20), BitConverter.ToInt32(b, 24), BitConverter.ToInt32(b, 28), BitConverter.ToInt32(b, 32))
-            ret.Bounds = r
+            ret.Bounds = New Rectangle(BitConverter.ToInt32(b, 20), BitConverter.ToInt32(b, 24), BitConverter.ToInt32(b, 28), BitConverter.ToInt32(b, 32))
             Return ret
         End If
         Return Nothing
