@@ -981,7 +981,6 @@ Namespace Classes
                 '== More detailed key information
                 '==========================================================================================================================================================
                 Dim key As New KeyInformation
-                Dim vscan As Integer
                 With key
                     .c = (keyData And Keys.Control) = Keys.Control AndAlso msg.WParam.ToInt32 <> VK_CONTROL
                     .a = (keyData And Keys.Alt) = Keys.Alt AndAlso msg.WParam.ToInt32 <> VK_MENU
@@ -992,7 +991,7 @@ Namespace Classes
                 Dim keybdData(254) As Byte
                 Dim uKeyboardLayout As Integer
                 uKeyboardLayout = GetKeyboardLayout(0) 'get the thread's keyboard layout to use it with ToAsciiEx syntax
-                vscan = ToAsciiEx(msg.WParam.ToInt32, MapVirtualKey(msg.WParam.ToInt32, 0), keybdData(0), code, 0, uKeyboardLayout)
+                ToAsciiEx(msg.WParam.ToInt32, MapVirtualKey(msg.WParam.ToInt32, 0), keybdData(0), code, 0, uKeyboardLayout)
                 With key
                     .vk = CType(msg.WParam, Integer)
 
@@ -1454,22 +1453,22 @@ Namespace Classes
         End Function
         Public Shared Function Decompress(ByVal Data As String) As Byte()
             Try
-                Dim _Data() As Byte = Convert.FromBase64String(Data)
+                Dim bytes() As Byte = Convert.FromBase64String(Data)
                 Dim CompressedStream As New IO.MemoryStream
-                CompressedStream.Write(_Data, 0, _Data.Length)
+                CompressedStream.Write(bytes, 0, bytes.Length)
                 CompressedStream.Seek(0, IO.SeekOrigin.Begin)
                 Dim DecompressedStream As New IO.MemoryStream
                 Dim _Size As Integer
                 Dim zipstream As New IO.Compression.GZipStream(CompressedStream, IO.Compression.CompressionMode.Decompress)
-                ReDim _Data(99999)
-                _Size = zipstream.Read(_Data, 0, _Data.Length)
+                ReDim bytes(99999)
+                _Size = zipstream.Read(bytes, 0, bytes.Length)
                 Do While _Size > 0
-                    DecompressedStream.Write(_Data, 0, _Size)
-                    _Size = zipstream.Read(_Data, 0, _Data.Length)
+                    DecompressedStream.Write(bytes, 0, _Size)
+                    _Size = zipstream.Read(bytes, 0, bytes.Length)
                 Loop
                 zipstream.Close()
-                _Data = DecompressedStream.ToArray
-                Return _Data
+                bytes = DecompressedStream.ToArray
+                Return bytes
             Catch ex As Exception
                 Return Nothing
             End Try
