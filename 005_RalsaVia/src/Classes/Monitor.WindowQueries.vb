@@ -76,7 +76,7 @@ Partial Public Class Monitor
       If count > 0 Then
         Dim TempMem As MemoryAllocation
         Dim pid As Integer = -1
-        Dim hItem As Integer = GetWindowThreadProcessId(h, pid)
+        Dim tid As Integer = GetWindowThreadProcessId(h, pid)
         If Not Memory.ContainsKey(pid) Then
           Memory.Add(pid, New MemoryAllocation(pid, Marshal.SizeOf(GetType(LVITEM)) + 1024 + Marshal.SizeOf(GetType(RECT))))
         End If
@@ -84,7 +84,7 @@ Partial Public Class Monitor
         If TempMem.OK Then
           ' Each step passes the handle from the previous step, and the walk ends when the control
           ' returns 0.
-          hItem = SendMessage(h, TVM_GETNEXTITEM, 5, 0)
+          Dim hItem As Integer = SendMessage(h, TVM_GETNEXTITEM, 5, 0)
           Dim item As TREEITEM
           While hItem <> 0
             If TempMem.Erase Then
@@ -115,13 +115,13 @@ Partial Public Class Monitor
     Try
       Dim TempMem As MemoryAllocation
       Dim pid As Integer = -1
-      Dim hItem As Integer = GetWindowThreadProcessId(h, pid)
+      Dim tid As Integer = GetWindowThreadProcessId(h, pid)
       If Not Memory.ContainsKey(pid) Then
         Memory.Add(pid, New MemoryAllocation(pid, Marshal.SizeOf(GetType(LVITEM)) + 1024 + Marshal.SizeOf(GetType(RECT))))
       End If
       TempMem = Memory.Item(pid)
       If TempMem.OK Then
-        hItem = SendMessage(h, TVM_GETNEXTITEM, 5, 0)
+        Dim hItem As Integer = SendMessage(h, TVM_GETNEXTITEM, 5, 0)
         Dim item As TREEITEM
         While hItem <> 0
           If TempMem.Erase Then
