@@ -18,7 +18,7 @@ Partial Public Class Monitor
     Try
       Dim TempMem As MemoryAllocation
       Dim pid As Integer = -1
-      Dim tid As Integer = GetWindowThreadProcessId(h, pid)
+      GetWindowThreadProcessId(h, pid)
       ' One remote allocation per process ID is created on first use and reused for every later
       ' call and item in that process.
       If Not Memory.ContainsKey(pid) Then
@@ -76,7 +76,7 @@ Partial Public Class Monitor
       If count > 0 Then
         Dim TempMem As MemoryAllocation
         Dim pid As Integer = -1
-        Dim tid As Integer = GetWindowThreadProcessId(h, pid)
+        GetWindowThreadProcessId(h, pid)
         If Not Memory.ContainsKey(pid) Then
           Memory.Add(pid, New MemoryAllocation(pid, Marshal.SizeOf(GetType(LVITEM)) + 1024 + Marshal.SizeOf(GetType(RECT))))
         End If
@@ -115,7 +115,7 @@ Partial Public Class Monitor
     Try
       Dim TempMem As MemoryAllocation
       Dim pid As Integer = -1
-      Dim tid As Integer = GetWindowThreadProcessId(h, pid)
+      GetWindowThreadProcessId(h, pid)
       If Not Memory.ContainsKey(pid) Then
         Memory.Add(pid, New MemoryAllocation(pid, Marshal.SizeOf(GetType(LVITEM)) + 1024 + Marshal.SizeOf(GetType(RECT))))
       End If
@@ -152,7 +152,7 @@ Partial Public Class Monitor
       If count > 0 Then
         Dim TempMem As MemoryAllocation
         Dim pid As Integer = -1
-        Dim tid As Integer = GetWindowThreadProcessId(h, pid)
+        GetWindowThreadProcessId(h, pid)
         If Not Memory.ContainsKey(pid) Then
           Memory.Add(pid, New MemoryAllocation(pid, Marshal.SizeOf(GetType(LVITEM)) + 1024 + Marshal.SizeOf(GetType(RECT))))
         End If
@@ -184,7 +184,7 @@ Partial Public Class Monitor
     Try
       Dim TempMem As MemoryAllocation
       Dim pid As Integer = -1
-      Dim tid As Integer = GetWindowThreadProcessId(h, pid)
+      GetWindowThreadProcessId(h, pid)
       If Not Memory.ContainsKey(pid) Then
         Memory.Add(pid, New MemoryAllocation(pid, Marshal.SizeOf(GetType(LVITEM)) + 1024 + Marshal.SizeOf(GetType(RECT))))
       End If
