@@ -140,7 +140,7 @@ Partial Public Class Monitor
                     wc.ControlDescription = _JABLast.description
                     If Log IsNot Nothing AndAlso Log.On Then Log.Add("                                                            wi.ControlDescription JAB = " & wc.ControlDescription, 1)
 
-                    wc.Role = CType(_JABLast.role, Integer)
+                    wc.Role = _JABLast.role
                     If Log IsNot Nothing AndAlso Log.On Then Log.Add("                                                            wi.Role JAB = " & wc.Role.ToString, 1)
 
                     wc.Bounds = New Rectangle(CType(_JABLast.x, Integer), CType(_JABLast.y, Integer), CType(_JABLast.width, Integer), CType(_JABLast.height, Integer))
@@ -780,7 +780,7 @@ Partial Public Class Monitor
 
                 wc.ControlName = j.name
                 wc.ControlDescription = j.description
-                wc.Role = CType(j.role, Integer)
+                wc.Role = j.role
 
                 If Tree Is Nothing Then
                     Tree = wc

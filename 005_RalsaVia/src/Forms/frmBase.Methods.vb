@@ -209,7 +209,7 @@ Partial Public MustInherit Class frmBase
                     If C.ShowMe Then
                         Dim TI As New Toolbar.ToolbarItem(Nothing)
                         TI.Tag = C
-                        TI.Text = CType(C, Form).Text
+                        TI.Text = C.Text
                         _ChildWindowToolbar.Items.Add(TI)
                         ' The first listed child becomes top when none is set yet.
                         If _TopChild Is Nothing Then _TopChild = C
