@@ -340,9 +340,9 @@ Partial Public Class Monitor
   End Function
   Private Function GetProcessID(ByVal Hwnd As Integer) As Integer
     Try
-      Dim temp As Integer = -1
-      GetWindowThreadProcessId(Hwnd, temp)
-      Return temp
+      Dim pid As Integer = -1
+      GetWindowThreadProcessId(Hwnd, pid)
+      Return pid
     Catch ex As Exception
       If Not Log Is Nothing AndAlso Log.On Then Log.Add("  ERROR: GetProcessID: " & vbCrLf & ex.ToString & vbCrLf & vbCrLf)
       Return -1
@@ -478,12 +478,12 @@ Partial Public Class Monitor
   Private Function GetAccessibleObject(ByVal x As Integer, ByVal y As Integer, Optional ByRef iacc As Accessibility.IAccessible = Nothing) As AccessibleObject
     Try
       iacc = Nothing
-      Dim temp As Object = New Object()
-      ' temp receives the child ID at the point, which is converted with CInt below. The process
+      Dim childId As Object = New Object()
+      ' childId receives the child ID at the point, which is converted with CInt below. The process
       ' name is taken from the window under the same point.
-      AccessibleObjectFromPoint(x, y, iacc, temp)
+      AccessibleObjectFromPoint(x, y, iacc, childId)
       Dim hwnd As Integer = WindowFromPoint(x, y)
-      Return New AccessibleObject(iacc, GetProcessName(hwnd).ToLower = "iexplore.exe", CInt(temp), _FromConfiguration)
+      Return New AccessibleObject(iacc, GetProcessName(hwnd).ToLower = "iexplore.exe", CInt(childId), _FromConfiguration)
     Catch ex As Exception
       If Not Log Is Nothing AndAlso Log.On Then Log.Add("  ERROR: GetAccessibleObject: " & vbCrLf & ex.ToString & vbCrLf & vbCrLf)
       Return New AccessibleObject()

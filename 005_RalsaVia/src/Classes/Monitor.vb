@@ -374,18 +374,18 @@ Partial Public Class Monitor
         rects.Add(r)
 
         Dim dt As Date = Now
-        Dim p2 As Integer = -1
+        Dim previousChild As Integer = -1
 
         ' Walks up until the parent is the desktop or missing (zero or negative), a parent equals
         ' the previous child, or 4 seconds pass. A broken parent chain therefore cannot hang the
         ' capture.
-        While GetParent(child) <> GetDesktopWindow() AndAlso GetParent(child) > 0 AndAlso child <> p2 AndAlso Now.Subtract(dt).TotalSeconds < 4 '1/23/13 there is abackdoor exe that is holding the mouse at 0, 0.
+        While GetParent(child) <> GetDesktopWindow() AndAlso GetParent(child) > 0 AndAlso child <> previousChild AndAlso Now.Subtract(dt).TotalSeconds < 4 '1/23/13 there is abackdoor exe that is holding the mouse at 0, 0.
             'BUG: 3571: YouTube video: When capturing a tutorial, no images are being captured in the tutorial.
             'YouTube is capturing videos in a hidden browser window. Somewhere midst the finding the parent and framing as the image for the control, 
             'we have flipped a sign from positive to negative on a width or height and we are over capturing. The image that is making it into the 
             'converted tutorial (in Author) is 5300x1000 because of this. Apparently no other application cares.
 
-            p2 = child
+            previousChild = child
 
             child = GetParent(child)
 
