@@ -18,7 +18,7 @@ Partial Public Class Monitor
     Try
       Dim TempMem As MemoryAllocation
       Dim pid As Integer = -1
-      Dim tid As Integer = GetWindowThreadProcessId(h, pid)
+      GetWindowThreadProcessId(h, pid)
       ' One remote allocation per process ID is created on first use and reused for every later
       ' call and item in that process.
       If Not Memory.ContainsKey(pid) Then
@@ -76,7 +76,7 @@ Partial Public Class Monitor
       If count > 0 Then
         Dim TempMem As MemoryAllocation
         Dim pid As Integer = -1
-        Dim hItem As Integer = GetWindowThreadProcessId(h, pid)
+        GetWindowThreadProcessId(h, pid)
         If Not Memory.ContainsKey(pid) Then
           Memory.Add(pid, New MemoryAllocation(pid, Marshal.SizeOf(GetType(LVITEM)) + 1024 + Marshal.SizeOf(GetType(RECT))))
         End If
@@ -84,7 +84,7 @@ Partial Public Class Monitor
         If TempMem.OK Then
           ' Each step passes the handle from the previous step, and the walk ends when the control
           ' returns 0.
-          hItem = SendMessage(h, TVM_GETNEXTITEM, 5, 0)
+          Dim hItem As Integer = SendMessage(h, TVM_GETNEXTITEM, 5, 0)
           Dim item As TREEITEM
           While hItem <> 0
             If TempMem.Erase Then
@@ -115,13 +115,13 @@ Partial Public Class Monitor
     Try
       Dim TempMem As MemoryAllocation
       Dim pid As Integer = -1
-      Dim hItem As Integer = GetWindowThreadProcessId(h, pid)
+      GetWindowThreadProcessId(h, pid)
       If Not Memory.ContainsKey(pid) Then
         Memory.Add(pid, New MemoryAllocation(pid, Marshal.SizeOf(GetType(LVITEM)) + 1024 + Marshal.SizeOf(GetType(RECT))))
       End If
       TempMem = Memory.Item(pid)
       If TempMem.OK Then
-        hItem = SendMessage(h, TVM_GETNEXTITEM, 5, 0)
+        Dim hItem As Integer = SendMessage(h, TVM_GETNEXTITEM, 5, 0)
         Dim item As TREEITEM
         While hItem <> 0
           If TempMem.Erase Then
@@ -152,7 +152,7 @@ Partial Public Class Monitor
       If count > 0 Then
         Dim TempMem As MemoryAllocation
         Dim pid As Integer = -1
-        Dim tid As Integer = GetWindowThreadProcessId(h, pid)
+        GetWindowThreadProcessId(h, pid)
         If Not Memory.ContainsKey(pid) Then
           Memory.Add(pid, New MemoryAllocation(pid, Marshal.SizeOf(GetType(LVITEM)) + 1024 + Marshal.SizeOf(GetType(RECT))))
         End If
@@ -184,7 +184,7 @@ Partial Public Class Monitor
     Try
       Dim TempMem As MemoryAllocation
       Dim pid As Integer = -1
-      Dim tid As Integer = GetWindowThreadProcessId(h, pid)
+      GetWindowThreadProcessId(h, pid)
       If Not Memory.ContainsKey(pid) Then
         Memory.Add(pid, New MemoryAllocation(pid, Marshal.SizeOf(GetType(LVITEM)) + 1024 + Marshal.SizeOf(GetType(RECT))))
       End If
@@ -340,9 +340,9 @@ Partial Public Class Monitor
   End Function
   Private Function GetProcessID(ByVal Hwnd As Integer) As Integer
     Try
-      Dim temp As Integer = -1
-      GetWindowThreadProcessId(Hwnd, temp)
-      Return temp
+      Dim pid As Integer = -1
+      GetWindowThreadProcessId(Hwnd, pid)
+      Return pid
     Catch ex As Exception
       If Not Log Is Nothing AndAlso Log.On Then Log.Add("  ERROR: GetProcessID: " & vbCrLf & ex.ToString & vbCrLf & vbCrLf)
       Return -1
@@ -478,12 +478,12 @@ Partial Public Class Monitor
   Private Function GetAccessibleObject(ByVal x As Integer, ByVal y As Integer, Optional ByRef iacc As Accessibility.IAccessible = Nothing) As AccessibleObject
     Try
       iacc = Nothing
-      Dim temp As Object = New Object()
-      ' temp receives the child ID at the point, which is converted with CInt below. The process
+      Dim childId As Object = New Object()
+      ' childId receives the child ID at the point, which is converted with CInt below. The process
       ' name is taken from the window under the same point.
-      AccessibleObjectFromPoint(x, y, iacc, temp)
+      AccessibleObjectFromPoint(x, y, iacc, childId)
       Dim hwnd As Integer = WindowFromPoint(x, y)
-      Return New AccessibleObject(iacc, GetProcessName(hwnd).ToLower = "iexplore.exe", CInt(temp), _FromConfiguration)
+      Return New AccessibleObject(iacc, GetProcessName(hwnd).ToLower = "iexplore.exe", CInt(childId), _FromConfiguration)
     Catch ex As Exception
       If Not Log Is Nothing AndAlso Log.On Then Log.Add("  ERROR: GetAccessibleObject: " & vbCrLf & ex.ToString & vbCrLf & vbCrLf)
       Return New AccessibleObject()
