@@ -70,7 +70,7 @@ Public Class MenuRenderer
     ''' shorter than the client area, keeping a one-pixel frame at top and bottom. It fades from
     ''' white to 245 grey, left to right.
     ''' </summary>
-    Private Sub CMSRenderer_RenderImageMargin(sender As Object, e As ToolStripRenderEventArgs) Handles MyBase.RenderImageMargin
+    Private Sub MenuRenderer_RenderImageMargin(sender As Object, e As ToolStripRenderEventArgs) Handles MyBase.RenderImageMargin
         Dim marginBrush As New LinearGradientBrush(e.AffectedBounds, Color.FromArgb(255, 255, 255), Color.FromArgb(245, 245, 245), LinearGradientMode.Horizontal)
         e.Graphics.FillRectangle(marginBrush, New Rectangle(1, 1, e.AffectedBounds.Width, e.ToolStrip.ClientRectangle.Height - 2))
     End Sub
