@@ -239,11 +239,11 @@ Public Class frmToolbarTooltip
             .AddArc(New Rectangle(0, b.Height - 17, 16, 16), 90, 90)
             .CloseFigure()
         End With
-        Dim path1 As New Drawing2D.PathGradientBrush(p)
+        Dim shadow As New Drawing2D.PathGradientBrush(p)
         ' FocusScales x is 1 - Height/Width. For a 100 x 20 bubble that is 0.8, so the inner
         ' plateau stretches sideways and the shadow band keeps a similar depth on the long and
         ' short edges.
-        path1.FocusScales = New System.Drawing.PointF(1.0 - (b.Height / b.Width), 0)
+        shadow.FocusScales = New System.Drawing.PointF(1.0 - (b.Height / b.Width), 0)
         Dim cb1 As New Drawing2D.ColorBlend
         With cb1
             .Colors = New Color() {System.Drawing.Color.FromArgb(0, 0, 0, 0), System.Drawing.Color.FromArgb(50, 0, 0, 0), System.Drawing.Color.FromArgb(10, 0, 0, 0), System.Drawing.Color.FromArgb(50, 0, 0, 0)}
@@ -252,9 +252,9 @@ Public Class frmToolbarTooltip
             ' the middle.
             .Positions = New Single() {0.0F, 0.2F, 0.4F, 1.0F}
         End With
-        path1.InterpolationColors = cb1
-        g.FillRectangle(path1, New Rectangle(0, 0, Me.Width, Me.Height))
-        path1.Dispose() : p.Dispose()
+        shadow.InterpolationColors = cb1
+        g.FillRectangle(shadow, New Rectangle(0, 0, Me.Width, Me.Height))
+        shadow.Dispose() : p.Dispose()
         p = New System.Drawing.Drawing2D.GraphicsPath
         With p
             ' The bubble body is inset 3 px inside the shadow, with 4 px corner arcs.
@@ -264,7 +264,7 @@ Public Class frmToolbarTooltip
             .AddArc(New Rectangle(3, b.Height - 8, 4, 4), 90, 90)
             .CloseFigure()
         End With
-        Dim path2 As Drawing2D.LinearGradientBrush = New System.Drawing.Drawing2D.LinearGradientBrush(New Rectangle(0, 0, b.Width, b.Height), Drawing.Color.White, Drawing.Color.White, System.Drawing.Drawing2D.LinearGradientMode.Vertical)
+        Dim fill As Drawing2D.LinearGradientBrush = New System.Drawing.Drawing2D.LinearGradientBrush(New Rectangle(0, 0, b.Width, b.Height), Drawing.Color.White, Drawing.Color.White, System.Drawing.Drawing2D.LinearGradientMode.Vertical)
         cb1 = New Drawing2D.ColorBlend
         With cb1
             .Colors = New Color() {System.Drawing.Color.FromArgb(20, 22, 24), System.Drawing.Color.FromArgb(10, 12, 14), System.Drawing.Color.FromArgb(0, 2, 4), System.Drawing.Color.FromArgb(0, 2, 4)}
@@ -272,11 +272,11 @@ Public Class frmToolbarTooltip
             ' is a gradient and the bottom half is one flat dark tone.
             .Positions = New Single() {0.0F, 0.5F, 0.5F, 1.0F}
         End With
-        path2.InterpolationColors = cb1
+        fill.InterpolationColors = cb1
         Using edge As New Pen(Drawing.Color.FromArgb(150, 0, 0, 0), 1)
             g.DrawPath(edge, p)
         End Using
-        g.FillPath(path2, p)
+        g.FillPath(fill, p)
         Dim p2 As New System.Drawing.Drawing2D.GraphicsPath
         With p2
             .AddArc(New Rectangle(3, 3, 8, 8), 180, 90)
@@ -285,8 +285,8 @@ Public Class frmToolbarTooltip
             .AddArc(New Rectangle(5, CInt(b.Height / 2) - 21, 40, 20), 90, 90)
             .CloseFigure()
         End With
-        path2.Dispose()
-        path2 = New System.Drawing.Drawing2D.LinearGradientBrush(New Rectangle(0, 0, b.Width, b.Height / 2), Drawing.Color.FromArgb(50, 52, 54), Drawing.Color.FromArgb(120, 50, 52, 54), System.Drawing.Drawing2D.LinearGradientMode.Vertical)
+        fill.Dispose()
+        fill = New System.Drawing.Drawing2D.LinearGradientBrush(New Rectangle(0, 0, b.Width, b.Height / 2), Drawing.Color.FromArgb(50, 52, 54), Drawing.Color.FromArgb(120, 50, 52, 54), System.Drawing.Drawing2D.LinearGradientMode.Vertical)
 
         g.TextRenderingHint = Drawing.Text.TextRenderingHint.ClearTypeGridFit
         Using outline As New Pen(Drawing.Color.FromArgb(0, 2, 4), 1)
@@ -303,7 +303,7 @@ Public Class frmToolbarTooltip
             g.DrawString(Text, Font, tb, r2, sf)
         End Using
         g.Dispose()
-        p.Dispose() : p2.Dispose() : path2.Dispose() : sf.Dispose()
+        p.Dispose() : p2.Dispose() : fill.Dispose() : sf.Dispose()
 
         Return b
     End Function
