@@ -211,8 +211,8 @@ Public Class frmToolbarGallery
         ' A new bitmap the size of the form is built on every call. Width and Height must be
         ' positive or the Bitmap constructor throws.
         Dim bmp As New Bitmap(Me.Width, Me.Height)
-        Dim w As Drawing.Graphics = Graphics.FromImage(bmp)
-        w.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
+        Dim g As Drawing.Graphics = Graphics.FromImage(bmp)
+        g.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
 
         ' The shadow outline uses fixed coordinates. Its bottom-left corner steps up by about 40
         ' px regardless of where the caption tab starts.
@@ -243,7 +243,7 @@ Public Class frmToolbarGallery
         b1.Positions = New Single() {0.0F, 0.2F, 0.4F, 1.0F}
 
         shadow.InterpolationColors = b1
-        w.FillRectangle(shadow, New Rectangle(0, 0, Me.Width, Me.Height))
+        g.FillRectangle(shadow, New Rectangle(0, 0, Me.Width, Me.Height))
         shadow.Dispose() : path.Dispose()
 
         path = New Drawing2D.GraphicsPath
@@ -259,7 +259,7 @@ Public Class frmToolbarGallery
         Dim posTextTop As Integer = CInt(bmp.Width / 2)
 
         If Me.Text <> "" Then
-            posTextTop = bmp.Width - (CInt(w.MeasureString(Me.Text, Me.Font, New SizeF(), Nothing, Me.Text.Length, 1).Width) + 8)
+            posTextTop = bmp.Width - (CInt(g.MeasureString(Me.Text, Me.Font, New SizeF(), Nothing, Me.Text.Length, 1).Width) + 8)
 
         End If
 
@@ -287,17 +287,17 @@ Public Class frmToolbarGallery
         ' The 2 px outline is drawn before the fill, so only its outer pixel remains visible as a
         ' soft edge.
         Using edge As New Pen(Color.FromArgb(50, 0, 0, 0), 2)
-            w.DrawPath(edge, path)
+            g.DrawPath(edge, path)
         End Using
-        w.FillPath(lgBack, path)
+        g.FillPath(lgBack, path)
 
-        w.TextRenderingHint = System.Drawing.Text.TextRenderingHint.AntiAlias
+        g.TextRenderingHint = System.Drawing.Text.TextRenderingHint.AntiAlias
 
         lgBack.Dispose()
         lgBack = New Drawing2D.LinearGradientBrush(New Rectangle(0, 0, bmp.Width, CInt(bmp.Height / 2)), Color.FromArgb(50, 52, 54), Color.FromArgb(120, 50, 52, 54), Drawing2D.LinearGradientMode.Vertical)
 
         Using outline As New Pen(Color.FromArgb(40, 40, 40), 1)
-            w.DrawPath(outline, path)
+            g.DrawPath(outline, path)
         End Using
 
         Dim sf As New StringFormat
@@ -307,8 +307,8 @@ Public Class frmToolbarGallery
         ' The text is drawn twice in the same centred rectangle. The second, light grey pass is
         ' drawn over the white one.
         Using white As New SolidBrush(Color.FromArgb(255, 255, 255)), grey As New SolidBrush(Color.FromArgb(230, 230, 230))
-            w.DrawString(Me.Text, Me.Font, white, New Rectangle(posTextTop - 14, Me.Height - 36, (Me.Width - posTextTop), 32), sf)
-            w.DrawString(Me.Text, Me.Font, grey, New Rectangle(posTextTop - 14, Me.Height - 36, (Me.Width - posTextTop), 32), sf)
+            g.DrawString(Me.Text, Me.Font, white, New Rectangle(posTextTop - 14, Me.Height - 36, (Me.Width - posTextTop), 32), sf)
+            g.DrawString(Me.Text, Me.Font, grey, New Rectangle(posTextTop - 14, Me.Height - 36, (Me.Width - posTextTop), 32), sf)
         End Using
 
         ' If the child form is not fully opaque,
@@ -321,11 +321,11 @@ Public Class frmToolbarGallery
             Dim r As Rectangle = Me.RectangleToClient(Child.Bounds)
             r.Inflate(-1, -1)
             Using hole As New SolidBrush(Color.White)
-                w.FillRectangle(hole, r)
+                g.FillRectangle(hole, r)
             End Using
         End If
 
-        w.Dispose()
+        g.Dispose()
         path.Dispose() : lgBack.Dispose() : sf.Dispose()
         Return bmp
     End Function
