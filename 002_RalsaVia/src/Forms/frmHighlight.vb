@@ -434,8 +434,6 @@ Namespace Forms
             G.FillRectangle(PBrush, New Rectangle(0, 0, Width, Height))
             PBrush.Dispose() : P.Dispose()
 
-            P = New GraphicsPath()
-
             If ShowCallout Then
                 ' The body is inset 5 px on every side, leaving the shadow visible around it.
                 P = [Shared].GetCallout(New Rectangle(5, 5, RetVal.Width - 10, RetVal.Height - 10), CalloutPosition, 10, 10)
