@@ -102,19 +102,19 @@ Namespace Classes
             SessionTime.Stop()
             If Manager IsNot Nothing Then
                 Log.Add("Finish")
-                Dim Step1 As Integer = Manager.CurrentStep
+                Dim Position As Integer = Manager.CurrentStep
                 Dim TotalSteps = Manager.Assessment.Steps.Count
-                If Step1 > TotalSteps Then Step1 = TotalSteps
-                Log.Add("Step: " & Step1.ToString & "/" & TotalSteps.ToString)
+                If Position > TotalSteps Then Position = TotalSteps
+                Log.Add("Step: " & Position.ToString & "/" & TotalSteps.ToString)
                 If Manager.CurrentInstructions IsNot Nothing Then
                     Try
-                        Step1 = Manager.Assessment.Instructions.IndexOf(Manager.CurrentInstructions(Manager.CurrentInstruction)) + 1
+                        Position = Manager.Assessment.Instructions.IndexOf(Manager.CurrentInstructions(Manager.CurrentInstruction)) + 1
                         TotalSteps = Manager.Assessment.Instructions.Count
-                        Log.Add("Instruction: " & Step1.ToString & "/" & TotalSteps.ToString)
+                        Log.Add("Instruction: " & Position.ToString & "/" & TotalSteps.ToString)
                     Catch
                     End Try
                 End If
-                Progress = Step1 / TotalSteps * 100
+                Progress = Position / TotalSteps * 100
                 Mode = Manager.Assessment.Tracking.TrackingMode
                 Log.Add("Mode=" & AssessmentTracking.eMode.GetName(GetType(AssessmentTracking.eMode), Mode).ToString)
                 If Mode = AssessmentTracking.eMode.Percentage Then
