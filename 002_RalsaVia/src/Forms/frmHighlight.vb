@@ -379,14 +379,14 @@ Namespace Forms
                     Refresh()
                 End If
 
-                Dim I As Int32 = BeginDeferWindowPos(2)
-                I = DeferWindowPos(I, Handle.ToInt32, 0, Rect.X, Rect.Y, Rect.Width, Rect.Height, SWP_NOZORDER Or SWP_NOACTIVATE Or SWP_NOOWNERZORDER)
+                Dim hDwp As Int32 = BeginDeferWindowPos(2)
+                hDwp = DeferWindowPos(hDwp, Handle.ToInt32, 0, Rect.X, Rect.Y, Rect.Width, Rect.Height, SWP_NOZORDER Or SWP_NOACTIVATE Or SWP_NOOWNERZORDER)
                 ' The child gets Rect shrunk by Padding. For Rect (10,10,200,70) and Padding
                 ' (14,14,14,24), the child is at (24,24) with size 172x32.
-                I = DeferWindowPos(I, Child.Handle.ToInt32, 0, (Rect.X + Padding.Left), (Rect.Y + Padding.Top), (Rect.Width - Padding.Left - Padding.Right), (Rect.Height - Padding.Top - Padding.Bottom), SWP_NOZORDER Or SWP_NOACTIVATE Or SWP_NOOWNERZORDER)
+                hDwp = DeferWindowPos(hDwp, Child.Handle.ToInt32, 0, (Rect.X + Padding.Left), (Rect.Y + Padding.Top), (Rect.Width - Padding.Left - Padding.Right), (Rect.Height - Padding.Top - Padding.Bottom), SWP_NOZORDER Or SWP_NOACTIVATE Or SWP_NOOWNERZORDER)
                 ' Where nothing takes the queued moves (the win32 stand-in), each window is moved
                 ' on its own to the same place.
-                If EndDeferWindowPos(I) = 0 Then
+                If EndDeferWindowPos(hDwp) = 0 Then
                     MyBase.SetBounds(Rect.X, Rect.Y, Rect.Width, Rect.Height)
                     Child.SetBounds(Rect.X + Padding.Left, Rect.Y + Padding.Top, Rect.Width - Padding.Left - Padding.Right, Rect.Height - Padding.Top - Padding.Bottom)
                 End If
