@@ -802,7 +802,6 @@ Partial Public Class frmHighlightChild
 
         Dim nVirtKey As Integer
         Dim aKeyState(255) As Byte
-        Dim retval As Integer
         Dim nKbLayout As Integer
         Dim lp_Chr As Short
 
@@ -810,7 +809,7 @@ Partial Public Class frmHighlightChild
         Keys_KeyVal = CType(Keys_KeyVal Or CInt(m.WParam), Windows.Forms.Keys)
         GetKeyboardState(aKeyState(0))
         nKbLayout = GetKeyboardLayout(0)
-        retval = ToAsciiEx(CInt(m.WParam), nVirtKey, aKeyState(0), lp_Chr, 0, nKbLayout)
+        ToAsciiEx(CInt(m.WParam), nVirtKey, aKeyState(0), lp_Chr, 0, nKbLayout)
 
         Array.Clear(aKeyState, 0, aKeyState.Length)
 
