@@ -41,7 +41,7 @@ namespace RalsaVia.JAB
             // The start: the managed callback is handed to the native side, which loads the bridge.
             unsafe
             {
-                NativeDelegate = Module1.ManageAccessibleContextInfo;
+                NativeDelegate = Unmanaged.ManageAccessibleContextInfo;
                 Common.ManagedCallback = Marshal.GetFunctionPointerForDelegate(NativeDelegate);
             }
             Common.Load();
@@ -128,7 +128,7 @@ namespace RalsaVia.JAB
 
         public bool IsJava(int hwnd)
         {
-            return Common.Running && Module1.isJavaWindow((IntPtr)hwnd) != 0;
+            return Common.Running && Unmanaged.isJavaWindow((IntPtr)hwnd) != 0;
         }
 
         /// <summary>
@@ -140,19 +140,19 @@ namespace RalsaVia.JAB
         {
             int vmID;
             IntPtr ac;
-            if (i == null || !Common.Running || Module1.getAccessibleContextFromHWND((IntPtr)hwnd, out vmID, out ac) == 0)
+            if (i == null || !Common.Running || Unmanaged.getAccessibleContextFromHWND((IntPtr)hwnd, out vmID, out ac) == 0)
             {
                 return null;
             }
             object r = Find(vmID, ac, i, new System.Collections.Generic.List<Info>());
-            Module1.releaseJavaObject(vmID, ac);
+            Unmanaged.releaseJavaObject(vmID, ac);
             return r;
         }
 
         unsafe static object Find(int vmID, IntPtr ac, Info i, System.Collections.Generic.List<Info> path)
         {
             AccessibleContextInfo aci;
-            if (Module1.getAccessibleContextInfo(vmID, ac, &aci) == 0)
+            if (Unmanaged.getAccessibleContextInfo(vmID, ac, &aci) == 0)
             {
                 return null;
             }
@@ -182,11 +182,11 @@ namespace RalsaVia.JAB
             path.Add(node);
             for (int c = 0; c < aci.childrenCount && r == null; c++)
             {
-                IntPtr child = Module1.getAccessibleChildFromContext(vmID, ac, c);
+                IntPtr child = Unmanaged.getAccessibleChildFromContext(vmID, ac, c);
                 if (child != IntPtr.Zero)
                 {
                     r = Find(vmID, child, i, path);
-                    Module1.releaseJavaObject(vmID, child);
+                    Unmanaged.releaseJavaObject(vmID, child);
                 }
             }
             path.RemoveAt(path.Count - 1);

@@ -13,12 +13,12 @@ namespace RalsaVia.JAB.Tests
         // A push button "OK" (innermost) inside a frame "Main", as the bridge's context array holds them.
         static AccessibleContextInfo** Chain()
         {
-            var p = (AccessibleContextInfo*)Module1.NewArray((uint)(2 * sizeof(AccessibleContextInfo)));
+            var p = (AccessibleContextInfo*)Unmanaged.NewArray((uint)(2 * sizeof(AccessibleContextInfo)));
             *p = default(AccessibleContextInfo);
             p[1] = default(AccessibleContextInfo);
             Put(p[0].name, "OK"); Put(p[0].role_en_US, "push button"); p[0].x = 5; p[0].width = 80;
             Put(p[1].name, "Main"); Put(p[1].role_en_US, "frame");
-            var a = (AccessibleContextInfo**)Module1.NewArray((uint)(2 * sizeof(void*)));
+            var a = (AccessibleContextInfo**)Unmanaged.NewArray((uint)(2 * sizeof(void*)));
             a[0] = p; a[1] = p + 1;
             return a;
         }
@@ -36,9 +36,9 @@ namespace RalsaVia.JAB.Tests
             var m = new Managed();
             Info got = null;
             m.AddHandler(handler, i => got = i);
-            Module1.ManageAccessibleContextInfo(1 - type, Chain(), 2);
+            Unmanaged.ManageAccessibleContextInfo(1 - type, Chain(), 2);
             Assert.Null(got);
-            Module1.ManageAccessibleContextInfo(type, Chain(), 2);
+            Unmanaged.ManageAccessibleContextInfo(type, Chain(), 2);
             Assert.Equal("OK", got.name);
             Assert.Equal(AccessibleRole.PushButton, got.role);
             Assert.Equal(80, (int)got.width);
@@ -46,7 +46,7 @@ namespace RalsaVia.JAB.Tests
             Assert.Same(got, got.Parent.Child);
             got = null;
             m.RemoveHandler(handler);
-            Module1.ManageAccessibleContextInfo(type, Chain(), 2);
+            Unmanaged.ManageAccessibleContextInfo(type, Chain(), 2);
             Assert.Null(got);
         }
 

@@ -5,7 +5,7 @@ using System.Security;
 
 [assembly: InternalsVisibleTo("RalsaVia.JAB.Tests")]
 
-internal unsafe partial class Module1
+internal unsafe partial class Unmanaged
 {
     [MethodImplAttribute(MethodImplOptions.Unmanaged), SuppressUnmanagedCodeSecurityAttribute, DllImport("kernel32.dll", SetLastError=true, CallingConvention=CallingConvention.StdCall)]
     public static extern unsafe System.Int32 FreeLibrary(HINSTANCE__* hLibModule);

@@ -41,7 +41,7 @@ internal struct HINSTANCE__
 /// The bridge's entry points (WindowsAccessBridge.dll: cdecl; vmID is a Windows long, Java objects
 /// are the legacy jobject handles).
 /// </summary>
-internal unsafe partial class Module1
+internal unsafe partial class Unmanaged
 {
     internal const string BridgeDll = "WindowsAccessBridge";
 
@@ -86,8 +86,8 @@ internal static unsafe class Common
 
     static System.Int32 LastMove;
     static bool Moved;
-    static readonly Module1.dMouseFP Clicked = (vmID, e, source) => Send(0, vmID, e, source);
-    static readonly Module1.dMouseFP Entered = (vmID, e, source) => Send(1, vmID, e, source);
+    static readonly Unmanaged.dMouseFP Clicked = (vmID, e, source) => Send(0, vmID, e, source);
+    static readonly Unmanaged.dMouseFP Entered = (vmID, e, source) => Send(1, vmID, e, source);
 
     /// <summary>
     /// Loads the bridge once and registers for its click and mouse-entered events; without the
@@ -101,15 +101,15 @@ internal static unsafe class Common
         }
         try
         {
-            Module1.hJAB = Module1.LoadLibraryW(Module1.BridgeDll + ".dll");
+            Unmanaged.hJAB = Unmanaged.LoadLibraryW(Unmanaged.BridgeDll + ".dll");
         }
         catch (System.Exception)
         {}
         try
         {
-            Module1.Windows_run();
-            Module1.setMouseClickedFP(Clicked);
-            Module1.setMouseEnteredFP(Entered);
+            Unmanaged.Windows_run();
+            Unmanaged.setMouseClickedFP(Clicked);
+            Unmanaged.setMouseEnteredFP(Entered);
             Running = true;
         }
         catch (System.Exception)
@@ -123,13 +123,13 @@ internal static unsafe class Common
             Running = false;
             try
             {
-                Module1.setMouseClickedFP(null);
-                Module1.setMouseEnteredFP(null);
+                Unmanaged.setMouseClickedFP(null);
+                Unmanaged.setMouseEnteredFP(null);
             }
             catch (System.Exception)
             {}
         }
-        Module1.UnLoad();
+        Unmanaged.UnLoad();
     }
 
     /// <summary>
@@ -142,15 +142,15 @@ internal static unsafe class Common
         System.IntPtr ac = source;
         while (ac != System.IntPtr.Zero)
         {
-            AccessibleContextInfo* p = (AccessibleContextInfo*)Module1.NewArray((System.UInt32)sizeof(AccessibleContextInfo));
+            AccessibleContextInfo* p = (AccessibleContextInfo*)Unmanaged.NewArray((System.UInt32)sizeof(AccessibleContextInfo));
             System.IntPtr parent = System.IntPtr.Zero;
-            if (Module1.getAccessibleContextInfo(vmID, ac, p) != 0)
+            if (Unmanaged.getAccessibleContextInfo(vmID, ac, p) != 0)
             {
                 AccessibleContextInfo** old = aci;
-                aci = Module1.Resize(old, ++Length);
+                aci = Unmanaged.Resize(old, ++Length);
                 aci[Length - 1] = p;
                 Marshal.FreeHGlobal((System.IntPtr)old);
-                parent = Module1.getAccessibleParentFromContext(vmID, ac);
+                parent = Unmanaged.getAccessibleParentFromContext(vmID, ac);
             }
             else
             {
@@ -158,12 +158,12 @@ internal static unsafe class Common
             }
             if (ac != source)
             {
-                Module1.releaseJavaObject(vmID, ac);
+                Unmanaged.releaseJavaObject(vmID, ac);
             }
             ac = parent;
         }
-        Module1.releaseJavaObject(vmID, e);
-        Module1.releaseJavaObject(vmID, source);
+        Unmanaged.releaseJavaObject(vmID, e);
+        Unmanaged.releaseJavaObject(vmID, source);
         if (Length > 0)
         {
             Dispatch(Type, aci, Length);
